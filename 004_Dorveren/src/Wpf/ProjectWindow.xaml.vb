@@ -1,0 +1,5 @@
+Namespace Wpf
+Partial Friend Class ProjectWindow
+
+End Class
+End Namespace
