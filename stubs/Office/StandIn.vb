@@ -1,0 +1,2 @@
+' Stand-in for the outside assembly office, which can't be had here: it holds
+' only the types and members that Dorveren calls (see the README, "stubs/").
