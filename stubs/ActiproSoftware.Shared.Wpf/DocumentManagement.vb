@@ -4,7 +4,6 @@
 ' <DocumentReferenceCollection xmlns="http://schemas.actiprosoftware.com/winfx/xaml/shared" />,
 ' one <DocumentReference Location="..."/> per document.
 Imports System.Collections.ObjectModel
-Imports System.Windows
 Imports System.Xml.Linq
 
 Namespace ActiproSoftware.Windows.DocumentManagement
@@ -39,7 +38,6 @@ Namespace ActiproSoftware.Windows.DocumentManagement
     End Class
 
     Public Class RecentDocumentManager
-        Inherits DependencyObject
 
         Private Shared ReadOnly ns As XNamespace = "http://schemas.actiprosoftware.com/winfx/xaml/shared"
 
