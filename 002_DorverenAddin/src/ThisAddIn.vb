@@ -8,7 +8,7 @@ Imports Microsoft.Office.Interop
 Imports Microsoft.Office.Tools.Excel
 Imports Microsoft.Win32
 
-Public NotInheritable Class ThisAddIn
+Partial Public NotInheritable Class ThisAddIn
 
     Private Sub ApplicationInitialize()
         Try
@@ -43,8 +43,10 @@ Public NotInheritable Class ThisAddIn
 
     Private Sub Me_Shutdown(sender As Object, e As EventArgs) Handles Me.Shutdown
         Dim sw = Stopwatch.StartNew()
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.Application)
-        System.Runtime.InteropServices.Marshal.FinalReleaseComObject(Me.Application)
+        If System.Runtime.InteropServices.Marshal.IsComObject(Me.Application) Then
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.Application)
+            System.Runtime.InteropServices.Marshal.FinalReleaseComObject(Me.Application)
+        End If
         Me.Application = Nothing
 
         sw.Stop()

@@ -14,7 +14,8 @@ Class API_Color
     End Sub
 
     Public Shared Sub Reset()
-        ' The return code of the reset is discarded here.
+        ' The return code of the reset is discarded here, and so is a missing kernel32 (Mono).
+        On Error Resume Next
         API_Color.ResetScreenColors()
     End Sub
 

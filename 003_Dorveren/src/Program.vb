@@ -29,13 +29,13 @@ Public Class Program
         ' False. The check runs before InitConsole, so the console is not cleared and no handlers
         ' are installed. Exit code is 0 for Developer and 9 otherwise.
         If cmdArgs?.Length = 1 AndAlso cmdArgs(0).Equals("checklic", StringComparison.InvariantCultureIgnoreCase) Then
-            Environment.ExitCode = If(prc.Batch.BaseApp.License.Edition = Interop.ExcelLicenseEdition.Developer, 0, 9)
+            Environment.ExitCode = If(prc.Batch.BaseApp.License.Edition = Licensing.Editions.Developer, 0, 9)
             Console.WriteLine($"CheckLic:{Environment.ExitCode} Not a valid Developer license.")
             Environment.Exit(Environment.ExitCode)
         End If
         InitConsole()
 
-        If prc.Batch.BaseApp.License.Edition <> Interop.ExcelLicenseEdition.Developer Then
+        If prc.Batch.BaseApp.License.Edition <> Licensing.Editions.Developer Then
             Console.WriteLine("Developer License is required to run this utility")
             Console.WriteLine("Press any to exit.")
             Console.ReadLine()
@@ -75,7 +75,7 @@ Public Class Program
         Console.Title = "Dorveren 11"
         Console.SetWindowSize(Math.Max(140, Console.WindowWidth), Math.Max(40, Console.WindowHeight))
         Console.SetBufferSize(Math.Max(140, Console.WindowWidth), Math.Max(720, Console.WindowHeight))
-        SetColors()
+        API_Color.Set()
 
         Console.Clear()
         Console.WriteLine(My.Application.Info.Title)
@@ -465,7 +465,7 @@ Public Class Program
             Else
                 Console.WriteLine("   " & IO.Path.GetFileName(name))
             End If
-            If rowIdx >= nRows Then
+            If nRows > 0 AndAlso rowIdx >= nRows Then
                 rowIdx = 0
                 Console.Write("** Press any key to continue. Esc to exit.")
                 Dim cki = Console.ReadKey(False)
@@ -478,7 +478,7 @@ Public Class Program
     End Sub
     Public Shared Sub Shutdown()
         If prc IsNot Nothing Then
-            ResetColors()
+            API_Color.Reset()
             prc.Close(False)
             ' Clearing prc makes later calls do nothing. Shutdown can run from the control handler
             ' and again from ProcessExit.

@@ -215,7 +215,7 @@ Public NotInheritable Class Application
             ' again.
             If _latestVersion Is Nothing AndAlso _versionChecker Is Nothing AndAlso Not My.Settings.DisableUpdateControls Then
                 _versionChecker = New NetClient
-                _versionChecker.DownloadStringAsync(New Uri("https://www.updates.example/scripts/version11.php"))
+                _versionChecker.DownloadStringAsync(New Uri(My.Settings.VersionServerUrl))
             End If
             Return _latestVersion
         End Get
@@ -301,7 +301,11 @@ Public NotInheritable Class Application
         Dim CallingPublicKeyToken As Byte() = System.Reflection.Assembly.GetCallingAssembly.GetName.GetPublicKeyToken
         ' The first eight bytes of each token are compared only when the lengths match. Otherwise
         ' a Developer edition is required.
-        If ThisPublicKeyToken.Length = CallingPublicKeyToken.Length Then
+        ' The caller is this assembly itself (an unsigned build has empty tokens, which
+        ' ToInt64 cannot read), or signed with the same key.
+        If System.Reflection.Assembly.GetCallingAssembly() Is System.Reflection.Assembly.GetExecutingAssembly() Then
+            NotSameAssembly = True
+        ElseIf ThisPublicKeyToken.Length = CallingPublicKeyToken.Length AndAlso ThisPublicKeyToken.Length >= 8 Then
             NotSameAssembly = BitConverter.ToInt64(CallingPublicKeyToken, 0) = BitConverter.ToInt64(ThisPublicKeyToken, 0)
         End If
         ' This check runs before the instance is stored, so a rejected caller leaves the object
@@ -403,5 +407,23 @@ Public NotInheritable Class Application
 #End Region
 
     Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
+
+#Region "Members the add-in and the UI call (ui)"
+    ''' <summary>
+    ''' The COM object the add-in hands to COM callers: the InteropInstance wrapper.
+    ''' </summary>
+    Public ReadOnly Property ToInterop As Interop.Application
+        Get
+            Return InteropInstance
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Lets pending window messages run, so Excel and the panes repaint in long loops.
+    ''' </summary>
+    Friend Shared Sub DoEvents()
+        System.Windows.Forms.Application.DoEvents()
+    End Sub
+#End Region
 
 End Class

@@ -768,6 +768,10 @@ Module ExcelExtensions
         End If
     End Function
 
+    <Extension()> Public Function WindowHandleDoc(app As Excel.Application, wnd As Excel.Window) As IntPtr
+        Return WindowHandleDoc(wnd)
+    End Function
+
     <Extension()> Public Function WindowHandleDoc(wnd As Excel.Window) As IntPtr
 
         If wnd Is Nothing Then

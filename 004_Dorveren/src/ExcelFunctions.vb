@@ -213,6 +213,7 @@ Module ExcelFunctions
         End With
     End Sub
 
+    <Runtime.CompilerServices.Extension>
     Public Function FindAllMerged(ByVal rng As Excel.Range) As Excel.Range
         Dim rngT As Excel.Range = Nothing
         With rng
@@ -370,6 +371,7 @@ Module ExcelFunctions
         Return DirectCast(buffer, Object(,))
     End Function
 
+    <Runtime.CompilerServices.Extension>
     Public Function ReadExcelData(rng As Excel.Range, prop As DataProperty, clean As Boolean) As Object(,)
         Dim values As Object = Nothing
         While True
@@ -580,6 +582,14 @@ Module ExcelFunctions
         CleanValues(values, Scrub)
         Return values
     End Function
+
+    Public Sub CleanValues(values As Object(,), Scrub As Boolean)
+        For r As Integer = values.GetLowerBound(0) To values.GetUpperBound(0)
+            For c As Integer = values.GetLowerBound(1) To values.GetUpperBound(1)
+                CleanValue(values(r, c), Scrub)
+            Next
+        Next
+    End Sub
 
     Public Function GetCleanValue(value As Object, Scrub As Boolean) As Object
         CleanValue(value, Scrub)

@@ -18,4 +18,8 @@ Public Enum FormatFlag As Integer
   <XmlEnum("16")> Border = 16
   <XmlEnum("32")> Pattern = 32
   <XmlEnum("64")> Protection = 64
+  ''' <summary>
+  ''' Active names the Enabled bit, which the reports mask out before naming the aspects.
+  ''' </summary>
+  <XmlIgnore> Active = Enabled
 End Enum

@@ -270,6 +270,7 @@ Friend Module GenericExtensions
 		Return CShort(word >> 16)
 	End Function
 
+	<Runtime.CompilerServices.Extension>
 	Public Function GetString(mo As ManagementBaseObject, propName As String, Optional ByRef ErrorMsg As String = Nothing) As String
 		Try
 			' A missing property or null value returns an empty string with the message in
@@ -281,6 +282,7 @@ Friend Module GenericExtensions
 		End Try
 	End Function
 
+	<Runtime.CompilerServices.Extension>
 	Public Function GetInteger(mo As ManagementBaseObject, propName As String, Optional ByRef ErrorMsg As String = Nothing) As Integer
 		Try
 			' -1 means failure, but it is also a possible real value.

@@ -47,6 +47,8 @@ Public Interface _IVelrerenBatch
 
     Property Dir As String
 
+    Property Src(Optional Absolute As Boolean = False) As String
+
     Property Tgt(Optional Absolute As Boolean = False) As String
 
     Property Xml(Optional Absolute As Boolean = False) As String

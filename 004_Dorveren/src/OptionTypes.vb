@@ -38,4 +38,8 @@ Public Enum FilterFlag As Integer
   <XmlEnum("512")> DiffValues = 512
 
   <XmlEnum("1024")> RelativeTolerance = 1024
+  ''' <summary>
+  ''' Active names the Enabled bit, which the reports mask out before naming the filters.
+  ''' </summary>
+  <XmlIgnore> Active = Enabled
 End Enum

@@ -18,6 +18,11 @@ Public Enum SideID
     ''' This only hides lnk from IntelliSense and property grids. Callers can still pass 2.
     ''' </summary>
     <EditorBrowsable(EditorBrowsableState.Advanced), Browsable(False)> lnk = 2
+    ''' <summary>
+    ''' none is the -1 that stands for no particular side; both names the two sides at once.
+    ''' </summary>
+    none = -1
+    both = 3
 End Enum
 
 ''' <summary>
@@ -93,6 +98,20 @@ Public Enum ResultType
     <XmlEnum("cmt")> DifferentComment = &H8 Or ResultScope.s_cell
     <XmlEnum("nam")> DifferentName = &H10 Or ResultScope.s_cell
 
+    ''' <summary>
+    ''' NotSet (0) asks Results(type) for every type. IsContents is the cell scope bit, set in
+    ''' every cell difference (ResultCounts shows those without a src|tgt split).
+    ''' </summary>
+    NotSet = 0
+    IsContents = ResultScope.s_cell
+    ''' <summary>
+    ''' Object, like NotSet, asks Results(type) for every type. Object_Row and Object_Value are the
+    ''' whole-record and field-value kinds whose data types the XML report writes.
+    ''' </summary>
+    <XmlEnum("obj")> [Object] = &H1000
+    <XmlEnum("obr")> Object_Row = &H1000 Or ResultScope.s_rows
+    <XmlEnum("obv")> Object_Value = &H1000 Or ResultScope.celVals
+
 End Enum
 
 
@@ -112,6 +131,13 @@ Public Enum ResultStatus
     Outlined = 8
     UpdateErrorSrc = 16
     UpdateErrorTgt = 32
+    ''' <summary>
+    ''' The same bits under the names ResultMiss uses.
+    ''' </summary>
+    UpdatedSource = UpdatedSrc
+    UpdatedTarget = UpdatedTgt
+    NotUpdatedSource = UpdateErrorSrc
+    NotUpdatedTarget = UpdateErrorTgt
 End Enum
 
 

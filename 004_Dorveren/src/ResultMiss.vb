@@ -164,7 +164,7 @@ Public Class ResultName : Inherits ObservableBase : Implements IResult
 
 #Region " Extended for diff Names "
 
-    Default Friend ReadOnly Property Name(id As SideID) As Pair.NameSide
+    Default Friend ReadOnly Property Item(id As SideID) As Pair.NameSide
         Get
             Return _np(CInt(id))
         End Get

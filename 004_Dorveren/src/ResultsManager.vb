@@ -9,7 +9,7 @@ Imports System.Linq
 Imports System.Collections.Generic
 Imports System.Runtime.InteropServices
 <ComVisible(False)> _
-Public Class ResultsManager
+Public Class Results
     Inherits ObservableBase
     Public ReadOnly Pair As Dorveren.Pair
     Private _hiddenCols As HashSet(Of Integer)
@@ -27,14 +27,43 @@ Public Class ResultsManager
 
     Public ReadOnly Property Counts As New ResultCounts(Me)
 
-    Friend ReadOnly Property Items As New List(Of IResultItem)
+    Friend ReadOnly Property Items As New List(Of IResult)
+
+    ''' <summary>
+    ''' The filtered results of one type; 0 (NotSet) and Object give every type.
+    ''' </summary>
+    Default Public ReadOnly Property Item(type As ResultType) As IEnumerable(Of IResult)
+        Get
+            Dim t As ResultType? = If(type = ResultType.NotSet OrElse type = ResultType.Object, New ResultType?(), type)
+            If Pair Is Nothing Then Return If(t.HasValue, Items.Where(Function(e) e.Type = t.Value), Items.AsEnumerable())
+            Return If(FilteredItems(t), Enumerable.Empty(Of IResult)())
+        End Get
+    End Property
+
+    Public Property DBFlds(id As SideID) As List(Of Linkers.DB.DBItem)
+        Get
+            Return _dbflds(id)
+        End Get
+        Set(value As List(Of Linkers.DB.DBItem))
+            _dbflds(id) = value
+        End Set
+    End Property
+
+    Public Property DBKeys(id As SideID) As List(Of Linkers.DB.DBItem)
+        Get
+            Return _dbkeys(id)
+        End Get
+        Set(value As List(Of Linkers.DB.DBItem))
+            _dbkeys(id) = value
+        End Set
+    End Property
 
     ''' <summary>
     ''' Returns Nothing once the pair is disposed. Otherwise it returns a lazy query over Items that
     ''' applies the type test, the user filter from Settings, or both. The query is evaluated again
     ''' on every enumeration.
     ''' </summary>
-    Friend ReadOnly Property FilteredItems(Optional type As ResultType? = Nothing) As IEnumerable(Of IResultItem)
+    Friend ReadOnly Property FilteredItems(Optional type As ResultType? = Nothing) As IEnumerable(Of IResult)
         Get
             Dim settings As Settings = Pair.Pairs.Project.Settings
             If Pair.IsDisposed Then
@@ -116,7 +145,7 @@ Public Class ResultsManager
         _hiddenCols = Nothing
         _hiddenRows = Nothing
         ' Raised once, after every list and cache has been reset.
-        OnPropertyChanged(Function() Counts)
+        OnPropertyChanged(NameOf(Counts))
     End Sub
 
 End Class

@@ -34,6 +34,7 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property ProtectedViewWindows As New List(Of Object)
 
         Public Property ScreenUpdating As Boolean = True
+        Public Property EnableAnimations As Boolean = True
         Public Property DisplayFormulaBar As Boolean = True
         Public Property EnableEvents As Boolean = True
         Public Property DisplayAlerts As Boolean = True

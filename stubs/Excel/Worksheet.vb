@@ -97,6 +97,24 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
+        ''' <summary>Removes the sheet protection; a wrong password fails as in Excel.</summary>
+        Public Sub Unprotect(Optional password As Object = Nothing)
+            Try
+                X.Unprotect(If(password Is Nothing, "", CStr(password)))
+            Catch ex As ArgumentException
+                Throw New COMException("The password you supplied is not correct.", &H800A03EC)
+            End Try
+        End Sub
+
+        ''' <summary>The code name Excel gives a sheet of a workbook without VBA: Sheet and its position when first seen.</summary>
+        Public ReadOnly Property CodeName As String
+            Get
+                If _codeName Is Nothing Then _codeName = "Sheet" & X.Position
+                Return _codeName
+            End Get
+        End Property
+        Private _codeName As String
+
         Public ReadOnly Property ProtectDrawingObjects As Boolean
             Get
                 Return False

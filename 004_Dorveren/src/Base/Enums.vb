@@ -16,6 +16,12 @@ Friend Enum LineType As Byte
     skip = 1
     kill = 2
     link = 3
+    ''' <summary>
+    ''' bounds marks the sentinel lines SequencerLinks puts at the ends while it sequences; none is
+    ''' a line of no kind.
+    ''' </summary>
+    bounds = 4
+    none = 5
 End Enum
 
 End Namespace

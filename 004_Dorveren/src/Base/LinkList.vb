@@ -5,7 +5,7 @@ Namespace Base
 ''' for all aspects of managing mappings between two datasets.
 ''' </summary>
 <DebuggerDisplay("Count:{Count}")>
-<DebuggerTypeProxy(GetType(DebugView))>
+<DebuggerTypeProxy(GetType(LinkList.DebugView))>
 Friend Class LinkList
     Inherits List(Of Link)
 

@@ -39,6 +39,24 @@ Namespace Base
             Return e.len(0) = e.len(1) AndAlso e.len(0) > 0
         End Function
 
+        ''' <summary>
+        ''' Each element with its neighbours; the first has no Prv and the last no Nxt.
+        ''' </summary>
+        <Extension> Iterator Function Extend(Of T)(source As IEnumerable(Of T)) As IEnumerable(Of ExtendedElement(Of T))
+            Dim items = source.ToArray
+            For i As Integer = 0 To items.Length - 1
+                Yield New ExtendedElement(Of T)(items(i), If(i > 0, items(i - 1), Nothing), If(i < items.Length - 1, items(i + 1), Nothing))
+            Next
+        End Function
+
+        <Extension> Function Prv(e As Line) As Link
+            Return PrvLink(e)
+        End Function
+
+        <Extension> Function Nxt(e As Line) As Link
+            Return NxtLink(e)
+        End Function
+
         <Extension> Function PosLink(e As Line) As Link
             Return New Link(e.pos(0), e.pos(1))
         End Function
@@ -275,6 +293,15 @@ Namespace Base
             Me.pos = base.pos
             Me.len = base.len
         End Sub
+
+        ''' <summary>
+        ''' The length of one side, so line(id) reads it.
+        ''' </summary>
+        Default Public ReadOnly Property Size(id As SideID) As Integer
+            Get
+                Return len(id)
+            End Get
+        End Property
 
         Sub New(srcPos As Integer, tgtPos As Integer, srcLen As Integer, tgtLen As Integer)
             Me.pos(0) = srcPos

@@ -134,7 +134,7 @@ Namespace Differencing
             End Function
         End Class
 
-        Private Const cNUMBERSTYLE As NumberStyles = NumberStyles.AllowExponent
+        Private Const cNUMBERSTYLE As NumberStyles = NumberStyles.AllowDecimalPoint Or NumberStyles.AllowExponent
         Private Const cQUOTE_DOUBLE As Char = """"c
         Private Const cQUOTE_SINGLE As Char = "'"c
         Private Const cBRACK_OPEN As Char = "["c
@@ -492,9 +492,9 @@ Namespace Differencing
                             Case Minors.Default
                                 Dim temp As Double
                                 ' The sign never reaches this parse, because a leading "-" or "+"
-                                ' is a separate token. Only the exponent style is allowed, and the
-                                ' current culture decides the format.
-                                If Double.TryParse(tokCUR.value, cNUMBERSTYLE, CultureInfo.CurrentCulture, temp) Then
+                                ' is a separate token. The formula is the invariant one, so "."
+                                ' is the decimal point: 2.5E-3 is a number, not a range.
+                                If Double.TryParse(tokCUR.value, cNUMBERSTYLE, CultureInfo.InvariantCulture, temp) Then
                                     tokCUR.minor = Minors.Number
                                 ElseIf tokCUR.value = "TRUE" OrElse tokCUR.value = "FALSE" Then
                                     tokCUR.minor = Minors.Logical

@@ -93,10 +93,10 @@ Namespace Differencing
                 ' Only ever set to True, never cleared, so the caller must pass False in.
                 isError = True
                 Return New TextEdit()() {
-                      {New TextEdit(EditOperator.Delete, srcFml)}, ' Deleted from Src.
-                      {New TextEdit(EditOperator.Insert, tgtFml)}, ' Inserted into Tgt.
-                      {New TextEdit(EditOperator.Delete, src.val)}, ' Deleted from Src.
-                      {New TextEdit(EditOperator.Insert, tgt.val)} ' Inserted into Tgt.
+                      New TextEdit() {New TextEdit(EditOperator.Delete, srcFml)}, ' Deleted from Src.
+                      New TextEdit() {New TextEdit(EditOperator.Insert, tgtFml)}, ' Inserted into Tgt.
+                      New TextEdit() {New TextEdit(EditOperator.Delete, src.val)}, ' Deleted from Src.
+                      New TextEdit() {New TextEdit(EditOperator.Insert, tgt.val)} ' Inserted into Tgt.
                       }
             End Try
         End Function
@@ -113,8 +113,8 @@ Namespace Differencing
 
                 ' Tokens count as equal when their hash codes match, so FmlToken hashing decides
                 ' what counts as unchanged.
-                Dim iSrcVal As Integer() = (From c As FmlToken In src.tok Select c.GetHashCode()).ToArray()
-                Dim iTgtVal As Integer() = (From c As FmlToken In tgt.tok Select c.GetHashCode()).ToArray()
+                Dim iSrcVal As Integer() = (From c As FmlToken In src.tok Select h = c.GetHashCode()).ToArray()
+                Dim iTgtVal As Integer() = (From c As FmlToken In tgt.tok Select h = c.GetHashCode()).ToArray()
 
                 ' One way comparison: Get the differences on the src (left) side only.
                 Dim seq As SequencerMyers = New SequencerMyers(iSrcVal, iTgtVal, False)

@@ -25,7 +25,7 @@ Public Class Batch
 
 
 #Region "declarations"
-    Friend base As Project
+    Friend base As Dorveren.Project
     ''' <summary>
     ''' tab delimited.
     ''' </summary>
@@ -62,7 +62,6 @@ Public Class Batch
     ''' </summary>
     ''' <param name="proj"></param>
     ''' <remarks>Used only in .Net language assemblies</remarks>
-    <System.Runtime.InteropServices.ComVisible(False)>
     Public Event ProjectCompleteNET As ProjectCompleteEventHandlerNET
     <System.Runtime.InteropServices.ComVisible(False)>
     Friend Sub OnProgress(done As Double) Implements _IVelrerenBatch.OnProgress
@@ -227,11 +226,11 @@ Public Class Batch
             End If
         End Set
     End Property
-    Public Property Report As ReportType Implements _IVelrerenBatch.Report
+    Public Property Report As Dorveren.ReportType Implements _IVelrerenBatch.Report
         Get
             Return base.Settings.Report
         End Get
-        Set(value As ReportType)
+        Set(value As Dorveren.ReportType)
             base.Settings.Report = value
         End Set
     End Property
@@ -385,7 +384,7 @@ Public Class Batch
         Return valid
     End Function
     Private Sub InitBase()
-        base = New Project() With {.PreventArrange = True}
+        base = New Dorveren.Project() With {.PreventArrange = True}
         base.Settings.Clear()
         base.Pairs.MatchInclude = CType(255, MatchIncludeFlag)
         base.Pairs.MatchType = MatchType.AllByName
@@ -630,6 +629,9 @@ Public Class Batch
                     Function(r) If(groups.Contains(r.IdentityReference) OrElse r.IdentityReference.Value = me_User,
                         (r.AccessControlType = Security.AccessControl.AccessControlType.Allow) AndAlso r.FileSystemRights.HasFlag(Security.AccessControl.FileSystemRights.WriteData),
                         False))
+        Catch ex As PlatformNotSupportedException
+            ' No ACLs here (Mono): nothing can deny the write, which reports its own error.
+            Return IO.Directory.Exists(path)
         Catch ex As Exception
             Console.WriteLine("Error in Batch.GetFolderCanWrite " & path)
             Console.WriteLine(ex.Message)
@@ -658,7 +660,7 @@ Public Class Batch
     End Function
 
 
-    Public Shared Function XMLOpen(sXmlPath As String, RemoveFiles As Boolean) As Project
+    Public Shared Function XMLOpen(sXmlPath As String, RemoveFiles As Boolean) As Dorveren.Project
         If String.IsNullOrEmpty(sXmlPath) Then Return Nothing
         If Not IO.File.Exists(sXmlPath) Then Return Nothing
 
@@ -674,7 +676,7 @@ Public Class Batch
             Catch ex As Exception
             End Try
         End If
-        Return Project.DeSerialize(X.OuterXml)
+        Return Dorveren.Project.DeSerialize(X.OuterXml)
     End Function
 
 

@@ -137,7 +137,7 @@ Namespace Licensing
             tmp = ""
             ' The 64-bit view is forced so the same key is read whether the process is 32- or
             ' 64-bit.
-            Using registryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Registry64)
+            Using registryKey = Microsoft.Win32.RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Registry64)
                 Dim sFolder = String.Format("SOFTWARE\{0}\{1}", My.Application.Info.CompanyName, My.Application.Info.ProductName)
                 Using productVersion = registryKey.OpenSubKey(sFolder, False)
                     For Each name In productVersion.GetValueNames()
@@ -169,10 +169,10 @@ Namespace Licensing
             Dim Ajn As String = Nothing
             Dim Ahst As String = Nothing
 
-            Dim ret = Azure.AzureReader.GetJoinInfo()
+            Dim ret = AzureReader.GetJoinInfo()
             Select Case ret.Item1
 
-                Case Azure.AzureReader.DSREG_JOIN_TYPE.DSREG_DEVICE_JOIN
+                Case AzureReader.DSREG_JOIN_TYPE.DSREG_DEVICE_JOIN
                     Ajn = If(String.IsNullOrWhiteSpace(ret.Item2), Nothing, ret.Item2)
                     Asys = If(String.IsNullOrWhiteSpace(ret.Item3), Nothing, ret.Item3)
                     Ahst = If(String.IsNullOrWhiteSpace(ret.Item2), Nothing, "AzureADJoined")
@@ -184,9 +184,9 @@ Namespace Licensing
             ' so the reason can be seen in a dump.
             Uuid = If(Ajn, $"#INVALID# {rand.Next(1000000, Integer.MaxValue - 1):x8} guid:{If(ret.Item2, "null")}")
             Disk = If(Ahst, $"#INVALID# {rand.Next(1000000, Integer.MaxValue - 1):x8} join:{ret.Item1}")
-            Syst = If(Asys, $"#INVALID# {rand.Next(1000000, Integer.MaxValue - 1):x8} name:{If(ret.Item3, "null")}{vbLf}{Azure.AzureReader.sb}")
+            Syst = If(Asys, $"#INVALID# {rand.Next(1000000, Integer.MaxValue - 1):x8} name:{If(ret.Item3, "null")}{vbLf}{AzureReader.sb}")
             ' Cleared only after Syst has copied the text, so the next read does not repeat it.
-            Azure.AzureReader.sb.Clear()
+            AzureReader.sb.Clear()
 
         End Sub
 

@@ -1,5 +1,5 @@
 Imports System.Runtime.InteropServices
-Imports SideID = Dorveren.Base.SideID
+Imports SideID = Dorveren.SideID
 
 Namespace Linkers
 	<ComVisible(False)>
@@ -11,13 +11,13 @@ Namespace Linkers
 		''' <summary>
 		''' Always lnk, whatever side the item was built for.
 		''' </summary>
-		Friend Overrides ReadOnly Property ID() As Base.SideID
+		Friend Overrides ReadOnly Property ID() As SideID
 			Get
 				Return SideID.lnk
 			End Get
 		End Property
 
-		Default Friend Overrides ReadOnly Property Rng(sideId As Base.SideID) As Microsoft.Office.Interop.Excel.Range
+		Default Friend Overrides ReadOnly Property Rng(sideId As SideID) As Microsoft.Office.Interop.Excel.Range
 			Get
 				' Uses row and column positions and lengths as given. Unlike row and column items,
 				' nothing is clamped or widened to 1.
@@ -28,7 +28,7 @@ Namespace Linkers
 		''' <summary>
 		''' Always -1, whatever the side.
 		''' </summary>
-		Friend Overrides ReadOnly Property Len(sideId As Base.SideID) As Integer
+		Friend Overrides ReadOnly Property Len(sideId As SideID) As Integer
 			Get
 				Return -1
 			End Get

@@ -123,9 +123,9 @@ Namespace Linkers
                         If TypeOf Me Is ColMapItem Then
                             ' Address(0, 0) gives a relative address such as B2:C5. The color is
                             ' the missing column color of the source side.
-                            My.Macros.Run("Dorveren.11.xlam!SetColorsByAddr", New Object() {toRgTo.Worksheet, {toRgTo.Address(0, 0)}, My.Globals.sy.Colors.GetColor(ResultType.MissingCol, 1 - idTo)})
+                            My.Macros.Run("Dorveren.11.xlam!SetColorsByAddr", New Object() {toRgTo.Worksheet, New String() {toRgTo.Address(0, 0)}, My.Globals.sy.Colors.GetColor(ResultType.MissingCol, 1 - idTo)})
                         ElseIf TypeOf Me Is RowMapItem Then
-                            My.Macros.Run("Dorveren.11.xlam!SetColorsByAddr", New Object() {toRgTo.Worksheet, {toRgTo.Address(0, 0)}, My.Globals.sy.Colors.GetColor(ResultType.MissingRow, 1 - idTo)})
+                            My.Macros.Run("Dorveren.11.xlam!SetColorsByAddr", New Object() {toRgTo.Worksheet, New String() {toRgTo.Address(0, 0)}, My.Globals.sy.Colors.GetColor(ResultType.MissingRow, 1 - idTo)})
                         End If
 
                     End If
@@ -152,8 +152,8 @@ Namespace Linkers
                 If rslt Then 'transfer content successful, proceed to formats
                     rslt = UpdateFormulas_Formats(fmCell, toCell, idTo, IsTransfer)
                 End If
-                COMRelease(fmCell)
-                COMRelease(toCell)
+                ExcelExtensions.COMRelease(fmCell)
+                ExcelExtensions.COMRelease(toCell)
             Catch ex As Exception
             End Try
 
@@ -430,7 +430,7 @@ Namespace Linkers
 
                         Catch ex As Exception
                         Finally
-                            COMRelease(frFn) : COMRelease(toFn)
+                            ExcelExtensions.COMRelease(frFn) : ExcelExtensions.COMRelease(toFn)
                         End Try
                     End If
 
@@ -456,7 +456,7 @@ Namespace Linkers
 
                         Catch ex As Exception
                         Finally
-                            COMRelease(frIn) : COMRelease(toIn)
+                            ExcelExtensions.COMRelease(frIn) : ExcelExtensions.COMRelease(toIn)
                         End Try
                     End If
 
@@ -534,7 +534,7 @@ Namespace Linkers
 
                                         End If
                                     Finally
-                                        COMRelease(frBx1) : COMRelease(toBx1)
+                                        ExcelExtensions.COMRelease(frBx1) : ExcelExtensions.COMRelease(toBx1)
                                     End Try
                                 Next
 
@@ -543,7 +543,7 @@ Namespace Linkers
 
                         Catch ex As Exception
                         Finally
-                            COMRelease(toBx) : COMRelease(frBx)
+                            ExcelExtensions.COMRelease(toBx) : ExcelExtensions.COMRelease(frBx)
                         End Try
                     End If
 
@@ -705,15 +705,15 @@ Namespace Linkers
                 ' The cells are released on both the True and the False outcome.
                 Select Case MergeFormula_Content(fmCell, toCell, idTo)
                     Case True 'transfer content successful
-                        COMRelease(fmCell)
-                        COMRelease(toCell)
+                        ExcelExtensions.COMRelease(fmCell)
+                        ExcelExtensions.COMRelease(toCell)
                         Return True
 
                     Case False 'transfer content failed, return false
 
                 End Select
-                COMRelease(fmCell)
-                COMRelease(toCell)
+                ExcelExtensions.COMRelease(fmCell)
+                ExcelExtensions.COMRelease(toCell)
             Catch ex As Exception
             End Try
 

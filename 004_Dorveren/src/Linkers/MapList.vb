@@ -175,15 +175,15 @@ Friend Class MapList : Inherits Collections.Generic.List(Of MapItem)
         ' Is position valid?
         If Not rowPos < 0I AndAlso rowPos <= rowMax(id) AndAlso Not colPos < 0I AndAlso colPos <= colMax(id) Then
             ' Find index of last column before requested position
-            Dim colS As Integer = cols.FindLastIndex(Function(m) m.pos(id) <= colPos AndAlso m.len(id) > 0I)
+            Dim colIx As Integer = cols.FindLastIndex(Function(m) m.pos(id) <= colPos AndAlso m.len(id) > 0I)
             ' Found column?
-            If colS >= 0I Then
+            If colIx >= 0I Then
                 ' Find index of last row before requested position
-                Dim rowS As Integer = rows.FindLastIndex(Function(m) m.pos(id) <= rowPos AndAlso m.len(id) > 0I)
+                Dim rowIx As Integer = rows.FindLastIndex(Function(m) m.pos(id) <= rowPos AndAlso m.len(id) > 0I)
                 ' Found row?
-                If rowS >= 0I Then
+                If rowIx >= 0I Then
                     ' Find index of accorronding map item
-                    Dim idx As Integer = Me.FindIndex(Function(m) (m.row Is rows(rowS) AndAlso m.col Is cols(colS)))
+                    Dim idx As Integer = Me.FindIndex(Function(m) (m.row Is rows(rowIx) AndAlso m.col Is cols(colIx)))
                     ' Found map item?
                     If idx >= 0 Then
                         ' Return

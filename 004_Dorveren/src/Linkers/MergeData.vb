@@ -6,8 +6,8 @@ Namespace Linkers
 
     Friend Class MergeData
 
-        Friend ReadOnly row As LineSide
-        Friend ReadOnly col As LineSide
+        Friend ReadOnly row As PosLen
+        Friend ReadOnly col As PosLen
 
         Public ReadOnly Property adr As Long
             Get
@@ -19,8 +19,8 @@ Namespace Linkers
         Sub New(ByRef rRange As Excel.Range, ByRef rCells As Excel.Range)
             ' 1-based position relative to rRange. Example: range starting at row 5, cells
             ' starting at row 7 gives pos 3, and len is the row count.
-            row = New LineSide(rCells.Row - rRange.Row + 1, rCells.Rows.Count)
-            col = New LineSide(rCells.Column - rRange.Column + 1, rCells.Columns.Count)
+            row = New PosLen(rCells.Row - rRange.Row + 1, rCells.Rows.Count)
+            col = New PosLen(rCells.Column - rRange.Column + 1, rCells.Columns.Count)
         End Sub
 
         Friend Property src As CellData

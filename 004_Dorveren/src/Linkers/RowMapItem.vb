@@ -1,5 +1,5 @@
 Imports System.Runtime.InteropServices
-Imports SideID = Dorveren.Base.SideID
+Imports SideID = Dorveren.SideID
 Imports Range = Microsoft.Office.Interop.Excel.Range
 
 Namespace Linkers
@@ -17,7 +17,7 @@ Namespace Linkers
 			End Get
 		End Property
 
-		Default Friend Overrides ReadOnly Property Rng(sideId As Base.SideID) As Range
+		Default Friend Overrides ReadOnly Property Rng(sideId As SideID) As Range
 			Get
 				' Clamps the start row to rowMax and uses a height of at least 1. For example, pos
 				' 8, rowMax 5 and len 0 give GetRows(rng, 5, 1).
@@ -28,7 +28,7 @@ Namespace Linkers
 		''' <summary>
 		''' Returns the raw length, which can be 0 even though Rng covers one row.
 		''' </summary>
-		Friend Overrides ReadOnly Property Len(sideId As Base.SideID) As Integer
+		Friend Overrides ReadOnly Property Len(sideId As SideID) As Integer
 			Get
 				Return row.len(sideId)
 			End Get

@@ -27,11 +27,11 @@ Namespace Linkers
     Friend Class SequencerLinks
 
         Private lst As WideLineList
-        Private bnd As WideLine
+        Private bnd As Line
 
 #Region " Constructors "
 
-        Sub New(ByVal links As IEnumerable(Of Link), ByVal bounds As WideLine)
+        Sub New(ByVal links As IEnumerable(Of Link), ByVal bounds As Line)
             bnd = bounds
             lst = links.ToWideList
             ' Links that cross each other are dropped here, so Linked and Lines only ever see a
@@ -39,7 +39,7 @@ Namespace Linkers
             FindSequence()
         End Sub
 
-        Sub New(ByVal src As Dictionary(Of Integer, Integer), ByVal tgt As Dictionary(Of Integer, Integer), ByVal bounds As WideLine)
+        Sub New(ByVal src As Dictionary(Of Integer, Integer), ByVal tgt As Dictionary(Of Integer, Integer), ByVal bounds As Line)
             bnd = bounds
             ' Pairs up source and target entries that share a dictionary key; keys present on only
             ' one side produce no link.
@@ -54,6 +54,15 @@ Namespace Linkers
                 ' Gaps only, without splitting, so a gap open on both sides comes out as a single
                 ' miss line.
                 Return From itr In Lines() Where itr.Type <> LineType.link
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The linked lines that were kept, in order.
+        ''' </summary>
+        Public ReadOnly Property Links As IEnumerable(Of WideLine)
+            Get
+                Return lst
             End Get
         End Property
 

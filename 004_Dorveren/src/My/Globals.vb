@@ -10,7 +10,7 @@ Namespace My
 		Public ReadOnly Property sy As Application
 			<Diagnostics.DebuggerStepThrough>
 			Get
-				Return Application.Instance
+				Return Global.Dorveren.Application.Instance
 			End Get
 		End Property
 

@@ -478,6 +478,30 @@ Namespace My
             End Set
         End Property
         
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://activation.example/scripts/actserver.php")>  _
+        Public Property ActivationServerUrl() As String
+            Get
+                Return CType(Me("ActivationServerUrl"),String)
+            End Get
+            Set
+                Me("ActivationServerUrl") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://www.updates.example/scripts/version11.php")>  _
+        Public Property VersionServerUrl() As String
+            Get
+                Return CType(Me("VersionServerUrl"),String)
+            End Get
+            Set
+                Me("VersionServerUrl") = value
+            End Set
+        End Property
+        
         Friend Sub ResetValue(ByVal propname As String)
             Try
                 Dim prop = Me.PropertyValues.Item(propname)

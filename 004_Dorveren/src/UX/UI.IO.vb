@@ -4,7 +4,6 @@ Imports System.Runtime.InteropServices
 Imports System.Windows
 Imports Excel = Microsoft.Office.Interop.Excel
 Imports MsoTriState = Microsoft.Office.Core.MsoTriState
-Imports Action = System.Action
 
 Namespace UX
 <ComVisible(False)>

@@ -5,7 +5,6 @@ Imports System.Windows
 Imports System.Windows.Forms.Integration
 Imports System.Windows.Interop
 Imports Microsoft.Office.Core
-Imports AC = System.Action
 Imports Excel = Microsoft.Office.Interop.Excel
 Imports XLA = Microsoft.Office.Interop.Excel.Application
 
@@ -378,7 +377,7 @@ Namespace UX
 
             If IsProcessing Then Return
             If Wnd.IsVisible Then
-                Wnd.Dispatcher.BeginInvoke(New AC(AddressOf OnShow), Threading.DispatcherPriority.SystemIdle)
+                Wnd.Dispatcher.BeginInvoke(New Action(AddressOf OnShow), Threading.DispatcherPriority.SystemIdle)
             Else
                 OnHide()
             End If
@@ -410,7 +409,7 @@ Namespace UX
                 IsProcessing = True
                 Try
                     XLSdo = Wnd.Dispatcher.BeginInvoke(
-                            New AC(Sub() proj.Files.StateChange(Wnd.WindowState = WindowState.Minimized)), Threading.DispatcherPriority.Normal)
+                            New Action(Sub() proj.Files.StateChange(Wnd.WindowState = WindowState.Minimized)), Threading.DispatcherPriority.Normal)
                 Catch ex As Exception
                 End Try
                 Return
@@ -443,7 +442,7 @@ Namespace UX
             Else
                 IsProcessing = True
                 WPFdo = Wnd.Dispatcher.BeginInvoke(
-                        New AC(Sub() ExcelStateChangeDelegate(IsMinimized)), Threading.DispatcherPriority.ContextIdle)
+                        New Action(Sub() ExcelStateChangeDelegate(IsMinimized)), Threading.DispatcherPriority.ContextIdle)
             End If
 
         End Sub

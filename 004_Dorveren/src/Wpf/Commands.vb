@@ -279,7 +279,7 @@ Class Commands
     Public Shared Sub UnregisterDefaultInput()
         ' Once the gestures are gone, keystrokes such as Ctrl+N no longer raise these commands
         ' through WPF command routing.
-        ApplicationCommands.New.InputGestures.Clear()
+        ApplicationCommands.[New].InputGestures.Clear()
         ApplicationCommands.Open.InputGestures.Clear()
         ApplicationCommands.Save.InputGestures.Clear()
         ApplicationCommands.SaveAs.InputGestures.Clear()
@@ -305,7 +305,7 @@ Class Commands
         ' This gives the built-in commands a label through the ribbon's command UI manager,
         ' because they are not defined in this class as RibbonCommands with their own text. The
         ' lookup by key must run after the Add calls above, or it throws KeyNotFoundException.
-        RibbonCommandUIManager.Register(ApplicationCommands.New, dicCommandsUIProvider("New"))
+        RibbonCommandUIManager.Register(ApplicationCommands.[New], dicCommandsUIProvider("New"))
         RibbonCommandUIManager.Register(ApplicationCommands.Open, dicCommandsUIProvider("Open"))
         RibbonCommandUIManager.Register(ApplicationCommands.Save, dicCommandsUIProvider("Save"))
         RibbonCommandUIManager.Register(ApplicationCommands.SaveAs, dicCommandsUIProvider("SaveAs"))

@@ -10,5 +10,14 @@ Namespace Wpf
       element.SetValue([property], u)
     End Sub
 
+    ''' <summary>
+    ''' The ScrollViewer inside a DataGrid's template, or Nothing before the template is applied.
+    ''' </summary>
+    <System.Runtime.CompilerServices.Extension()> Friend Function GetScrollViewer(ByVal grid As Controls.DataGrid) As Controls.ScrollViewer
+      If Media.VisualTreeHelper.GetChildrenCount(grid) = 0 Then Return Nothing
+      Dim border = TryCast(Media.VisualTreeHelper.GetChild(grid, 0), Controls.Decorator)
+      Return TryCast(border?.Child, Controls.ScrollViewer)
+    End Function
+
   End Module
 End Namespace

@@ -170,7 +170,7 @@ Friend Class LicenseControl : Inherits UserControl
         ActivationClient = New NetClient
         Dim data = New Specialized.NameValueCollection
         data.Add("data", License.View.ActivationString)
-        Dim url = New Uri("https://activation.example/scripts/actserver.php")
+        Dim url = New Uri(My.Settings.ActivationServerUrl)
         ' The upload is queued to start after this click handler has returned.
         Dispatcher.BeginInvoke(Sub() ActivationClient.UploadValuesAsync(url, data))
     End Sub
@@ -211,10 +211,10 @@ Friend Class LicenseControl : Inherits UserControl
         End If
 
         Select Case responseEnum
-            ' These codes mean success. A network file on an edition other than Standard opens the
+            ' These codes mean success. A network file on an edition other than Professional opens the
             ' node list, at sub-tab index 1, so the machines can be entered.
             Case LicenseActivation.Activate_01, LicenseActivation.Activate_02, LicenseActivation.Activate_03, LicenseActivation.Transfer_06, LicenseActivation.Transfer_07
-                If License.IsNetworkFile AndAlso Not License.Edition = Edition.Standard Then
+                If License.IsNetworkFile AndAlso Not License.Edition = Editions.Professional Then
                     _tabCtrl.SelectedItem = _tabView
                     _tabCtrlKeyNode.SelectedIndex = 1
                 Else

@@ -130,11 +130,11 @@ Partial Friend Class ProjectControl
         ' edition waits 5 and an outdated read-write licence waits 3. On later shows, an undefined
         ' edition with no problem text waits 0, 2 or 4 (Next(0,3) times 2). Zero skips straight to
         ' NagDone.
-        If LoadState = LoadStates.Initialized AndAlso My.Globals.sy.License.Edition = LicenseEdition.Undefined Then
+        If LoadState = LoadStates.Initialized AndAlso My.Globals.sy.License.Edition = Licensing.Editions.Evaluation Then
             nags = 5
         ElseIf LoadState = LoadStates.Initialized AndAlso Not My.Globals.sy.VersionIsUptodate AndAlso My.Globals.sy.License.IsReadWrite Then
             nags = 3
-        ElseIf LoadState > LoadStates.Initialized AndAlso My.Globals.sy.License.Edition = LicenseEdition.Undefined AndAlso String.IsNullOrEmpty(My.Globals.sy.License.Status.Problem) Then
+        ElseIf LoadState > LoadStates.Initialized AndAlso My.Globals.sy.License.Edition = Licensing.Editions.Evaluation AndAlso String.IsNullOrEmpty(My.Globals.sy.License.Status.Problem) Then
             nags = nagsRandom.Next(0, 3) * 2
         Else
             nags = 0
@@ -400,7 +400,7 @@ Partial Friend Class ProjectControl
     ''' </summary>
     Public ReadOnly Property Project As Project
         Get
-            Return CType(DataContext, Application)?.ActiveProject
+            Return CType(DataContext, Dorveren.Application)?.ActiveProject
         End Get
     End Property
 
@@ -803,7 +803,7 @@ Partial Friend Class ProjectControl
             With My.Globals.xl.FileDialog(Office.Core.MsoFileDialogType.msoFileDialogOpen)
                 .AllowMultiSelect = False
                 ' Office FileDialog.Show returns -1 when a file is accepted and 0 on cancel.
-                If .Show() <> 0 Then fname = CStr(.SelectedItems.Cast(Of Object)(0))
+                If .Show() <> 0 Then fname = CStr(.SelectedItems.Cast(Of Object)()(0))
                 UI.DoEvents(False, "OnFileDialog")
             End With
             If Not fname Is Nothing Then

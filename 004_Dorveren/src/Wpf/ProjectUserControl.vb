@@ -99,7 +99,7 @@ Partial Friend Class ProjectWindow
 
     End Property
 
-    Private ReadOnly wih As New Interop.WindowInteropHelper(Me)
+    Private ReadOnly wih As New System.Windows.Interop.WindowInteropHelper(Me)
 
     Public ReadOnly Property Rect As Rect
 

@@ -14,6 +14,8 @@ Namespace Licensing.XML
     <XmlAttribute("uuid")> Public Property uuid() As String
     <XmlAttribute("disk")> Public Property disk() As String
     <XmlAttribute("syst")> Public Property syst() As String
+    ' which identifiers were read; it follows the key, so it is not stored
+    <XmlIgnore> Friend Property HostType As RegHostTypes
     Public Overrides Function GetHashCode() As Integer
       ' An empty record hashes to 0. Otherwise the three string hashes are XORed, so the same
       ' values in swapped fields give the same hash.

@@ -72,9 +72,29 @@ Namespace Licensing.XML
       ' reads "1", not empty.
       Me.ActAsk = String.Empty : Me.ActKey = String.Empty : Me.RegNum = String.Empty : Me.RegKey = String.Empty
     End Sub
+    ''' <summary>
+    ''' Groups of seven separated by "-": a 21-character key reads "AAAAAAA-BBBBBBB-CCCCCCC".
+    ''' </summary>
+    Friend Shared Function Hyphenate(key As String) As String
+      If String.IsNullOrEmpty(key) Then Return String.Empty
+      Return String.Join("-", Enumerable.Range(0, (key.Length + 6) \ 7).Select(Function(i) key.Substring(i * 7, Math.Min(7, key.Length - i * 7))))
+    End Function
+    ''' <summary>
+    ''' Ties an activation to this key, seat and host: the CRC-32 of the five joined.
+    ''' </summary>
+    Friend Function ComputeActivationHash(host As HostItem) As String
+      Return Crc32.Compute(String.Join(vbTab, RegKey, RegNum, host.uuid, host.disk, host.syst))
+    End Function
+    ''' <summary>
+    ''' The request the user sends for an activation key: directive, key, seat, question and answer,
+    ''' then the host hash, separated by ":".
+    ''' </summary>
+    Friend Function ComputeActivationString(host As HostItem, directive As ActivationDirectives, answer As String) As String
+      Return String.Join(":", directive.ToString, Hyphenate(RegKey), RegNum, ActAsk, answer, ComputeActivationHash(host))
+    End Function
     Public Overrides Function ToString() As String
       ' Produces "ID : KEY", with the registration key hyphenated.
-      Return String.Format("{1}{0}{2}", " : ", Me.ID, Data.Hyphenate(Me.RegKey))
+      Return String.Format("{1}{0}{2}", " : ", Me.ID, Hyphenate(Me.RegKey))
     End Function
   End Class
 End Namespace

@@ -13,6 +13,9 @@ Namespace Licensing.XML
     Public Sub New()
       _nodeID = String.Empty : _keyID = String.Empty
     End Sub
+    Public Sub New(keyID As String, nodeID As String, desc As String)
+      _keyID = keyID : _nodeID = nodeID : Me.desc = desc
+    End Sub
     <XmlAttribute("id")> Public Property nodeID As String
       Get
         ' Stored as given but always read upper-case, so serialised output and comparisons see

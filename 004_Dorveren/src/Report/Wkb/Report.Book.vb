@@ -337,7 +337,7 @@ L0:
                 rng = CType(.Rows(4), Excel.Range)
             End With
 
-            If Globals.sy.License.Edition = Edition.NotActivated Then
+            If Globals.sy.License.Edition = Licensing.Editions.Evaluation Then
                 With rng
                     .Style = dicStyleNames("Warning Text")
                     .HorizontalAlignment = Excel.XlHAlign.xlHAlignCenterAcrossSelection
@@ -405,8 +405,8 @@ L0:
                 .Range("e1:f3").NumberFormat = "@"
 
                 Dim content = Converters.ResourceEnumConverterBase.ConvertToString(project.Settings.Contents, True)
-                Dim format = Converters.ResourceEnumConverterBase.ConvertToString(project.Settings.Formats And Not FormatFlag.All, True)
-                Dim filter = Converters.ResourceEnumConverterBase.ConvertToString(project.Settings.Filters And Not FilterFlag.All, True)
+                Dim format = Converters.ResourceEnumConverterBase.ConvertToString(project.Settings.Formats And Not FormatFlag.Active, True)
+                Dim filter = Converters.ResourceEnumConverterBase.ConvertToString(project.Settings.Filters And Not FilterFlag.Active, True)
 
                 .Range("e1").Value = If(project.Settings.Contents > 0, content, "-")
                 .Range("e2").Value = If(project.Settings.FormatIsActive, format, "-")

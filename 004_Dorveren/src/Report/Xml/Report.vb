@@ -494,10 +494,10 @@ Public Class Report
         wksInfo.Range("A1").Formula = My.Resources.Report_Title_Name
         wksInfo.Range("D1").Formula = My.Resources.Report_Title_Brand
 
-        If sy.License.Edition = ProductEdition.DEM Then
+        If sy.License.Edition = Licensing.Editions.Evaluation Then
             wksInfo.Range("A3").Formula = My.Resources.Report_Info_Restriction
             wksInfo.Range("A3").RowHeight = 30
-            wksInfo.Range("A3").VerticalAlignment = Windows.VerticalAlignment.Center
+            wksInfo.Range("A3").VerticalAlignment = Excel.XlVAlign.xlVAlignCenter
         End If
 
         '10.maj 2016 Bug in 1605 version (PR-5013)

@@ -1,0 +1,125 @@
+Imports System.Xml.Linq
+Imports ClosedXML.Excel
+Imports Dorveren
+Imports Excel = Microsoft.Office.Interop.Excel
+
+Public Class ReportTests
+
+    ''' <summary>Two one-sheet workbooks that differ in A2 (text) and B3 (number), compared with the given report.</summary>
+    Private Shared Function Compare(report As ReportType, ByRef dir As String) As Project
+        dir = Path.Combine(Path.GetTempPath(), "dorveren-report-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        ' Names differ per test: a workbook of the same name still open would be loaded as a copy.
+        Dim files = {Path.Combine(dir, $"src{report}.xlsx"), Path.Combine(dir, $"tgt{report}.xlsx")}
+        For i = 0 To 1
+            Using wb As New XLWorkbook()
+                Dim ws = wb.Worksheets.Add("Stock")
+                ws.Cell("A1").Value = "Name" : ws.Cell("B1").Value = "Qty"
+                ws.Cell("A2").Value = If(i = 0, "apple", "apples") : ws.Cell("B2").Value = 10
+                ws.Cell("A3").Value = "pear" : ws.Cell("B3").Value = If(i = 0, 20, 25)
+                wb.SaveAs(files(i))
+            End Using
+        Next
+
+        Dim sy = Dorveren.Application.Instance
+        If sy.ExcelInstance Is Nothing Then sy.ExcelInstance = New Excel.Application
+        ' The report takes its style names from the add-in and marks changed text with its WriteDiffs.
+        Dorveren.My.Macros.Load()
+        sy.Settings.ReportFolder = dir
+        Project.Create()
+        Dim prj = sy.ActiveProject
+        prj.Files.Source.Name = files(0)
+        prj.Files.Target.Name = files(1)
+        prj.Pairs.AddMatched()
+        prj.Settings.Contents = ContentFlag.Comments
+        prj.Settings.Report = report
+        Dorveren.Application.CalledFromInterop = True
+        prj.Execute(True)
+        Return prj
+    End Function
+
+    Private Shared Function Rows(file As String) As List(Of String())
+        Using wb As New XLWorkbook(file)
+            Return wb.Worksheets.First().RowsUsed().Select(Function(r) Enumerable.Range(1, 6).Select(Function(c) r.Cell(c).GetFormattedString()).ToArray).ToList
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub StandardReportListsEachDifferenceWithSheetCellAndBothValues()
+        Dim dir As String = Nothing
+        Dim prj = Compare(ReportType.Standard, dir)
+        Try
+            Assert.NotNull(prj.ReportWorkbook)
+            Dim file = Path.Combine(dir, "report.xlsx")
+            prj.ReportWorkbook.SaveAs(file)
+
+            Dim r = Rows(file)
+            Assert.Contains(r, Function(e) e(4) = "Stock" AndAlso e(5) = "Stock")
+            Assert.Contains(r, Function(e) e(0) = "$A$2" AndAlso e(1) = "$A$2" AndAlso e(4) = "apple" AndAlso e(5) = "apples")
+            Assert.Contains(r, Function(e) e(0) = "$B$3" AndAlso e(1) = "$B$3" AndAlso e(4) = "20" AndAlso e(5) = "25")
+        Finally
+            prj.Close(True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub HyperlinksReportLinksEachAddressToItsCell()
+        Dim dir As String = Nothing
+        Dim prj = Compare(ReportType.Hyperlinks, dir)
+        Try
+            Dim file = Path.Combine(dir, "links.xlsx")
+            prj.ReportWorkbook.SaveAs(file)
+
+            Using wb As New XLWorkbook(file)
+                Dim ws = wb.Worksheets.First()
+                Dim links = ws.CellsUsed(Function(c) c.HasFormula AndAlso c.FormulaA1.StartsWith("HYPERLINK(")).Select(Function(c) c.FormulaA1).ToList
+                ' Each side's address links through the pair's Link name to the same cell of its own workbook.
+                Assert.Contains(links, Function(f) f.Contains("Link001Src&") AndAlso f.Contains("B3"))
+                Assert.Contains(links, Function(f) f.Contains("Link001Tgt&") AndAlso f.Contains("B3"))
+                Dim src = wb.DefinedNames.First(Function(n) n.Name = "Link001Src").RefersTo
+                Assert.Contains("Link_Src", src)
+                Assert.Contains("Stock", ws.CellsUsed().Select(Function(c) c.GetString()))
+                Assert.Contains(dir, ws.CellsUsed().Select(Function(c) c.GetString()))
+            End Using
+        Finally
+            prj.Close(True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub XmlReportHoldsFilesSettingsAndEachResult()
+        Dim dir As String = Nothing
+        Dim prj = Compare(ReportType.XmlWorkbook, dir)
+        Try
+            Assert.True(File.Exists(prj.ReportXML))
+            Assert.NotNull(prj.ReportWorkbook)
+
+            Dim info = XDocument.Load(prj.ReportXML).Root.Element("Info")
+            Assert.Equal("srcXmlWorkbook.xlsx", info.Element("SrcFile").Element("File").Value)
+            Assert.Equal("tgtXmlWorkbook.xlsx", info.Element("TgtFile").Element("File").Value)
+            Assert.Equal("Comments", info.Element("Settings").Element("Content").Value)
+            Dim res = XDocument.Load(prj.ReportXML).Root.Element("Results").Elements("Result").ToList
+            Assert.Contains(res, Function(e) e.Element("SrcAddr").Value = "$B$3" AndAlso e.Element("SrcValue").Value = "20" AndAlso e.Element("TgtValue").Value = "25")
+            Assert.Contains(res, Function(e) e.Element("SrcAddr").Value = "$A$2" AndAlso e.Element("TgtValue").Value = "apples")
+            Assert.All(res, Sub(e) Assert.Equal("p001", e.Attribute("ID").Value))
+        Finally
+            prj.Close(True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub XmlOnlyReportWritesNoWorkbook()
+        Dim dir As String = Nothing
+        Dim before = If(Dorveren.Application.Instance.ExcelInstance?.Workbooks.Count, 0)
+        Dim prj = Compare(ReportType.XmlOnly, dir)
+        Try
+            Assert.True(File.Exists(prj.ReportXML))
+            Assert.Null(prj.ReportWorkbook)
+            ' Only the two compared workbooks were opened.
+            Assert.Equal(before + 2, Dorveren.Application.Instance.ExcelInstance.Workbooks.Count)
+        Finally
+            prj.Close(True)
+        End Try
+    End Sub
+
+End Class
