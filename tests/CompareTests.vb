@@ -5,7 +5,7 @@ Imports Excel = Microsoft.Office.Interop.Excel
 Public Class CompareTests
 
     ''' <summary>A workbook with one sheet "Data" filled by fill; returns its path.</summary>
-    Private Shared Function Book(fill As Action(Of IXLWorksheet)) As String
+    Friend Shared Function Book(fill As Action(Of IXLWorksheet)) As String
         Dim file = Path.Combine(Path.GetTempPath(), "dorveren-cmp-" & Guid.NewGuid().ToString("N") & ".xlsx")
         Using wb As New XLWorkbook()
             fill(wb.Worksheets.Add("Data"))
@@ -15,7 +15,7 @@ Public Class CompareTests
     End Function
 
     ''' <summary>Rows of a name, a quantity and a formula doubling it.</summary>
-    Private Shared Sub Stock(ws As IXLWorksheet)
+    Friend Shared Sub Stock(ws As IXLWorksheet)
         ws.Cell("A1").Value = "Name" : ws.Cell("B1").Value = "Qty" : ws.Cell("C1").Value = "Twice"
         Dim names = {"apple", "pear", "plum", "kiwi", "lime", "fig"}
         For i = 0 To names.Length - 1
@@ -26,7 +26,7 @@ Public Class CompareTests
     End Sub
 
     ''' <summary>A project over both files with the sheet pair Data/Data (database keys when given), not yet run.</summary>
-    Private Shared Function Open(src As String, tgt As String, Optional dbKeys As String = Nothing) As Project
+    Friend Shared Function Open(src As String, tgt As String, Optional dbKeys As String = Nothing) As Project
         Dim sy = Dorveren.Application.Instance
         If sy.ExcelInstance Is Nothing Then sy.ExcelInstance = New Excel.Application
         Dorveren.Application.CalledFromInterop = True
@@ -39,7 +39,7 @@ Public Class CompareTests
         Return prj
     End Function
 
-    Private Shared Function Found(prj As Project, type As ResultType) As String()
+    Friend Shared Function Found(prj As Project, type As ResultType) As String()
         Return prj.Pairs(0).Results(type).Select(Function(r) r.Source.Adr & "|" & r.Target.Adr).ToArray
     End Function
 
@@ -100,6 +100,20 @@ Public Class CompareTests
         prj.Execute(True)
         ' K3 is row 4 in the source and row 3 in the target; nothing is missing.
         Assert.Equal({"$C$4|$C$3"}, Found(prj, ResultType.NotSet))
+        prj.Close(True)
+    End Sub
+
+    <Fact>
+    Public Sub SparseSheetIsCompared()
+        ' Only A1 and B2 filled: column B links on a later pass of the column linker.
+        Dim prj = Open(Book(Sub(ws)
+                                ws.Cell("A1").Value = "a" : ws.Cell("B2").Value = 2
+                            End Sub),
+                       Book(Sub(ws)
+                                ws.Cell("A1").Value = "a" : ws.Cell("B2").Value = 3
+                            End Sub))
+        prj.Execute(True)
+        Assert.Equal({"$B$2|$B$2"}, Found(prj, ResultType.NotSet))
         prj.Close(True)
     End Sub
 

@@ -99,4 +99,45 @@ Public Class ConsoleTests
         Assert.Null(Dorveren.Application.Instance.ExcelInstance)
     End Sub
 
+    <Fact>
+    Public Sub CompareAndSaveWritesAReportPerPairTheLogAndHighlightedCopies()
+        ' Behind the gate: RunBatch refuses without a licence, so the batch runs through BatchCompare.
+        Dorveren.Application.Instance.ExcelInstance = Nothing
+        Dim prc As New Processor
+        Dim cwd = Environment.CurrentDirectory
+        prc.Start()
+        Try
+            For Each side In {"x", "y"}
+                Directory.CreateDirectory(Path.Combine(dir, side))
+                For Each name In {"one", "two"}
+                    Dim wb = Dorveren.Application.Instance.ExcelInstance.Workbooks.Add()
+                    Dim ws As Microsoft.Office.Interop.Excel.Worksheet = wb.Worksheets(1)
+                    ws.Range("A1").Value2 = If(side = "x", 1, 2)
+                    wb.SaveAs(Path.Combine(dir, side, name & ".xlsx"))
+                    wb.Close(False)
+                Next
+            Next
+            With prc.Batch
+                .Dir = dir
+                .Src = "x"
+                .Tgt = "y"
+                .Rep = "b"
+                .Log = "run.log"
+                .Report = ReportType.Standard
+                .Highlight = HighlightType.Standard
+            End With
+            ' The same-named target opens as an unsaved copy, whose highlighted copy goes to the current folder.
+            Environment.CurrentDirectory = dir
+            Output(Sub() Call New BatchCompare(prc.Batch).Compare(True))
+        Finally
+            Environment.CurrentDirectory = cwd
+            prc.Close(False)
+        End Try
+        Assert.Equal(2, Directory.GetFiles(Path.Combine(dir, "b"), "Dorveren_*.xlsx").Length)
+        Assert.Equal(2, Directory.GetFiles(Path.Combine(dir, "x"), "velreren*src-*.xlsx").Length)
+        Dim log = File.ReadAllText(Path.Combine(dir, "run.log"))
+        Assert.Contains("Report Saved:", log)
+        Assert.Contains("Done!", log)
+    End Sub
+
 End Class

@@ -6,20 +6,22 @@ Public Class ProjectTests
 
     ''' <summary>
     ''' Two workbooks written with ClosedXML: the source has sheets Alpha, Beta, Gamma, the target
-    ''' Beta, Alpha, Delta (each with a value), loaded into a new active project. The target sheet
+    ''' Beta, Alpha, Delta (each a header row and a row with its name and 1 or 2), loaded into a new active project. The target sheet
     ''' named protect is protected with the password "secret".
     ''' </summary>
     Private Shared Function NewProject(ByRef files As String(), Optional protect As String = Nothing) As Project
-        Dim dir = Path.Combine(Path.GetTempPath(), "dorveren-project-" & Guid.NewGuid().ToString("N"))
+        ' Unique names: Excel holds one open workbook per file name.
+        Dim id = Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim dir = Path.Combine(Path.GetTempPath(), "dorveren-project-" & id)
         Directory.CreateDirectory(dir)
-        files = {Path.Combine(dir, "src.xlsx"), Path.Combine(dir, "tgt.xlsx")}
+        files = {Path.Combine(dir, $"src{id}.xlsx"), Path.Combine(dir, $"tgt{id}.xlsx")}
         Dim sheets = {({"Alpha", "Beta", "Gamma"}), ({"Beta", "Alpha", "Delta"})}
         For i = 0 To 1
             Using wb As New XLWorkbook()
                 For Each name In sheets(i)
                     Dim ws = wb.Worksheets.Add(name)
-                    ws.Cell("A1").Value = name
-                    ws.Cell("B2").Value = i + 1
+                    ws.Cell("A1").Value = "Sheet" : ws.Cell("B1").Value = "Value"
+                    ws.Cell("A2").Value = name : ws.Cell("B2").Value = i + 1
                     If i = 1 AndAlso name = protect Then ws.Protect("secret")
                 Next
                 wb.SaveAs(files(i))

@@ -58,6 +58,7 @@ Public Class ReportTests
             Assert.Contains(r, Function(e) e(0) = "$A$2" AndAlso e(1) = "$A$2" AndAlso e(4) = "apple" AndAlso e(5) = "apples")
             Assert.Contains(r, Function(e) e(0) = "$B$3" AndAlso e(1) = "$B$3" AndAlso e(4) = "20" AndAlso e(5) = "25")
         Finally
+            prj.ReportWorkbook?.Close(False)
             prj.Close(True)
         End Try
     End Sub
@@ -71,17 +72,18 @@ Public Class ReportTests
             prj.ReportWorkbook.SaveAs(file)
 
             Using wb As New XLWorkbook(file)
+                ' A link's location is HYPERLINK's first argument, evaluated through the workbook's Link names.
                 Dim ws = wb.Worksheets.First()
-                Dim links = ws.CellsUsed(Function(c) c.HasFormula AndAlso c.FormulaA1.StartsWith("HYPERLINK(")).Select(Function(c) c.FormulaA1).ToList
-                ' Each side's address links through the pair's Link name to the same cell of its own workbook.
-                Assert.Contains(links, Function(f) f.Contains("Link001Src&") AndAlso f.Contains("B3"))
-                Assert.Contains(links, Function(f) f.Contains("Link001Tgt&") AndAlso f.Contains("B3"))
-                Dim src = wb.DefinedNames.First(Function(n) n.Name = "Link001Src").RefersTo
-                Assert.Contains("Link_Src", src)
-                Assert.Contains("Stock", ws.CellsUsed().Select(Function(c) c.GetString()))
-                Assert.Contains(dir, ws.CellsUsed().Select(Function(c) c.GetString()))
+                Dim targets = ws.CellsUsed(Function(c) c.HasFormula AndAlso c.FormulaA1.StartsWith("HYPERLINK(")).
+                    Select(Function(c) ws.Evaluate(c.FormulaA1.Substring(10, c.FormulaA1.LastIndexOf(","c) - 10)).GetText()).ToList
+                Assert.Equal(4, targets.Count)
+                Assert.Contains($"[{dir}\srcHyperlinks.xlsx]'Stock'!$A$2", targets)
+                Assert.Contains($"[{dir}\tgtHyperlinks.xlsx]'Stock'!$A$2", targets)
+                Assert.Contains($"[{dir}\srcHyperlinks.xlsx]'Stock'!$B$3", targets)
+                Assert.Contains($"[{dir}\tgtHyperlinks.xlsx]'Stock'!$B$3", targets)
             End Using
         Finally
+            prj.ReportWorkbook?.Close(False)
             prj.Close(True)
         End Try
     End Sub
@@ -103,6 +105,7 @@ Public Class ReportTests
             Assert.Contains(res, Function(e) e.Element("SrcAddr").Value = "$A$2" AndAlso e.Element("TgtValue").Value = "apples")
             Assert.All(res, Sub(e) Assert.Equal("p001", e.Attribute("ID").Value))
         Finally
+            prj.ReportWorkbook?.Close(False)
             prj.Close(True)
         End Try
     End Sub
@@ -118,6 +121,7 @@ Public Class ReportTests
             ' Only the two compared workbooks were opened.
             Assert.Equal(before + 2, Dorveren.Application.Instance.ExcelInstance.Workbooks.Count)
         Finally
+            prj.ReportWorkbook?.Close(False)
             prj.Close(True)
         End Try
     End Sub

@@ -15,6 +15,24 @@ Public Class ResourcesTests
     End Sub
 
     <Fact>
+    Public Sub ChangingTheUICultureTellsListenersOnce()
+        Dim before = Wpf.Localization.CultureManager.UICulture
+        Dim raised As Integer
+        Dim handler As EventHandler = Sub(s, e) raised += 1
+        AddHandler Wpf.Localization.CultureManager.UICultureChanged, handler
+        Try
+            Dim de = Globalization.CultureInfo.GetCultureInfo("de-DE")
+            Wpf.Localization.CultureManager.UICulture = de
+            Wpf.Localization.CultureManager.UICulture = de
+            Assert.Equal(1, raised)
+            Assert.Equal(de, Threading.Thread.CurrentThread.CurrentUICulture)
+        Finally
+            RemoveHandler Wpf.Localization.CultureManager.UICultureChanged, handler
+            Wpf.Localization.CultureManager.UICulture = before
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub RibbonImageLoadsAsImage()
         ' Application.GetNamedResourceObject("velreren11") hands this to the ribbon's LoadImage.
         Assert.IsAssignableFrom(Of System.Drawing.Image)(Res.GetObject("velreren11"))

@@ -693,7 +693,7 @@ Module ExcelExtensions
 
             With LoadWorkbookTemplate.Windows.Item(1)
                 If UI.IsOpen AndAlso visible AndAlso app.IsSDI Then
-                    NativeMethods.SetWindowPlace(.WindowHandleApp, DirectCast(UI.mgr, Dorveren.UX.WndManager).Tiler.rcRept, NativeMethods.SW.ShowNormal)
+                    NativeMethods.SetWindowPlace(.WindowHandleApp, CObj(UI.mgr).Tiler.rcRept, NativeMethods.SW.ShowNormal)
                 Else
                     If .WindowState <> Excel.XlWindowState.xlNormal Then .WindowState = Excel.XlWindowState.xlNormal
                     .Width = 600

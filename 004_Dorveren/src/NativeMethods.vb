@@ -165,7 +165,7 @@ Friend NotInheritable Class NativeMethods
     Private Delegate Function EnumWindowsProc(hwnd As IntPtr, lParam As IntPtr) As Boolean
     Private Delegate Function MonitorEnumProc(hMonitor As IntPtr, hdc As IntPtr, ByRef rc As RECT, lParam As IntPtr) As Boolean
 
-    <DllImport("user32.dll")> Public Shared Function IsWindowVisible(hwnd As IntPtr) As <MarshalAs(UnmanagedType.Bool)> Boolean
+    <DllImport("user32.dll", EntryPoint:="IsWindowVisible")> Private Shared Function IsWindowVisibleNative(hwnd As IntPtr) As <MarshalAs(UnmanagedType.Bool)> Boolean
     End Function
     <DllImport("user32.dll")> Public Shared Function IsIconic(hwnd As IntPtr) As <MarshalAs(UnmanagedType.Bool)> Boolean
     End Function
@@ -193,7 +193,7 @@ Friend NotInheritable Class NativeMethods
     End Function
     <DllImport("user32.dll")> Public Shared Function PrintWindow(hwnd As IntPtr, hdc As IntPtr, flags As Integer) As <MarshalAs(UnmanagedType.Bool)> Boolean
     End Function
-    <DllImport("user32.dll", CharSet:=CharSet.Unicode)> Public Shared Function FindWindowEx(parent As IntPtr, childAfter As IntPtr, className As String, title As String) As IntPtr
+    <DllImport("user32.dll", CharSet:=CharSet.Unicode, EntryPoint:="FindWindowExW")> Private Shared Function FindWindowExNative(parent As IntPtr, childAfter As IntPtr, className As String, title As String) As IntPtr
     End Function
     <DllImport("user32.dll", EntryPoint:="GetWindow")> Public Shared Function GetWindowPtr(hwnd As IntPtr, cmd As Integer) As IntPtr
     End Function
@@ -238,6 +238,27 @@ Friend NotInheritable Class NativeMethods
     End Function
     <DllImport("user32.dll")> Private Shared Sub keybd_event(vk As Byte, scan As Byte, flags As Integer, extraInfo As IntPtr)
     End Sub
+
+    Public Shared Function IsWindowVisible(hwnd As IntPtr) As Boolean
+        Return hwnd <> IntPtr.Zero AndAlso IsWindowVisibleNative(hwnd)
+    End Function
+
+    ''' <summary>
+    ''' A child window of parent by class and title. The callers look inside an Excel window, so a
+    ''' zero parent (no window) finds nothing here, and neither does a system without Windows'
+    ''' user32 (Mono maps user32 to a Windows Forms shim that holds no Excel window).
+    ''' </summary>
+    Public Shared Function FindWindowEx(parent As IntPtr, childAfter As IntPtr, className As String, title As String) As IntPtr
+        If parent = IntPtr.Zero OrElse Environment.OSVersion.Platform <> PlatformID.Win32NT Then Return IntPtr.Zero
+        Return FindWindowExNative(parent, childAfter, className, title)
+    End Function
+
+    ''' <summary>
+    ''' A top-level window by class and title.
+    ''' </summary>
+    Public Shared Function FindTopWindow(className As String, title As String) As IntPtr
+        Return FindWindowExNative(IntPtr.Zero, IntPtr.Zero, className, title)
+    End Function
 
     Public Shared Function GetWindowRect(hwnd As IntPtr) As RECT
         Dim rc As RECT
@@ -364,7 +385,7 @@ Friend NotInheritable Class NativeMethods
     ''' Moves the floating task pane, the top-level MsoCommandBar window captioned title, to pos.
     ''' </summary>
     Public Shared Function MoveCTP(title As String, pos As System.Windows.Point) As Boolean
-        Dim h As IntPtr = FindWindowEx(IntPtr.Zero, IntPtr.Zero, "MsoCommandBar", title)
+        Dim h As IntPtr = FindTopWindow("MsoCommandBar", title)
         If h = IntPtr.Zero Then Return False
         Return SetWindowPos(h, IntPtr.Zero, CInt(pos.X), CInt(pos.Y), 0, 0, SWP.NOSIZE Or SWP.NOZORDER Or SWP.NOACTIVATE)
     End Function

@@ -86,10 +86,8 @@ Partial Public Class Pair
                         Dim same As Boolean
                         If IsDB Then
                             same = String.Equals(FormulaAt(fmlsRC(0), r0, c0), FormulaAt(fmlsRC(1), r1, c1))
-                        ElseIf f0 = f1 AndAlso Not shifted Then
-                            same = True
                         Else
-                            same = SameFormula(itm, r, c, ml, shifted)
+                            same = (f0 = f1 AndAlso Not shifted) OrElse SameFormula(f0, f1, ml, shifted)
                         End If
                         If Not same Then
                             _results.Items.Add(New ResultDiff(itm, r, c, ResultType.DifferentContent, f0, f1, v0, v1, True, True))
@@ -123,18 +121,28 @@ Partial Public Class Pair
         Return If(f IsNot Nothing AndAlso f.StartsWith("="), f, Nothing)
     End Function
 
+    Private Shared ReadOnly parser As New Differencing.FmlParser
+
     ''' <summary>
-    ''' Compares the formulas of cell (r, c) of a linked item; with shifted lines the source
-    ''' references are first moved to the target's rows and columns.
+    ''' Compares two A1 formulas token by token; with shifted lines each source reference is first
+    ''' moved through the map to the target's rows and columns (as Base.Formula does), so =B5*2
+    ''' above an inserted row equals =B6*2.
     ''' </summary>
-    Private Shared Function SameFormula(itm As Linkers.LnkMapItem, r As Integer, c As Integer, ml As Linkers.MapList, shifted As Boolean) As Boolean
-        Try
-            Dim src As New Base.Formula(CType(itm(SideID.src).Cells(r, c), Excel.Range), True, False, If(shifted, ml, Nothing), SideID.src)
-            Dim tgt As New Base.Formula(CType(itm(SideID.tgt).Cells(r, c), Excel.Range), True, False)
-            Return src.fml(0) = tgt.fml(0)
-        Catch ex As Exception
-            Return False
-        End Try
+    Private Shared Function SameFormula(f0 As String, f1 As String, ml As Linkers.MapList, shifted As Boolean) As Boolean
+        Dim t0 = parser.Tokens(f0), t1 = parser.Tokens(f1)
+        If t0.Length <> t1.Length Then Return False
+        For i As Integer = 0 To t0.Length - 1
+            Dim v0 As String = t0(i).value
+            Dim isRef As Boolean = t0(i).minor = Differencing.Minors.Range
+            If shifted AndAlso isRef Then
+                Dim ref As New Linkers.RefParser(v0)
+                ' References with an external part (another sheet or book) stay as they are.
+                If ref.Ext.Length = 0 Then v0 = ml.Locate(SideID.src, ref).ToString()
+            End If
+            ' Text inside a formula keeps its case; references do not.
+            If Not String.Equals(v0, t1(i).value, If(isRef, StringComparison.OrdinalIgnoreCase, StringComparison.Ordinal)) Then Return False
+        Next
+        Return True
     End Function
 
     ''' <summary>Values are the same when both are empty, or of one type and equal (text by case).</summary>
@@ -190,33 +198,91 @@ Partial Public Class Pair
 #End Region
 
 #Region " Formats "
+    ''' <summary>Block size limit: a linked item is compared in blocks of at most this many rows and columns.</summary>
+    Private Const FormatBlock As Integer = 256
+
     ''' <summary>
     ''' Adds a DifferentFormat for each linked cell whose format differs in the groups asked for.
     ''' The source side holds the key of the differing parts' captions (Results.FormatGrpsLookup),
     ''' the target side the key of both sides' format text of those groups (FormatValsLookup).
+    ''' Blocks whose format reads as one and the same on both sides are passed whole; the others
+    ''' are halved down to single cells.
     ''' </summary>
     Private Sub CompareFormats(ml As Linkers.MapList, linked As Linkers.LnkMapItem(), groups As Com.Formats, report As Func(Of ExecuteStage, Double, Boolean))
         Dim total As Long = Math.Max(1L, linked.Sum(Function(m) CLng(m.row.len(0)) * m.col.len(0)))
-        Dim done As Long
+        Dim done As Long, nextReport As Long
+        Dim progress As Func(Of Long, Boolean) = Function(n)
+                                                     done += n
+                                                     If done < nextReport Then Return True
+                                                     nextReport = done + 256
+                                                     Return report(ExecuteStage.CompareFormats, 0.8 + 0.2 * done / total)
+                                                 End Function
         For Each itm In linked
-            Dim rng0 As Excel.Range = itm(SideID.src), rng1 As Excel.Range = itm(SideID.tgt)
-            For r As Integer = 1 To itm.row.len(0)
-                For c As Integer = 1 To itm.col.len(0)
-                    Dim fs As Com.FormatType = ReadFormat(CType(rng0.Cells(r, c), Excel.Range))
-                    Dim ft As Com.FormatType = ReadFormat(CType(rng1.Cells(r, c), Excel.Range))
-                    Dim d As Com.FlagType = fs.CompareTo(ft, groups)
-                    Dim diff As Com.Formats = DiffGroups(d)
-                    If diff <> 0 Then
-                        Dim grpKey = LookupKey(Dorveren.Results.FormatGrpsLookup, d.ToString())
-                        Dim valKey = LookupKey(Dorveren.Results.FormatValsLookup, fs.ToText(diff) & vbLf & "→" & vbLf & ft.ToText(diff))
-                        _results.Items.Add(New ResultDiff(itm, r, c, ResultType.DifferentFormat, grpKey, valKey))
-                    End If
+            For r As Integer = 1 To itm.row.len(0) Step FormatBlock
+                For c As Integer = 1 To itm.col.len(0) Step FormatBlock
+                    If Not CompareBlock(ml, itm, r, c, Math.Min(FormatBlock, itm.row.len(0) - r + 1), Math.Min(FormatBlock, itm.col.len(0) - c + 1), groups, progress) Then Exit Sub
                 Next
-                done += itm.col.len(0)
-                If Not report(ExecuteStage.CompareFormats, 0.8 + 0.2 * done / total) Then Exit Sub
             Next
         Next
     End Sub
+
+    ''' <summary>Compares the formats of the block of nr x nc cells at (r, c) of a linked item; False once cancelled.</summary>
+    Private Function CompareBlock(ml As Linkers.MapList, itm As Linkers.LnkMapItem, r As Integer, c As Integer, nr As Integer, nc As Integer, groups As Com.Formats, progress As Func(Of Long, Boolean)) As Boolean
+        Dim b0 As Excel.Range = ml.rng(0).GetArea(itm.row.pos(0) + r - 1, itm.col.pos(0) + c - 1, nr, nc)
+        Dim b1 As Excel.Range = ml.rng(1).GetArea(itm.row.pos(1) + r - 1, itm.col.pos(1) + c - 1, nr, nc)
+        If nr = 1 AndAlso nc = 1 Then
+            Dim mixed As Boolean
+            Dim fs As Com.FormatType = ReadFormat(b0, groups, mixed), ft As Com.FormatType = ReadFormat(b1, groups, mixed)
+            Dim d As Com.FlagType = fs.CompareTo(ft, groups)
+            Dim diff As Com.Formats = DiffGroups(d)
+            If diff <> 0 Then
+                ' The captions name the differing groups only.
+                d.Format = diff
+                Dim grpKey = LookupKey(Dorveren.Results.FormatGrpsLookup, d.ToString())
+                Dim valKey = LookupKey(Dorveren.Results.FormatValsLookup, fs.ToText(diff) & vbLf & "→" & vbLf & ft.ToText(diff))
+                _results.Items.Add(New ResultDiff(itm, r, c, ResultType.DifferentFormat, grpKey, valKey))
+            End If
+            Return progress(1)
+        End If
+        If SameBlock(b0, b1, nr, nc, groups) Then Return progress(CLng(nr) * nc)
+        ' Halve the longer side.
+        If nr >= nc Then
+            Dim h As Integer = nr \ 2
+            Return CompareBlock(ml, itm, r, c, h, nc, groups, progress) AndAlso CompareBlock(ml, itm, r + h, c, nr - h, nc, groups, progress)
+        Else
+            Dim h As Integer = nc \ 2
+            Return CompareBlock(ml, itm, r, c, nr, h, groups, progress) AndAlso CompareBlock(ml, itm, r, c + h, nr, nc - h, groups, progress)
+        End If
+    End Function
+
+    ''' <summary>
+    ''' True when both blocks read the same, unmixed format in every group asked for. A block's
+    ''' borders are read per column (left and right edges) and per row (top and bottom edges), which
+    ''' together are the borders of each of its cells.
+    ''' </summary>
+    Private Shared Function SameBlock(b0 As Excel.Range, b1 As Excel.Range, nr As Integer, nc As Integer, groups As Com.Formats) As Boolean
+        Dim mixed As Boolean
+        Dim other As Com.Formats = groups And Not Com.Formats.Borders
+        If other <> 0 Then
+            Dim f0 As Com.FormatType = ReadFormat(b0, other, mixed), f1 As Com.FormatType = ReadFormat(b1, other, mixed)
+            If mixed OrElse DiffGroups(f0.CompareTo(f1, other)) <> 0 Then Return False
+        End If
+        If groups.HasFlag(Com.Formats.Borders) Then
+            For i As Integer = 1 To nc
+                For Each edge In {Excel.XlBordersIndex.xlEdgeLeft, Excel.XlBordersIndex.xlEdgeRight}
+                    Dim e0 = ReadBorder(b0.GetCols(i), edge, mixed), e1 = ReadBorder(b1.GetCols(i), edge, mixed)
+                    If mixed OrElse Not e0.Equals(e1) Then Return False
+                Next
+            Next
+            For i As Integer = 1 To nr
+                For Each edge In {Excel.XlBordersIndex.xlEdgeTop, Excel.XlBordersIndex.xlEdgeBottom}
+                    Dim e0 = ReadBorder(b0.GetRows(i), edge, mixed), e1 = ReadBorder(b1.GetRows(i), edge, mixed)
+                    If mixed OrElse Not e0.Equals(e1) Then Return False
+                Next
+            Next
+        End If
+        Return True
+    End Function
 
     Private Shared Function DiffGroups(d As Com.FlagType) As Com.Formats
         Dim g As Com.Formats = 0
@@ -242,67 +308,81 @@ Partial Public Class Pair
         End SyncLock
     End Function
 
-    ''' <summary>The format of one cell, read through the object model.</summary>
-    Private Shared Function ReadFormat(cell As Excel.Range) As Com.FormatType
+    ''' <summary>
+    ''' The format of a range in the groups asked for, read through the object model; mixed is set
+    ''' when some property differs across the range's cells. Borders are read as the range's edges.
+    ''' </summary>
+    Private Shared Function ReadFormat(rng As Excel.Range, groups As Com.Formats, ByRef mixed As Boolean) As Com.FormatType
         Dim f As New Com.FormatType
-        Dim st As Object = Prop(cell, "Style")
-        f.Style.BuiltIn = ToBool(Prop(st, "BuiltIn"))
-        f.Style.Name = ToStr(Prop(st, "Name"))
-        f.Style.NameLocal = ToStr(Prop(st, "NameLocal"))
-        f.Number.NumberFormat = ToStr(Prop(cell, "NumberFormat"))
-        f.Alignment.Horizontal = ToInt(Prop(cell, "HorizontalAlignment"))
-        f.Alignment.Vertical = ToInt(Prop(cell, "VerticalAlignment"))
-        f.Alignment.WrapText = ToBool(Prop(cell, "WrapText"))
-        f.Alignment.MergeCells = ToBool(Prop(cell, "MergeCells"))
-        f.Alignment.ShrinkToFit = ToBool(Prop(cell, "ShrinkToFit"))
-        f.Alignment.AddIndent = ToBool(Prop(cell, "AddIndent"))
-        f.Alignment.IndentLevel = ToInt(Prop(cell, "IndentLevel"))
-        f.Alignment.Orientation = ToInt(Prop(cell, "Orientation"))
-        f.Alignment.ReadingOrder = ToInt(Prop(cell, "ReadingOrder"))
-        Dim fnt As Object = Prop(cell, "Font")
-        f.Font.Bold = ToBool(Prop(fnt, "Bold"))
-        f.Font.Italic = ToBool(Prop(fnt, "Italic"))
-        f.Font.Strikethrough = ToBool(Prop(fnt, "Strikethrough"))
-        f.Font.Subscript = ToBool(Prop(fnt, "Subscript"))
-        f.Font.Superscript = ToBool(Prop(fnt, "Superscript"))
-        f.Font.Underline = ToInt(Prop(fnt, "Underline"))
-        f.Font.ThemeFont = ToInt(Prop(fnt, "ThemeFont"))
-        f.Font.Name = ToStr(Prop(fnt, "Name"))
-        f.Font.Size = ToDbl(Prop(fnt, "Size"))
-        f.Font.Color = ReadColor(fnt, "Color", "ColorIndex", "ThemeColor", "TintAndShade")
-        Dim inr As Object = Prop(cell, "Interior")
-        f.Interior.Pattern = ToInt(Prop(inr, "Pattern"))
-        f.Interior.Background = ReadColor(inr, "Color", "ColorIndex", "ThemeColor", "TintAndShade")
-        f.Interior.Foreground = ReadColor(inr, "PatternColor", "PatternColorIndex", "PatternThemeColor", "PatternTintAndShade")
-        Dim brd As Excel.Borders = cell.Borders
-        f.Borders.Border1 = ReadBorder(brd, Excel.XlBordersIndex.xlEdgeLeft)
-        f.Borders.Border2 = ReadBorder(brd, Excel.XlBordersIndex.xlEdgeRight)
-        f.Borders.Border3 = ReadBorder(brd, Excel.XlBordersIndex.xlEdgeTop)
-        f.Borders.Border4 = ReadBorder(brd, Excel.XlBordersIndex.xlEdgeBottom)
-        f.Protection.Locked = ToBool(Prop(cell, "Locked"))
-        f.Protection.FormulaHidden = ToBool(Prop(cell, "FormulaHidden"))
+        If groups.HasFlag(Com.Formats.Style) Then
+            Dim st As Object = Prop(rng, "Style", mixed)
+            f.Style.BuiltIn = ToBool(Prop(st, "BuiltIn", mixed))
+            f.Style.Name = ToStr(Prop(st, "Name", mixed))
+            f.Style.NameLocal = ToStr(Prop(st, "NameLocal", mixed))
+        End If
+        If groups.HasFlag(Com.Formats.Number) Then f.Number.NumberFormat = ToStr(Prop(rng, "NumberFormat", mixed))
+        If groups.HasFlag(Com.Formats.Alignment) Then
+            f.Alignment.Horizontal = ToInt(Prop(rng, "HorizontalAlignment", mixed))
+            f.Alignment.Vertical = ToInt(Prop(rng, "VerticalAlignment", mixed))
+            f.Alignment.WrapText = ToBool(Prop(rng, "WrapText", mixed))
+            f.Alignment.MergeCells = ToBool(Prop(rng, "MergeCells", mixed))
+            f.Alignment.ShrinkToFit = ToBool(Prop(rng, "ShrinkToFit", mixed))
+            f.Alignment.AddIndent = ToBool(Prop(rng, "AddIndent", mixed))
+            f.Alignment.IndentLevel = ToInt(Prop(rng, "IndentLevel", mixed))
+            f.Alignment.Orientation = ToInt(Prop(rng, "Orientation", mixed))
+            f.Alignment.ReadingOrder = ToInt(Prop(rng, "ReadingOrder", mixed))
+        End If
+        If groups.HasFlag(Com.Formats.Font) Then
+            Dim fnt As Object = Prop(rng, "Font", mixed)
+            f.Font.Bold = ToBool(Prop(fnt, "Bold", mixed))
+            f.Font.Italic = ToBool(Prop(fnt, "Italic", mixed))
+            f.Font.Strikethrough = ToBool(Prop(fnt, "Strikethrough", mixed))
+            f.Font.Subscript = ToBool(Prop(fnt, "Subscript", mixed))
+            f.Font.Superscript = ToBool(Prop(fnt, "Superscript", mixed))
+            f.Font.Underline = ToInt(Prop(fnt, "Underline", mixed))
+            f.Font.ThemeFont = ToInt(Prop(fnt, "ThemeFont", mixed))
+            f.Font.Name = ToStr(Prop(fnt, "Name", mixed))
+            f.Font.Size = ToDbl(Prop(fnt, "Size", mixed))
+            f.Font.Color = ReadColor(fnt, "Color", "ColorIndex", "ThemeColor", "TintAndShade", mixed)
+        End If
+        If groups.HasFlag(Com.Formats.Interior) Then
+            Dim inr As Object = Prop(rng, "Interior", mixed)
+            f.Interior.Pattern = ToInt(Prop(inr, "Pattern", mixed))
+            f.Interior.Background = ReadColor(inr, "Color", "ColorIndex", "ThemeColor", "TintAndShade", mixed)
+            f.Interior.Foreground = ReadColor(inr, "PatternColor", "PatternColorIndex", "PatternThemeColor", "PatternTintAndShade", mixed)
+        End If
+        If groups.HasFlag(Com.Formats.Borders) Then
+            f.Borders.Border1 = ReadBorder(rng, Excel.XlBordersIndex.xlEdgeLeft, mixed)
+            f.Borders.Border2 = ReadBorder(rng, Excel.XlBordersIndex.xlEdgeRight, mixed)
+            f.Borders.Border3 = ReadBorder(rng, Excel.XlBordersIndex.xlEdgeTop, mixed)
+            f.Borders.Border4 = ReadBorder(rng, Excel.XlBordersIndex.xlEdgeBottom, mixed)
+        End If
+        If groups.HasFlag(Com.Formats.Protection) Then
+            f.Protection.Locked = ToBool(Prop(rng, "Locked", mixed))
+            f.Protection.FormulaHidden = ToBool(Prop(rng, "FormulaHidden", mixed))
+        End If
         Return f
     End Function
 
-    Private Shared Function ReadBorder(brd As Excel.Borders, index As Excel.XlBordersIndex) As Com.BorderType
+    Private Shared Function ReadBorder(rng As Excel.Range, index As Excel.XlBordersIndex, ByRef mixed As Boolean) As Com.BorderType
         Dim b As New Com.BorderType
         Dim one As Object = Nothing
         Try
-            one = brd(index)
+            one = rng.Borders(index)
         Catch ex As Exception
         End Try
-        b.LineStyle = ToInt(Prop(one, "LineStyle"))
-        b.Weight = ToInt(Prop(one, "Weight"))
-        b.Color = ReadColor(one, "Color", "ColorIndex", "ThemeColor", "TintAndShade")
+        b.LineStyle = ToInt(Prop(one, "LineStyle", mixed))
+        b.Weight = ToInt(Prop(one, "Weight", mixed))
+        b.Color = ReadColor(one, "Color", "ColorIndex", "ThemeColor", "TintAndShade", mixed)
         Return b
     End Function
 
-    Private Shared Function ReadColor(obj As Object, color As String, index As String, theme As String, tint As String) As Com.ColorType
+    Private Shared Function ReadColor(obj As Object, color As String, index As String, theme As String, tint As String, ByRef mixed As Boolean) As Com.ColorType
         Dim t As New Com.ColorType
-        t.Color = ToInt(Prop(obj, color))
-        t.ColorIndex = ToInt(Prop(obj, index))
-        t.ThemeColor = ToInt(Prop(obj, theme))
-        t.TintAndShade = ToDbl(Prop(obj, tint))
+        t.Color = ToInt(Prop(obj, color, mixed))
+        t.ColorIndex = ToInt(Prop(obj, index, mixed))
+        t.ThemeColor = ToInt(Prop(obj, theme, mixed))
+        t.TintAndShade = ToDbl(Prop(obj, tint, mixed))
         Return t
     End Function
 
@@ -311,14 +391,19 @@ Partial Public Class Pair
 
     ''' <summary>
     ''' A property read late-bound; Nothing when the object is Nothing, lacks the member or the
-    ''' read fails (a mixed range gives DBNull, mapped by the converters below).
+    ''' read fails. A range whose cells differ gives DBNull, which sets mixed.
     ''' </summary>
-    Private Shared Function Prop(obj As Object, name As String) As Object
+    Private Shared Function Prop(obj As Object, name As String, ByRef mixed As Boolean) As Object
         If obj Is Nothing Then Return Nothing
         Dim key As String = obj.GetType.FullName & "." & name
         If missing.Contains(key) Then Return Nothing
         Try
-            Return CallByName(obj, name, CallType.Get)
+            Dim v As Object = CallByName(obj, name, CallType.Get)
+            If IsDBNull(v) Then
+                mixed = True
+                Return Nothing
+            End If
+            Return v
         Catch ex As MissingMemberException
             SyncLock missing
                 missing.Add(key)
@@ -330,7 +415,7 @@ Partial Public Class Pair
 
     Private Shared Function ToInt(v As Object) As Integer
         Try
-            Return If(v Is Nothing OrElse IsDBNull(v), 0, CInt(v))
+            Return If(v Is Nothing, 0, CInt(v))
         Catch ex As Exception
             Return 0
         End Try
@@ -338,7 +423,7 @@ Partial Public Class Pair
 
     Private Shared Function ToDbl(v As Object) As Double
         Try
-            Return If(v Is Nothing OrElse IsDBNull(v), 0.0, CDbl(v))
+            Return If(v Is Nothing, 0.0, CDbl(v))
         Catch ex As Exception
             Return 0.0
         End Try
@@ -346,14 +431,14 @@ Partial Public Class Pair
 
     Private Shared Function ToBool(v As Object) As Boolean
         Try
-            Return If(v Is Nothing OrElse IsDBNull(v), False, CBool(v))
+            Return If(v Is Nothing, False, CBool(v))
         Catch ex As Exception
             Return False
         End Try
     End Function
 
     Private Shared Function ToStr(v As Object) As String
-        Return If(v Is Nothing OrElse IsDBNull(v), String.Empty, CStr(v))
+        Return If(v Is Nothing, String.Empty, CStr(v))
     End Function
 #End Region
 

@@ -337,6 +337,18 @@ Public Class Pair
     ''' <summary>Colours the cells of every result on both sides with the user's colours.</summary>
     Friend Sub Highlight()
         If _results.Status.IsHighlighted Then Exit Sub
+        ' With reset, the compared ranges lose their fills first (kept for UndoHighlight).
+        If Project.Settings.Highlight = HighlightType.WithReset Then
+            For Each s As SideID In {SideID.src, SideID.tgt}
+                Dim rng As Excel.Range = _sides(s).Range
+                If rng Is Nothing Then Continue For
+                If _savedColors(s) Is Nothing Then _savedColors(s) = New Dictionary(Of String, Object)
+                For Each cell As Excel.Range In rng.Cells
+                    If CInt(cell.Interior.ColorIndex) <> Excel.XlColorIndex.xlColorIndexNone AndAlso Not _savedColors(s).ContainsKey(cell.Address) Then _savedColors(s)(cell.Address) = cell.Interior.Color
+                Next
+                rng.Interior.ColorIndex = Excel.XlColorIndex.xlColorIndexNone
+            Next
+        End If
         For Each res In _results(ResultType.NotSet)
             If res.Refs Is Nothing OrElse TypeOf res Is ResultName Then Continue For
             For Each s As SideID In {SideID.src, SideID.tgt}
@@ -379,22 +391,28 @@ Public Class Pair
         _results.Status = _results.Status And Not ResultStatus.Highlighted
     End Sub
 
-    ''' <summary>Groups (outlines) the rows and columns Settings.Outline names on both sides.</summary>
+    ''' <summary>
+    ''' Groups (outlines) the rows and columns Settings.Outline names on both sides: rows one by
+    ''' one within a linked block (a block holds equal and differing rows), missing blocks whole.
+    ''' </summary>
     Friend Sub Outline(flags As OutlineFlag)
         If map Is Nothing OrElse Not flags.HasFlag(OutlineFlag.Enabled) Then Exit Sub
+        If _results.Status.IsOutlined Then UndoOutline()
         For s As Integer = 0 To 1
             Dim rng As Excel.Range = _sides(s).Range
             If rng Is Nothing Then Continue For
+            Dim differ As New HashSet(Of Integer)(_results(ResultType.NotSet).
+                Where(Function(r) r.Refs IsNot Nothing AndAlso TypeOf r IsNot ResultName AndAlso TypeOf r.Refs.mapItm Is Linkers.LnkMapItem).
+                Select(Function(r) r.Refs.Row(CType(s, SideID)) - map.rowOffset(s)))
             For Each ln As Base.Line In map.rows
                 If ln.len(s) = 0 Then Continue For
-                Dim grp As Boolean
                 If Not ln.IsLinked Then
-                    grp = flags.HasFlag(OutlineFlag.MissingRows)
-                Else
-                    Dim differs = _results(ResultType.NotSet).Any(Function(r) TypeOf r.Refs.mapItm Is Linkers.LnkMapItem AndAlso r.Refs.mapItm.row Is ln)
-                    grp = If(differs, flags.HasFlag(OutlineFlag.DifferentRows), flags.HasFlag(OutlineFlag.IdenticalRows))
+                    If flags.HasFlag(OutlineFlag.MissingRows) Then rng.GetRows(ln.pos(s), ln.len(s)).EntireRow.Group()
+                    Continue For
                 End If
-                If grp Then rng.GetRows(ln.pos(s), ln.len(s)).EntireRow.Group()
+                For k As Integer = ln.pos(s) To ln.pos(s) + ln.len(s) - 1
+                    If flags.HasFlag(If(differ.Contains(k), OutlineFlag.DifferentRows, OutlineFlag.IdenticalRows)) Then rng.GetRows(k).EntireRow.Group()
+                Next
             Next
             If flags.HasFlag(OutlineFlag.MissingCols) Then
                 For Each ln As Base.Line In map.cols.Where(Function(l) Not l.IsLinked AndAlso l.len(s) > 0)
@@ -410,8 +428,8 @@ Public Class Pair
             Dim rng As Excel.Range = _sides(s).Range
             If rng Is Nothing Then Continue For
             Try
-                CObj(rng.EntireRow).ClearOutline()
-                CObj(rng.EntireColumn).ClearOutline()
+                rng.EntireRow.ClearOutline()
+                rng.EntireColumn.ClearOutline()
             Catch ex As Exception
             End Try
         Next

@@ -495,6 +495,8 @@ Public Class Project
                 If IsCancelled Then Exit For
                 Dim p = todo(i)
                 Dim part As Integer = i
+                ' Each run reads the sheets' current used ranges.
+                p.UnloadObjects()
                 p.Compare(firstRun, Function(stage As ExecuteStage, done As Double)
                                         account(stage)
                                         OnExecProgress(p, stage, done)
@@ -581,6 +583,18 @@ Public Class Project
     Public Sub Close(closeFiles As Boolean)
         If _isDisposed Then Exit Sub
         ActivePair = Nothing
+        Dim askHl = HasHighlights AndAlso My.Settings.UndoHighlighting = UndoResponse.Ask
+        Dim askOl = HasOutlines AndAlso My.Settings.UndoOutlining = UndoResponse.Ask
+        ' Ask: the dialog's answers undo here; Clear then finds nothing left to undo.
+        If Not UndoOverride.HasValue AndAlso Not Application.CalledFromInterop AndAlso (askHl OrElse askOl) Then
+            Using dlg As New UndoDialog(Me)
+                dlg.ShowDialog()
+                For Each p In _pairs
+                    If askHl AndAlso dlg.chkHighlight.Checked Then p.UndoHighlight()
+                    If askOl AndAlso dlg.chkOutlining.Checked Then p.UndoOutline()
+                Next
+            End Using
+        End If
         For Each p In _pairs
             Try
                 p.Results.Clear()

@@ -80,7 +80,7 @@ Public Class RefPair
     End Function
 
     ''' <summary>
-    ''' The address of this result on side id; full adds the sheet name.
+    ''' The address of this result on side id. full (the hyperlink report's AdrFull) gets no sheet name: the report's Link name before it already ends in '<sheet>'!.
     ''' </summary>
     Public Function A1(id As SideID, Abs As Boolean, full As Boolean) As String
         Dim r As Integer = Row(id, True)
@@ -95,7 +95,6 @@ Public Class RefPair
         Else
             adr = If(Abs, "$", "") & ColumnLetter(c) & If(Abs, "$", "") & r
         End If
-        If full Then adr = "'" & mapItm.lst.pair(id).SheetName.Replace("'", "''") & "'!" & adr
         Return adr
     End Function
 

@@ -387,7 +387,7 @@ Public Class ResultsView : Inherits ObservableCollectionEnhanced(Of ObservableBa
         oldscreenupdating = xl.ScreenUpdating
         oldcalc = xl.Calculation
         oldcursor = xl.Cursor
-        isscroll = UI.Scroller.IsEnabled
+        isscroll = UI.Scroller IsNot Nothing AndAlso UI.Scroller.IsEnabled
         If isscroll Then UI.Scroller.IsEnabled = False
         ' Each Excel setting is changed only if it is not already in the wanted state. The restore
         ' block uses the same conditions, so a setting the user had off is never turned on.

@@ -226,7 +226,7 @@ Public Module UI
         ' Excel's window owns a box without owner window: WPF then takes the active window.
         ' The box's handle is looked up once its modal loop runs.
         Dim lookup = System.Windows.Threading.Dispatcher.CurrentDispatcher.BeginInvoke(System.Windows.Threading.DispatcherPriority.Background,
-                                New Action(Sub() _MessageBoxHandle = NativeMethods.FindWindowEx(IntPtr.Zero, IntPtr.Zero, "#32770", caption)))
+                                New Action(Sub() _MessageBoxHandle = NativeMethods.FindTopWindow("#32770", caption)))
         Try
             If ownerWindow Is Nothing Then
                 Return System.Windows.MessageBox.Show(text, caption, buttons, icon, defaultResult)

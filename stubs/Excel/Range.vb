@@ -83,7 +83,13 @@ Namespace Microsoft.Office.Interop.Excel
 
         Friend Sub ForEachStyle(a As Action(Of IXLStyle))
             For Each b In Boxes
-                a(XRange(b).Style)
+                ' A cell block is styled cell by cell: ClosedXML caches range objects with their own style value,
+                ' so restyling a block again after an enclosing range changed can be lost.
+                If b.IsEntireRows OrElse b.IsEntireCols Then
+                    a(XRange(b).Style)
+                Else
+                    For Each c In XRange(b).Cells(False) : a(c.Style) : Next
+                End If
             Next
             Dirty()
         End Sub
@@ -861,6 +867,29 @@ Namespace Microsoft.Office.Interop.Excel
         Public Function Group(Optional Start As Object = Nothing, Optional [End] As Object = Nothing, Optional By As Object = Nothing, Optional Periods As Object = Nothing) As Object
             For Each b In Boxes
                 If b.IsEntireCols Then X.Columns(b.C1, b.C2).Group() Else X.Rows(b.R1, b.R2).Group()
+            Next
+            Dirty()
+            Return True
+        End Function
+
+        ''' <summary>Excel counts an ungrouped row or column as level 1 (ClosedXML as 0).</summary>
+        Public ReadOnly Property OutlineLevel As Object
+            Get
+                Dim b = First
+                If Kind = RangeKind.Columns OrElse b.IsEntireCols Then Return X.Column(b.C1).OutlineLevel + 1
+                Return X.Row(b.R1).OutlineLevel + 1
+            End Get
+        End Property
+
+        ''' <summary>Removes the grouping of the range's rows (entire columns: its columns; a cell block: both).</summary>
+        Public Function ClearOutline() As Object
+            For Each b In Boxes
+                If Not b.IsEntireCols Then
+                    For Each r In X.Rows(b.R1, b.R2) : r.OutlineLevel = 0 : Next
+                End If
+                If Not b.IsEntireRows Then
+                    For Each c In X.Columns(b.C1, b.C2) : c.OutlineLevel = 0 : Next
+                End If
             Next
             Dirty()
             Return True

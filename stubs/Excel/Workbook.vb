@@ -340,7 +340,7 @@ Namespace Microsoft.Office.Interop.Excel
                 Do While All.Any(Function(w) w.Name.Equals(baseName & n, StringComparison.OrdinalIgnoreCase))
                     n += 1
                 Loop
-                wb = New Workbook(_app, New XLWorkbook(file), baseName & n, "", False)
+                wb = New Workbook(_app, New XLWorkbook(New IO.MemoryStream(IO.File.ReadAllBytes(file))), baseName & n, "", False)
                 DirectCast(wb.BuiltinDocumentProperties, Core.DocumentProperties)("Template") = IO.Path.GetFileName(file)
             Else
                 Dim x = New XLWorkbook()

@@ -223,6 +223,8 @@ Namespace Linkers
             While qLine.Count > 0
                 Dim ln = qLine.Peek
                 dLine.Enqueue(qLine.Dequeue)
+                ' A queued miss is replaced by the lines it resolves into (or by itself again below).
+                lst.RemoveAll(Function(e) e.type = LineType.miss AndAlso e.Equals(ln))
 
                 Dim hits As LinkList = GetHits(ln)
                 If hits.Count = 0 Then
