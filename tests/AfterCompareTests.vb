@@ -136,6 +136,30 @@ Public Class AfterCompareTests
     End Sub
 
     <Fact>
+    Public Sub AnEmptySourceCellClearsTheTargetOnlyWithUpdateEmptyCells()
+        Dim src = CompareTests.Book(Sub(ws)
+                                        CompareTests.Stock(ws)
+                                        ws.Cell("A6").Clear()
+                                    End Sub)
+        Dim prj = CompareTests.Open(src, CompareTests.Book(AddressOf CompareTests.Stock))
+        Dim keep = Dorveren.My.Settings.UpdateEmptyCells
+        Try
+            For Each empty In {False, True}
+                Dorveren.My.Settings.UpdateEmptyCells = empty
+                prj.Execute(True)
+                prj.Pairs(0).Activate()
+                prj.ActiveView.Type = ResultType.DifferentContent
+                prj.ActiveView.Fill()
+                prj.ActiveView.DoUpdate(SideID.tgt, prj.ActiveView.ToList)
+                Assert.Equal(If(empty, Nothing, "lime"), prj.Pairs(0).Target.Worksheet.Range("A6").Value)
+            Next
+        Finally
+            Dorveren.My.Settings.UpdateEmptyCells = keep
+        End Try
+        prj.Close(True)
+    End Sub
+
+    <Fact>
     Public Sub UpdateInsertsAMissingRowColouredAndDeletesAnExtraColumn()
         Dim tgt = CompareTests.Book(Sub(ws)
                                         CompareTests.Stock(ws)

@@ -96,10 +96,14 @@ Public Class CompareTests
 
     <Fact>
     Public Sub DatabasePairIsMatchedByItsKeyWhateverTheRowOrder()
-        Dim prj = Open(Keyed({0, 1, 2, 3}, 30), Keyed({3, 2, 0, 1}, 33), "1")
+        Dim prj = Open(Keyed({0, 1, 2, 3}, 30), Keyed({3, 2, 0}, 33), "1")
         prj.Execute(True)
-        ' K3 is row 4 in the source and row 3 in the target; nothing is missing.
-        Assert.Equal({"$C$4|$C$3"}, Found(prj, ResultType.NotSet))
+        ' K3 is row 4 in the source and row 3 in the target; only K2 (source row 3) is missing.
+        Assert.Equal({"$C$4|$C$3"}, Found(prj, ResultType.DifferentContent))
+        Dim miss = prj.Pairs(0).Results(ResultType.NotSet).OfType(Of ResultMiss).Single
+        Assert.Equal(ResultType.MissingRow, miss.Type)
+        Assert.Equal(SideID.src, miss.ID)
+        Assert.Equal("$3:$3|K2", miss.Source.Adr & "|" & miss.Source.Val)
         prj.Close(True)
     End Sub
 

@@ -9,6 +9,7 @@ Partial Public Class Pair
     ''' Links rows and columns of both ranges, then compares the linked cells (contents, then
     ''' formats when Settings ask for them) and fills Results. report(stage, done) raises the
     ''' progress (done is this pair's share, 0 to 1) and returns False once the run is cancelled.
+    ''' The pair compare is the same on every run; firstRun matters to the project only.
     ''' </summary>
     Friend Sub Compare(firstRun As Boolean, report As Func(Of ExecuteStage, Double, Boolean))
         _results.Clear()

@@ -280,7 +280,8 @@ Public Class Pair
         If rng Is Nothing OrElse map Is Nothing OrElse id > SideID.tgt Then Return Nothing
         Dim r As Integer = rng.Row, c As Integer = rng.Column
         For Each res In _results(ResultType.NotSet)
-            If res.Refs Is Nothing Then Continue For
+            ' A name has no cell of its own (its Refs is the pair's first map item).
+            If res.Refs Is Nothing OrElse TypeOf res Is ResultName Then Continue For
             Dim itm = res.Refs.mapItm
             If TypeOf itm Is Linkers.LnkMapItem Then
                 If res.Refs.Row(id) = r AndAlso res.Refs.Col(id) = c Then Return res

@@ -25,15 +25,18 @@ Public Class RefPair
     ''' </summary>
     Public Function Row(id As SideID, Optional clamp As Boolean = False) As Integer
         With mapItm.lst
-            Dim pos As Integer = If(mapItm.row Is Nothing, 1, mapItm.row.pos(id)) + rowPos - 1
+            ' Long: a side an item lacks holds Integer.MaxValue as its position.
+            Dim pos As Long = CLng(If(mapItm.row Is Nothing, 1, mapItm.row.pos(id))) + rowPos - 1
             If clamp Then pos = Math.Max(1, Math.Min(pos, .rowMax(id) - 1))
-            Return .rowOffset(id) + pos
+            Return CInt(Math.Min(.rowOffset(id) + pos, Integer.MaxValue))
         End With
     End Function
 
-    Public Function Col(id As SideID) As Integer
+    Public Function Col(id As SideID, Optional clamp As Boolean = False) As Integer
         With mapItm.lst
-            Return .colOffset(id) + If(mapItm.col Is Nothing, 1, mapItm.col.pos(id)) + colPos - 1
+            Dim pos As Long = CLng(If(mapItm.col Is Nothing, 1, mapItm.col.pos(id))) + colPos - 1
+            If clamp Then pos = Math.Max(1, Math.Min(pos, .colMax(id) - 1))
+            Return CInt(Math.Min(.colOffset(id) + pos, Integer.MaxValue))
         End With
     End Function
 
@@ -84,7 +87,7 @@ Public Class RefPair
     ''' </summary>
     Public Function A1(id As SideID, Abs As Boolean, full As Boolean) As String
         Dim r As Integer = Row(id, True)
-        Dim c As Integer = Col(id)
+        Dim c As Integer = Col(id, True)
         Dim adr As String
         If TypeOf mapItm Is Linkers.RowMapItem Then
             Dim n As Integer = Math.Max(1, mapItm.Len(mapItm.ID))

@@ -228,7 +228,7 @@ Public Class ResultDiff
 
   Public Shadows Function ToString() As String Implements IResult.ToString
     Return String.Format("Type{1,9:x8}{2,2}{0}{3,16}|{4,-16}{0}{5,-20}:{6,-20}" _
-                        , vbTab, Type, CInt(ID), Source.Adr, Target.Adr, Source.Val, Target.Val)
+                        , vbTab, CInt(Type), CInt(ID), Source.Adr, Target.Adr, Source.Val, Target.Val)
   End Function
 #End Region
 

@@ -114,7 +114,7 @@ Public Class ResultMiss : Inherits ObservableBase : Implements IResult
     ''' ToString. Type is written as eight hex digits in a nine-character field.
     ''' </summary>
     Public Shadows Function [ToString]() As String Implements IResult.ToString
-        Return String.Format("Type{1,9:x8}{2,2}{0}{3,16}|{4,-16}{0}{5,-20}:{6,-20}", vbTab, Type, CInt(ID), Source.Adr, Target.Adr, Source.Val, Target.Val)
+        Return String.Format("Type{1,9:x8}{2,2}{0}{3,16}|{4,-16}{0}{5,-20}:{6,-20}", vbTab, CInt(Type), CInt(ID), Source.Adr, Target.Adr, Source.Val, Target.Val)
     End Function
 
     ''' <summary>
@@ -253,7 +253,7 @@ Public Class ResultName : Inherits ObservableBase : Implements IResult
     End Sub
 
     Public Shadows Function [ToString]() As String Implements IResult.ToString
-        Return String.Format("Type{1,9:x8}{2,2}{0}{3,16}|{4,-16}{0}{5,-20}:{6,-20}", vbTab, Type, CInt(ID), Source.Adr, Target.Adr, Source.Val, Target.Val)
+        Return String.Format("Type{1,9:x8}{2,2}{0}{3,16}|{4,-16}{0}{5,-20}:{6,-20}", vbTab, CInt(Type), CInt(ID), Source.Adr, Target.Adr, Source.Val, Target.Val)
     End Function
 
     Public Function Filter(s As Settings) As Boolean Implements IResult.Filter

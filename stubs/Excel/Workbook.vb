@@ -1,7 +1,8 @@
 ' Stand-in for Microsoft.Office.Interop.Excel Workbook and Workbooks: a workbook is a ClosedXML
-' workbook opened from, and saved to, a real .xlsx file. An .xlam opens as an add-in workbook
-' without sheets (its VBA can't run here; Application.Run stands in for its macros). Also Styles,
-' TableStyles (kept in memory), XmlMaps (none can be had) and RecentFiles.
+' workbook opened from, and saved to, a real .xlsx file. An .xlam opens as an add-in workbook whose
+' only sheet models the add-in's style sheet: one cell per built-in style the report reads, named
+' Normal, Hyperlink, Warning_Text, Heading_1..3 (its VBA can't run here; Application.Run stands in
+' for its macros). Also Styles, TableStyles (kept in memory), XmlMaps (none can be had) and RecentFiles.
 Imports System.IO
 Imports System.Runtime.InteropServices
 Imports ClosedXML.Excel
@@ -45,6 +46,18 @@ Namespace Microsoft.Office.Interop.Excel
                 If path.Length > 0 Then props("Last Save Time") = File.GetLastWriteTime(FullName)
                 WindowList.Add(New Window(Me))
             End If
+        End Sub
+
+        ''' <summary>The add-in's first sheet: one cell per built-in style the report reads (names Normal, Hyperlink, Warning_Text, Heading_1..3), each in that style.</summary>
+        Friend Sub AddStyleSheet()
+            X = New XLWorkbook()
+            Dim ws = New Worksheet(Me, X.Worksheets.Add("Styles"))
+            SheetList.Add(ws)
+            Dim nms = {"Normal", "Hyperlink", "Warning Text", "Heading 1", "Heading 2", "Heading 3"}
+            For i = 0 To nms.Length - 1
+                X.DefinedNames.Add(nms(i).Replace(" ", "_"), "Styles!$A$" & (i + 1))
+                ws.SetStyleName(New Box(i + 1, 1, i + 1, 1), nms(i))
+            Next
         End Sub
 
         Friend Function NextTableNumber() As Integer
@@ -299,7 +312,7 @@ Namespace Microsoft.Office.Interop.Excel
             Return Listed.GetEnumerator()
         End Function
 
-        ''' <summary>Reads the file with ClosedXML; an .xlam/.xla opens as an add-in workbook without sheets.</summary>
+        ''' <summary>Reads the file with ClosedXML; an .xlam/.xla opens as an add-in workbook holding only its style sheet.</summary>
         Public Function Open(Filename As String, Optional UpdateLinks As Object = Nothing, Optional [ReadOnly] As Object = Nothing, Optional Format As Object = Nothing, Optional Password As Object = Nothing, Optional WriteResPassword As Object = Nothing, Optional IgnoreReadOnlyRecommended As Object = Nothing, Optional Origin As Object = Nothing, Optional Delimiter As Object = Nothing, Optional Editable As Object = Nothing, Optional Notify As Object = Nothing, Optional Converter As Object = Nothing, Optional AddToMru As Object = Nothing, Optional Local As Object = Nothing, Optional CorruptLoad As Object = Nothing) As Workbook
             Dim file = IO.Path.GetFullPath(Filename)
             Dim same = All.FirstOrDefault(Function(w) w.FullName.Equals(file, StringComparison.OrdinalIgnoreCase))
@@ -313,6 +326,7 @@ Namespace Microsoft.Office.Interop.Excel
             Dim wb As Workbook
             If ext = ".xlam" OrElse ext = ".xla" Then
                 wb = New Workbook(_app, Nothing, name, IO.Path.GetDirectoryName(file), True)
+                wb.AddStyleSheet()
             Else
                 Dim x As XLWorkbook
                 Try

@@ -385,6 +385,8 @@ Namespace Microsoft.Office.Interop.Excel
                 target = "=" & QuoteSheet(r.Sheet.Name) & "!" & r.Address(True, True)
             End If
             Dim refers = CStr(target)
+            ' As in Excel, a sheet-less reference in a workbook name's formula means the active sheet.
+            If _sheet Is Nothing AndAlso TypeOf _book.ActiveSheet Is Worksheet Then refers = QualifyRefs(refers, DirectCast(_book.ActiveSheet, Worksheet).Name)
             Try
                 Dim d = names.Add(nm, refers.TrimStart("="c))
                 If Not XL.IsMissing(Visible) Then d.Visible = CBool(Visible)
@@ -394,6 +396,15 @@ Namespace Microsoft.Office.Interop.Excel
                 _book.ExtraNames.Add(n)
                 Return n
             End Try
+        End Function
+
+        ''' <summary>Puts sheet! before each A1 reference without a sheet, outside string literals.</summary>
+        Private Shared Function QualifyRefs(formula As String, sheet As String) As String
+            Dim parts = formula.Split(""""c)
+            For i = 0 To parts.Length - 1 Step 2
+                parts(i) = Text.RegularExpressions.Regex.Replace(parts(i), "(?<![A-Za-z0-9_!'\].$])(\$?[A-Z]{1,3}\$?[0-9]+(:\$?[A-Z]{1,3}\$?[0-9]+)?)(?![A-Za-z0-9_(!])", QuoteSheet(sheet).Replace("$", "$$") & "!$1")
+            Next
+            Return String.Join("""", parts)
         End Function
 
         Friend Shared Function QuoteSheet(name As String) As String
