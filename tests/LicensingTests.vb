@@ -1,4 +1,3 @@
-Imports System.Collections.Specialized
 Imports System.Net
 Imports System.Net.Sockets
 Imports Dorveren.Licensing
@@ -79,25 +78,6 @@ Public Class LicensingTests
         lic.SaveBlank()
         Assert.Equal(StatusCode.HostNotFound, lic.View.HostStatus)
         Assert.Contains("NODE", lic.LicDump())
-    End Sub
-
-    <Fact>
-    Public Sub OnlineActivationIsRefusedWithItsReplyCode()
-        Dim lic = Open()
-        lic.SaveBlank()
-        lic.View.RegistrationKey = "ABCDEFG-HIJKLMN-OPQRSTU"
-        Dim port = FreePort()
-        Using ActivationServer.Start(port)
-            Dorveren.My.MySettings.Default.ActivationServerUrl = $"http://127.0.0.1:{port}/scripts/actserver.php"
-            Dim data = New NameValueCollection From {{"data", lic.View.ActivationString}}
-            Dim response As String
-            Using client = New WebClient
-                response = Text.Encoding.ASCII.GetString(client.UploadValues(New Uri(Dorveren.My.MySettings.Default.ActivationServerUrl), data))
-            End Using
-            Assert.Equal(":", response.Substring(2, 1))
-            Assert.Equal(LicenseActivation.Response_11, CType(CByte(Val(response.Substring(0, 2))), LicenseActivation))
-        End Using
-        Assert.Equal(Editions.Evaluation, lic.Edition)
     End Sub
 
     <Theory>

@@ -35,7 +35,7 @@ Public Class LinkersTests
     End Sub
 
     <Fact>
-    Public Sub FormulaTokenizerKeepsDecimalsTextAndErrorsApartFromRanges()
+    Public Sub FormulaTokenizerKeepsDecimalsTextErrorsAndSheetsApartFromRanges()
         Dim t = Tokens("=IF(A1=""a,b"",2.5E-3,#N/A)")
         Assert.Contains("Operand/Text/""a,b""", t)
         Assert.Contains("Operand/Number/2.5E-3", t)
@@ -46,11 +46,7 @@ Public Class LinkersTests
         Assert.True(a.EqualsOrRanges(b))
         b.Parse("=A1*0.7")
         Assert.False(a.EqualsOrRanges(b))
-    End Sub
-
-    <Fact>
-    Public Sub FormulaTokenizerSplitsASheetReference()
-        Dim t = Tokens("='My Sheet'!B4+1")
+        t = Tokens("='My Sheet'!B4+1")
         Assert.Contains("Operand/Text/My Sheet", t)
         Assert.Contains("Operand/Range/!B4", t)
     End Sub

@@ -1,17 +1,10 @@
-Imports System.Resources
 Imports Dorveren
 
 Public Class ResourcesTests
 
-    ' The manifest name that My.Resources.ResourceManager reads.
-    Private Shared ReadOnly Res As New ResourceManager("Dorveren.Resources", GetType(XLVBError).Assembly)
-
     <Fact>
-    Public Sub ComposedErrorNameFindsExcelErrorText()
-        ' ExcelFunctions.ExcelErrorName composes the key as TypeName(e) & "_" & e.ToString.
-        Dim e As XLVBError = XLVBError.errDiv0
-        Assert.Equal("#DIV/0!", Res.GetString(TypeName(e) & "_" & e.ToString))
-        Assert.Null(Res.GetString("XLVBError_errNone"))
+    Public Sub ExcelErrorNameFindsExcelErrorText()
+        Assert.Equal("#DIV/0!", ExcelFunctions.ExcelErrorName(XLVBError.errDiv0))
     End Sub
 
     <Fact>
@@ -34,8 +27,7 @@ Public Class ResourcesTests
 
     <Fact>
     Public Sub RibbonImageLoadsAsImage()
-        ' Application.GetNamedResourceObject("velreren11") hands this to the ribbon's LoadImage.
-        Assert.IsAssignableFrom(Of System.Drawing.Image)(Res.GetObject("velreren11"))
+        Assert.IsAssignableFrom(Of System.Drawing.Image)(Dorveren.Application.GetNamedResourceObject("velreren11"))
     End Sub
 
 End Class

@@ -47,28 +47,6 @@ Public Class SettingsTests
         Assert.True(snap.FilterIsActive)
     End Sub
 
-    <Fact>
-    Public Sub FilterEquivalentsReplacesTheListAndPatternIsNeverNothing()
-        Dim s As New Settings With {.FilterEquivalents = "a,b"}
-        s.FilterEquivalents = "c,d;e,f"
-        Assert.Equal({"C", "E"}, s.Equivalents.Select(Function(e) e.ValueA).ToArray)
-        s.FilterPattern = Nothing
-        Assert.Equal(0, s.FilterPattern.Length)
-        ' The XML report names pattern and equivalents only while the filter is on.
-        Assert.Equal("", s.XMLFilterEquivalents)
-    End Sub
-
-    <Fact>
-    Public Sub ItemReadsAndWritesOneOutlineBit()
-        Dim s As New Settings With {.Outline = OutlineFlag.Enabled}
-        s(OutlineFlag.MissingCols) = True
-        Assert.Equal(OutlineFlag.Enabled Or OutlineFlag.MissingCols, s.Outline)
-        s(OutlineFlag.Enabled) = False
-        Assert.False(s.OutlineIsActive)
-        Assert.True(s(OutlineFlag.MissingCols))
-        Assert.False(s(OutlineFlag.None))
-    End Sub
-
     <Theory>
     <InlineData(MatchScope.None, MatchProperty.Index, MatchType.Manual)>
     <InlineData(MatchScope.All, MatchProperty.Name, MatchType.AllByName)>

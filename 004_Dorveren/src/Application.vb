@@ -408,22 +408,11 @@ Public NotInheritable Class Application
 
     Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
 
-#Region "Members the add-in and the UI call (ui)"
-    ''' <summary>
-    ''' The COM object the add-in hands to COM callers: the InteropInstance wrapper.
-    ''' </summary>
-    Public ReadOnly Property ToInterop As Interop.Application
-        Get
-            Return InteropInstance
-        End Get
-    End Property
-
     ''' <summary>
     ''' Lets pending window messages run, so Excel and the panes repaint in long loops.
     ''' </summary>
     Friend Shared Sub DoEvents()
         System.Windows.Forms.Application.DoEvents()
     End Sub
-#End Region
 
 End Class

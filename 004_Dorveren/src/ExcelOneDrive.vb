@@ -67,11 +67,8 @@ Public Module ExcelOneDrive
     <Extension>
     Public Function GetOneDriveLocalPath(path As String, keepOriginal As Boolean) As String
         If Not String.IsNullOrEmpty(path) AndAlso HasOneDrive() Then
-            For Each m In Mounts
-                If path.StartsWith(m.Key & "/", StringComparison.OrdinalIgnoreCase) Then
-                    Return m.Value & Uri.UnescapeDataString(path.Substring(m.Key.Length)).Replace("/"c, "\"c)
-                End If
-            Next
+            Dim local = SweepCloudToLocal(path)
+            If local <> path Then Return local
         End If
         Return If(keepOriginal, path, "")
     End Function

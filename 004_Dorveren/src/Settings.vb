@@ -227,8 +227,8 @@ Public Class Settings
 
     Public Function ToXml() As String
         Dim sb As New Text.StringBuilder(512)
-        Using w = Xml.XmlWriter.Create(sb, New Xml.XmlWriterSettings With {.OmitXmlDeclaration = True})
-            _xs.Serialize(w, Me, New XmlSerializerNamespaces({Xml.XmlQualifiedName.Empty}))
+        Using w = XMLAuthor(sb, False)
+            _xs.Serialize(w, Me, XMLEmptyNameSpace)
         End Using
         Return sb.ToString
     End Function

@@ -265,14 +265,6 @@ Namespace ActiproSoftware.Windows.Controls.Ribbon.Controls
         Public Shared ReadOnly CategoryProperty As DependencyProperty =
             DependencyProperty.RegisterAttached("Category", GetType(String), GetType(PopupGallery))
 
-        Public Shared Function GetCategory(obj As DependencyObject) As String
-            Return CStr(obj.GetValue(CategoryProperty))
-        End Function
-
-        Public Shared Sub SetCategory(obj As DependencyObject, value As String)
-            obj.SetValue(CategoryProperty, value)
-        End Sub
-
         Public Property ActiveItem As Object
 
         Public Shared ReadOnly SelectedItemProperty As DependencyProperty =

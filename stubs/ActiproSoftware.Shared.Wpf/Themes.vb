@@ -65,10 +65,8 @@ Namespace ActiproSoftware.Windows.Themes
         Inherits ThemeCatalogBase
         Public Sub New(customTheme As String, baseTheme As String)
             Me.CustomTheme = customTheme
-            Me.BaseTheme = baseTheme
         End Sub
         Public ReadOnly Property CustomTheme As String
-        Public ReadOnly Property BaseTheme As String
         Public ReadOnly Property TintGroups As New TintGroupCollection
     End Class
 

@@ -117,12 +117,6 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
-        Public ReadOnly Property ActiveWorkbook As Workbook
-            Get
-                Return ActiveWindowObj?.Book
-            End Get
-        End Property
-
         Public ReadOnly Property ActiveSheet As Object
             Get
                 Return ActiveWindowObj?.ActiveSheetObj
@@ -132,12 +126,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property ActiveCell As Range
             Get
                 Return ActiveWindowObj?.ActiveCell
-            End Get
-        End Property
-
-        Public ReadOnly Property Selection As Object
-            Get
-                Return ActiveWindowObj?.Selection
             End Get
         End Property
 
@@ -246,10 +234,6 @@ Namespace Microsoft.Office.Interop.Excel
             Return Inches * 72
         End Function
 
-        Public Function CentimetersToPoints(Centimeters As Double) As Double
-            Return Centimeters * 72 / 2.54
-        End Function
-
         ''' <summary>XLM macros can't run here.</summary>
         Public Function ExecuteExcel4Macro(String1 As String) As Object
             Throw New NotSupportedException("ExecuteExcel4Macro is not available in the Excel stand-in")
@@ -262,7 +246,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public ReadOnly Property FileDialog(fileDialogType As Core.MsoFileDialogType) As Core.FileDialog
             Get
-                Return New Core.FileDialog(fileDialogType)
+                Return New Core.FileDialog
             End Get
         End Property
 

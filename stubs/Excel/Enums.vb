@@ -42,13 +42,10 @@ Namespace Microsoft.Office.Interop.Excel
     Public Enum XlCalculation
         xlCalculationAutomatic = -4105
         xlCalculationManual = -4135
-        xlCalculationSemiautomatic = 2
     End Enum
 
     Public Enum XlMousePointer
         xlDefault = -4143
-        xlIBeam = 3
-        xlNorthwestArrow = 1
         xlWait = 2
     End Enum
 
@@ -89,7 +86,6 @@ Namespace Microsoft.Office.Interop.Excel
 
     Public Enum XlDirection
         xlDown = -4121
-        xlToLeft = -4159
         xlToRight = -4161
         xlUp = -4162
     End Enum
@@ -99,15 +95,10 @@ Namespace Microsoft.Office.Interop.Excel
         xlPasteValues = -4163
         xlPasteFormats = -4122
         xlPasteComments = -4144
-        xlPasteFormulas = -4123
     End Enum
 
     Public Enum XlPasteSpecialOperation
         xlPasteSpecialOperationNone = -4142
-        xlPasteSpecialOperationAdd = 2
-        xlPasteSpecialOperationSubtract = 3
-        xlPasteSpecialOperationMultiply = 4
-        xlPasteSpecialOperationDivide = 5
     End Enum
 
     Public Enum XlLookAt
@@ -126,32 +117,16 @@ Namespace Microsoft.Office.Interop.Excel
     End Enum
 
     Public Enum XlWBATemplate
-        xlWBATChart = -4109
         xlWBATWorksheet = -4167
     End Enum
 
     Public Enum XlFileFormat
-        xlOpenXMLWorkbook = 51
-        xlOpenXMLWorkbookMacroEnabled = 52
-        xlOpenXMLTemplateMacroEnabled = 53
         xlOpenXMLTemplate = 54
-        xlOpenXMLAddIn = 55
-        xlWorkbookDefault = 51
     End Enum
 
     Public Enum XlThemeColor
-        xlThemeColorDark1 = 1
-        xlThemeColorLight1 = 2
         xlThemeColorDark2 = 3
         xlThemeColorLight2 = 4
-        xlThemeColorAccent1 = 5
-        xlThemeColorAccent2 = 6
-        xlThemeColorAccent3 = 7
-        xlThemeColorAccent4 = 8
-        xlThemeColorAccent5 = 9
-        xlThemeColorAccent6 = 10
-        xlThemeColorHyperlink = 11
-        xlThemeColorFollowedHyperlink = 12
     End Enum
 
     Public Enum XlThemeFont
@@ -179,14 +154,10 @@ Namespace Microsoft.Office.Interop.Excel
     End Enum
 
     Public Enum XlBordersIndex
-        xlDiagonalDown = 5
-        xlDiagonalUp = 6
         xlEdgeLeft = 7
         xlEdgeTop = 8
         xlEdgeBottom = 9
         xlEdgeRight = 10
-        xlInsideVertical = 11
-        xlInsideHorizontal = 12
     End Enum
 
     Public Enum XlColorIndex
@@ -196,14 +167,10 @@ Namespace Microsoft.Office.Interop.Excel
 
     Public Enum XlPlacement
         xlMoveAndSize = 1
-        xlMove = 2
-        xlFreeFloating = 3
     End Enum
 
     Public Enum XlListObjectSourceType
-        xlSrcExternal = 0
         xlSrcRange = 1
-        xlSrcXml = 2
     End Enum
 
     Public Enum XlYesNoGuess
@@ -224,20 +191,14 @@ Namespace Microsoft.Office.Interop.Excel
 
     Public Enum XlPrintLocation
         xlPrintNoComments = -4142
-        xlPrintSheetEnd = 1
-        xlPrintInPlace = 16
     End Enum
 
     Public Enum XlPrintErrors
         xlPrintErrorsDisplayed = 0
-        xlPrintErrorsBlank = 1
-        xlPrintErrorsDash = 2
-        xlPrintErrorsNA = 3
     End Enum
 
     Public Enum Constants
         xlAbove = 0
-        xlBelow = 1
         xlAutomatic = -4105
         xlNone = -4142
         xlSolid = 1
@@ -260,13 +221,6 @@ Namespace Microsoft.Office.Interop.Excel
     End Enum
 
     Public Enum XlCellType
-        xlCellTypeAllFormatConditions = -4172
-        xlCellTypeAllValidation = -4174
-        xlCellTypeBlanks = 4
-        xlCellTypeComments = -4144
-        xlCellTypeConstants = 2
-        xlCellTypeFormulas = -4123
-        xlCellTypeLastCell = 11
         xlCellTypeVisible = 12
     End Enum
 
@@ -276,18 +230,15 @@ Namespace Microsoft.Office.Interop.Excel
     End Enum
 
     Public Enum XlSortDataOption
-        xlSortNormal = 0
         xlSortTextAsNumbers = 1
     End Enum
 
     Public Enum XlSortOrientation
         xlSortColumns = 1
-        xlSortRows = 2
     End Enum
 
     Public Enum XlSortMethod
         xlPinYin = 1
-        xlStroke = 2
     End Enum
 
     Public Enum XlSortOrder
@@ -295,37 +246,14 @@ Namespace Microsoft.Office.Interop.Excel
         xlDescending = 2
     End Enum
 
-    Public Enum XlSortOn
-        xlSortOnValues = 0
-        xlSortOnCellColor = 1
-        xlSortOnFontColor = 2
-    End Enum
-
     Public Enum XlDisplayDrawingObjects
         xlDisplayShapes = -4104
         xlHide = 3
-        xlPlaceholders = 2
     End Enum
 
     Public Enum XlReferenceStyle
         xlA1 = 1
         xlR1C1 = -4150
-    End Enum
-
-    Public Enum XlRangeValueDataType
-        xlRangeValueDefault = 10
-        xlRangeValueXMLSpreadsheet = 11
-        xlRangeValueMSPersistXML = 12
-    End Enum
-
-    Public Enum XlCVError
-        xlErrNull = 2000
-        xlErrDiv0 = 2007
-        xlErrValue = 2015
-        xlErrRef = 2023
-        xlErrName = 2029
-        xlErrNum = 2036
-        xlErrNA = 2042
     End Enum
 
 End Namespace

@@ -7,52 +7,33 @@ Imports CX = ClosedXML.Excel
 Namespace Microsoft.Office.Interop.Excel
 
     Friend Module Format
+        Private ReadOnly HAligns As New Dictionary(Of XlHAlign, XLAlignmentHorizontalValues) From {
+            {XlHAlign.xlHAlignCenter, XLAlignmentHorizontalValues.Center}, {XlHAlign.xlHAlignCenterAcrossSelection, XLAlignmentHorizontalValues.CenterContinuous},
+            {XlHAlign.xlHAlignDistributed, XLAlignmentHorizontalValues.Distributed}, {XlHAlign.xlHAlignFill, XLAlignmentHorizontalValues.Fill},
+            {XlHAlign.xlHAlignJustify, XLAlignmentHorizontalValues.Justify}, {XlHAlign.xlHAlignLeft, XLAlignmentHorizontalValues.Left},
+            {XlHAlign.xlHAlignRight, XLAlignmentHorizontalValues.Right}, {XlHAlign.xlHAlignGeneral, XLAlignmentHorizontalValues.General}}
+
+        Private ReadOnly VAligns As New Dictionary(Of XlVAlign, XLAlignmentVerticalValues) From {
+            {XlVAlign.xlVAlignTop, XLAlignmentVerticalValues.Top}, {XlVAlign.xlVAlignCenter, XLAlignmentVerticalValues.Center},
+            {XlVAlign.xlVAlignDistributed, XLAlignmentVerticalValues.Distributed}, {XlVAlign.xlVAlignJustify, XLAlignmentVerticalValues.Justify},
+            {XlVAlign.xlVAlignBottom, XLAlignmentVerticalValues.Bottom}}
+
         Friend Function FromH(h As XLAlignmentHorizontalValues) As XlHAlign
-            Select Case h
-                Case XLAlignmentHorizontalValues.Center : Return XlHAlign.xlHAlignCenter
-                Case XLAlignmentHorizontalValues.CenterContinuous : Return XlHAlign.xlHAlignCenterAcrossSelection
-                Case XLAlignmentHorizontalValues.Distributed : Return XlHAlign.xlHAlignDistributed
-                Case XLAlignmentHorizontalValues.Fill : Return XlHAlign.xlHAlignFill
-                Case XLAlignmentHorizontalValues.Justify : Return XlHAlign.xlHAlignJustify
-                Case XLAlignmentHorizontalValues.Left : Return XlHAlign.xlHAlignLeft
-                Case XLAlignmentHorizontalValues.Right : Return XlHAlign.xlHAlignRight
-                Case Else : Return XlHAlign.xlHAlignGeneral
-            End Select
+            Return HAligns.First(Function(p) p.Value = h).Key
         End Function
 
         Friend Function ToH(h As Integer) As XLAlignmentHorizontalValues
-            Select Case h
-                Case XlHAlign.xlHAlignCenter : Return XLAlignmentHorizontalValues.Center
-                Case XlHAlign.xlHAlignCenterAcrossSelection : Return XLAlignmentHorizontalValues.CenterContinuous
-                Case XlHAlign.xlHAlignDistributed : Return XLAlignmentHorizontalValues.Distributed
-                Case XlHAlign.xlHAlignFill : Return XLAlignmentHorizontalValues.Fill
-                Case XlHAlign.xlHAlignJustify : Return XLAlignmentHorizontalValues.Justify
-                Case XlHAlign.xlHAlignLeft : Return XLAlignmentHorizontalValues.Left
-                Case XlHAlign.xlHAlignRight : Return XLAlignmentHorizontalValues.Right
-                Case XlHAlign.xlHAlignGeneral : Return XLAlignmentHorizontalValues.General
-                Case Else : Throw XL.ComError("Unable to set the HorizontalAlignment property of the Range class")
-            End Select
+            If Not HAligns.ContainsKey(CType(h, XlHAlign)) Then Throw XL.ComError("Unable to set the HorizontalAlignment property of the Range class")
+            Return HAligns(CType(h, XlHAlign))
         End Function
 
         Friend Function FromV(v As XLAlignmentVerticalValues) As XlVAlign
-            Select Case v
-                Case XLAlignmentVerticalValues.Top : Return XlVAlign.xlVAlignTop
-                Case XLAlignmentVerticalValues.Center : Return XlVAlign.xlVAlignCenter
-                Case XLAlignmentVerticalValues.Distributed : Return XlVAlign.xlVAlignDistributed
-                Case XLAlignmentVerticalValues.Justify : Return XlVAlign.xlVAlignJustify
-                Case Else : Return XlVAlign.xlVAlignBottom
-            End Select
+            Return VAligns.First(Function(p) p.Value = v).Key
         End Function
 
         Friend Function ToV(v As Integer) As XLAlignmentVerticalValues
-            Select Case v
-                Case XlVAlign.xlVAlignTop : Return XLAlignmentVerticalValues.Top
-                Case XlVAlign.xlVAlignCenter : Return XLAlignmentVerticalValues.Center
-                Case XlVAlign.xlVAlignDistributed : Return XLAlignmentVerticalValues.Distributed
-                Case XlVAlign.xlVAlignJustify : Return XLAlignmentVerticalValues.Justify
-                Case XlVAlign.xlVAlignBottom : Return XLAlignmentVerticalValues.Bottom
-                Case Else : Throw XL.ComError("Unable to set the VerticalAlignment property of the Range class")
-            End Select
+            If Not VAligns.ContainsKey(CType(v, XlVAlign)) Then Throw XL.ComError("Unable to set the VerticalAlignment property of the Range class")
+            Return VAligns(CType(v, XlVAlign))
         End Function
 
         Friend Function LineStyleOf(b As XLBorderStyleValues) As Integer
@@ -613,11 +594,6 @@ Namespace Microsoft.Office.Interop.Excel
                 Return All().Count
             End Get
         End Property
-        Default Public ReadOnly Property Item(Index As Integer) As Comment
-            Get
-                Return All()(Index - 1)
-            End Get
-        End Property
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return All().GetEnumerator()
         End Function
@@ -691,11 +667,9 @@ Namespace Microsoft.Office.Interop.Excel
 
     ''' <summary>The hyperlinks of a sheet, or of a range's cells.</summary>
     Public Class Hyperlinks
-        Implements IEnumerable
         Private ReadOnly _sheet As Worksheet
-        Private ReadOnly _rng As Range
-        Friend Sub New(sheet As Worksheet, rng As Range)
-            _sheet = sheet : _rng = rng
+        Friend Sub New(sheet As Worksheet)
+            _sheet = sheet
         End Sub
 
         ''' <summary>An empty Address with a SubAddress links inside the workbook.</summary>
@@ -714,33 +688,6 @@ Namespace Microsoft.Office.Interop.Excel
             _sheet.Book.Saved = False
             Return New Hyperlink(_sheet, a.Row, a.Column)
         End Function
-
-        Private Function All() As List(Of Hyperlink)
-            Return _sheet.X.Hyperlinks.Where(Function(h) h.Cell IsNot Nothing AndAlso (_rng Is Nothing OrElse _rng.Boxes.Any(Function(b) b.Contains(h.Cell.Address.RowNumber, h.Cell.Address.ColumnNumber)))).
-                Select(Function(h) New Hyperlink(_sheet, h.Cell.Address.RowNumber, h.Cell.Address.ColumnNumber)).ToList()
-        End Function
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return All().Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(Index As Object) As Hyperlink
-            Get
-                Return All()(CInt(Index) - 1)
-            End Get
-        End Property
-
-        Public Sub Delete()
-            For Each h In All()
-                h.Delete()
-            Next
-        End Sub
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return All().GetEnumerator()
-        End Function
     End Class
 
     Public Class Hyperlink
@@ -749,35 +696,11 @@ Namespace Microsoft.Office.Interop.Excel
         Friend Sub New(sheet As Worksheet, r As Integer, c As Integer)
             _sheet = sheet : _r = r : _c = c
         End Sub
-        Private ReadOnly Property X As XLHyperlink
-            Get
-                Return _sheet.X.Cell(_r, _c).GetHyperlink()
-            End Get
-        End Property
         Public ReadOnly Property Range As Range
             Get
                 Return New Range(_sheet, New Box(_r, _c, _r, _c))
             End Get
         End Property
-        Public ReadOnly Property Address As String
-            Get
-                Return If(X.IsExternal, X.ExternalAddress.ToString(), "")
-            End Get
-        End Property
-        Public ReadOnly Property SubAddress As String
-            Get
-                Return If(X.IsExternal, "", X.InternalAddress)
-            End Get
-        End Property
-        Public ReadOnly Property ScreenTip As String
-            Get
-                Return X.Tooltip
-            End Get
-        End Property
-        Public Sub Delete()
-            _sheet.X.Cell(_r, _c).SetHyperlink(Nothing)
-            _sheet.Book.Saved = False
-        End Sub
     End Class
 
 End Namespace

@@ -85,8 +85,12 @@ Namespace Microsoft.Office.Interop.Excel
             For Each b In Boxes
                 ' A cell block is styled cell by cell: ClosedXML caches range objects with their own style value,
                 ' so restyling a block again after an enclosing range changed can be lost.
-                If b.IsEntireRows OrElse b.IsEntireCols Then
-                    a(XRange(b).Style)
+                If b.IsEntireRows AndAlso b.IsEntireCols Then
+                    a(X.Style)
+                ElseIf b.IsEntireCols Then
+                    a(X.Columns(b.C1, b.C2).Style)
+                ElseIf b.IsEntireRows Then
+                    a(X.Rows(b.R1, b.R2).Style)
                 Else
                     For Each c In XRange(b).Cells(False) : a(c.Style) : Next
                 End If
@@ -273,15 +277,6 @@ Namespace Microsoft.Office.Interop.Excel
                 ForEachStyle(Sub(st)
                                  If s = "General" Then st.NumberFormat.NumberFormatId = 0 Else st.NumberFormat.Format = s
                              End Sub)
-            End Set
-        End Property
-
-        Public Property NumberFormatLocal As Object
-            Get
-                Return NumberFormat
-            End Get
-            Set(value As Object)
-                NumberFormat = value
             End Set
         End Property
 
@@ -1035,7 +1030,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public ReadOnly Property Hyperlinks As Hyperlinks
             Get
-                Return New Hyperlinks(Sheet, Me)
+                Return New Hyperlinks(Sheet)
             End Get
         End Property
 #End Region

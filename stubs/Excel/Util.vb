@@ -310,6 +310,17 @@ Namespace Microsoft.Office.Interop.Excel
             Return New COMException(message, code)
         End Function
 
+        ''' <summary>A collection's Item(Index): by name (any case) or by 1-based number.</summary>
+        Friend Function Pick(Of T As Class)(list As List(Of T), index As Object, name As Func(Of T, Object)) As T
+            If TypeOf index Is String Then
+                Dim found = list.FirstOrDefault(Function(e) CStr(name(e)).Equals(CStr(index), StringComparison.OrdinalIgnoreCase))
+                If found IsNot Nothing Then Return found
+            ElseIf CInt(index) >= 1 AndAlso CInt(index) <= list.Count Then
+                Return list(CInt(index) - 1)
+            End If
+            Throw New COMException("Subscript out of range", &H8002000B)
+        End Function
+
         Friend Function IsMissing(o As Object) As Boolean
             Return o Is Nothing OrElse o Is Type.Missing OrElse TypeOf o Is System.Reflection.Missing
         End Function

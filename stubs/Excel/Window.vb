@@ -19,13 +19,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         Default Public ReadOnly Property Item(Index As Object) As Window
             Get
-                If TypeOf Index Is String Then
-                    Dim w = _list.FirstOrDefault(Function(e) CStr(e.Caption).Equals(CStr(Index), StringComparison.OrdinalIgnoreCase))
-                    If w IsNot Nothing Then Return w
-                ElseIf CInt(Index) >= 1 AndAlso CInt(Index) <= _list.Count Then
-                    Return _list(CInt(Index) - 1)
-                End If
-                Throw New System.Runtime.InteropServices.COMException("Subscript out of range", &H8002000B)
+                Return XL.Pick(_list, Index, Function(w) w.Caption)
             End Get
         End Property
 
@@ -179,12 +173,6 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
-        Public ReadOnly Property RangeSelection As Range
-            Get
-                Return Selection
-            End Get
-        End Property
-
         Friend Property ActiveCellRange As Range
             Get
                 If ActiveSheetObj Is Nothing Then Return Nothing
@@ -216,7 +204,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public Property DisplayFormulas As Boolean
         Public Property DisplayGridlines As Boolean = True
         Public Property DisplayHeadings As Boolean = True
-        Public Property DisplayWorkbookTabs As Boolean = True
 
         Private _freeze As Boolean
         Private _splitRow, _splitCol As Integer
@@ -323,12 +310,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public Function ScrollWorkbookTabs(Optional Sheets As Object = Nothing, Optional Position As Object = Nothing) As Object
             Return True
         End Function
-
-        Public Function ActivateNext() As Object
-            Dim all = Book.App.WindowsList()
-            If all.Count > 0 Then all((all.IndexOf(Me) + 1) Mod all.Count).Activate()
-            Return True
-        End Function
     End Class
 
     Public Class Panes
@@ -400,10 +381,6 @@ Namespace Microsoft.Office.Interop.Excel
             _wnd.Activate()
             Return True
         End Function
-        Public Sub SmallScroll(Optional Down As Object = Nothing, Optional Up As Object = Nothing, Optional ToRight As Object = Nothing, Optional ToLeft As Object = Nothing)
-            ScrollRow += If(XL.IsMissing(Down), 0, CInt(Down)) - If(XL.IsMissing(Up), 0, CInt(Up))
-            ScrollColumn += If(XL.IsMissing(ToRight), 0, CInt(ToRight)) - If(XL.IsMissing(ToLeft), 0, CInt(ToLeft))
-        End Sub
     End Class
 
 End Namespace

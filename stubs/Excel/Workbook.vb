@@ -87,7 +87,6 @@ Namespace Microsoft.Office.Interop.Excel
         End Property
 
         Public Property Saved As Boolean = True
-        Public Property [ReadOnly] As Boolean
 
         Public ReadOnly Property Application As Application
             Get
@@ -128,12 +127,6 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
-        Public ReadOnly Property Sheets As Sheets
-            Get
-                Return New Sheets(Me)
-            End Get
-        End Property
-
         Public ReadOnly Property ActiveSheet As Object
             Get
                 Return CurrentWindow()?.ActiveSheetObj
@@ -157,12 +150,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property ProtectWindows As Boolean
             Get
                 Return X IsNot Nothing AndAlso X.LockWindows
-            End Get
-        End Property
-
-        Public ReadOnly Property ProtectStructure As Boolean
-            Get
-                Return X IsNot Nothing AndAlso X.LockStructure
             End Get
         End Property
 
@@ -261,9 +248,7 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Enum XlSaveAsAccessMode
-        xlExclusive = 3
         xlNoChange = 1
-        xlShared = 2
     End Enum
 
     ''' <summary>Open workbooks (add-ins are reachable by name but not listed or counted, as in Excel).</summary>
@@ -336,7 +321,6 @@ Namespace Microsoft.Office.Interop.Excel
                 End Try
                 wb = New Workbook(_app, x, name, IO.Path.GetDirectoryName(file), False)
             End If
-            wb.ReadOnly = Not XL.IsMissing([ReadOnly]) AndAlso CBool([ReadOnly])
             All.Add(wb)
             If Not XL.IsMissing(AddToMru) AndAlso CBool(AddToMru) Then _app.RecentFiles.Add(file)
             _app.Shown(wb)
@@ -381,25 +365,9 @@ Namespace Microsoft.Office.Interop.Excel
         End Sub
         Default Public ReadOnly Property Item(Index As Object) As Style
             Get
-                If TypeOf Index Is String Then
-                    Dim s = _list.FirstOrDefault(Function(e) e.Name.Equals(CStr(Index), StringComparison.OrdinalIgnoreCase))
-                    If s IsNot Nothing Then Return s
-                ElseIf CInt(Index) >= 1 AndAlso CInt(Index) <= _list.Count Then
-                    Return _list(CInt(Index) - 1)
-                End If
-                Throw New COMException("Subscript out of range", &H8002000B)
+                Return XL.Pick(_list, Index, Function(s) s.Name)
             End Get
         End Property
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _list.Count
-            End Get
-        End Property
-        Public Function Add(Name As String, Optional BasedOn As Object = Nothing) As Style
-            Dim s = New Style(Me, Name)
-            _list.Add(s)
-            Return s
-        End Function
         Friend Sub Remove(s As Style)
             _list.Remove(s)
         End Sub
@@ -486,11 +454,6 @@ Namespace Microsoft.Office.Interop.Excel
                 Return _list(CInt(Index) - 1)
             End Get
         End Property
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _list.Count
-            End Get
-        End Property
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return _list.GetEnumerator()
         End Function
@@ -510,20 +473,11 @@ Namespace Microsoft.Office.Interop.Excel
 
     ''' <summary>The stand-in's workbooks hold no XML maps (ClosedXML has none to offer), so asking for one fails as in Excel.</summary>
     Public Class XmlMaps
-        Implements IEnumerable
-        Public ReadOnly Property Count As Integer
-            Get
-                Return 0
-            End Get
-        End Property
         Default Public ReadOnly Property Item(Index As Object) As XmlMap
             Get
                 Throw New COMException("Subscript out of range", &H8002000B)
             End Get
         End Property
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return New List(Of XmlMap)().GetEnumerator()
-        End Function
     End Class
 
     Public Class XmlMap
@@ -550,17 +504,7 @@ Namespace Microsoft.Office.Interop.Excel
             _list.Insert(0, New RecentFile(path))
             If _list.Count > Maximum Then _list.RemoveAt(_list.Count - 1)
         End Sub
-        Public Property Maximum As Integer = 50
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _list.Count
-            End Get
-        End Property
-        Default Public ReadOnly Property Item(Index As Integer) As RecentFile
-            Get
-                Return _list(Index - 1)
-            End Get
-        End Property
+        Private Const Maximum = 50
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return _list.GetEnumerator()
         End Function
@@ -571,11 +515,6 @@ Namespace Microsoft.Office.Interop.Excel
             Me.Path = path
         End Sub
         Public ReadOnly Property Path As String
-        Public ReadOnly Property Name As String
-            Get
-                Return IO.Path.GetFileName(Path)
-            End Get
-        End Property
     End Class
 
 End Namespace

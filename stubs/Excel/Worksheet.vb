@@ -215,7 +215,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public ReadOnly Property Hyperlinks As Hyperlinks
             Get
-                Return New Hyperlinks(Me, Nothing)
+                Return New Hyperlinks(Me)
             End Get
         End Property
 
@@ -262,7 +262,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Sub
     End Class
 
-    ''' <summary>A workbook's sheets (Worksheets, Sheets) or a window's selected sheets.</summary>
+    ''' <summary>A workbook's sheets (Worksheets) or a window's selected sheets.</summary>
     Public Class Sheets
         Implements IEnumerable
         Private ReadOnly _book As Workbook
@@ -280,14 +280,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         Default Public ReadOnly Property Item(Index As Object) As Object
             Get
-                Dim l = List
-                If TypeOf Index Is String Then
-                    Dim s = l.FirstOrDefault(Function(e) e.Name.Equals(CStr(Index), StringComparison.OrdinalIgnoreCase))
-                    If s IsNot Nothing Then Return s
-                ElseIf CInt(Index) >= 1 AndAlso CInt(Index) <= l.Count Then
-                    Return l(CInt(Index) - 1)
-                End If
-                Throw New COMException("Subscript out of range", &H8002000B)
+                Return XL.Pick(List, Index, Function(s) s.Name)
             End Get
         End Property
 
@@ -544,13 +537,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         Default Public ReadOnly Property Item(Index As Object) As ListObject
             Get
-                If TypeOf Index Is String Then
-                    Dim l = List.FirstOrDefault(Function(e) e.Name.Equals(CStr(Index), StringComparison.OrdinalIgnoreCase))
-                    If l IsNot Nothing Then Return l
-                ElseIf CInt(Index) >= 1 AndAlso CInt(Index) <= List.Count Then
-                    Return List(CInt(Index) - 1)
-                End If
-                Throw New COMException("Subscript out of range", &H8002000B)
+                Return XL.Pick(List, Index, Function(l) l.Name)
             End Get
         End Property
 
@@ -569,18 +556,11 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Property Name As String
         Public Property ShowAutoFilter As Boolean = True
-        Public Property ShowHeaders As Boolean = True
         Public Property TableStyle As Object
 
         Public ReadOnly Property Range As Range
             Get
                 Return New Range(Sheet, Box)
-            End Get
-        End Property
-
-        Public ReadOnly Property HeaderRowRange As Range
-            Get
-                Return New Range(Sheet, New Box(Box.R1, Box.C1, Box.R1, Box.C2))
             End Get
         End Property
 
@@ -610,10 +590,6 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Sub Delete()
             Range.Clear()
-            Unlist()
-        End Sub
-
-        Public Sub Unlist()
             Sheet.ListObjects.List.Remove(Me)
         End Sub
     End Class

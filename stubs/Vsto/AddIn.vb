@@ -76,12 +76,10 @@ Namespace Microsoft.Office.Tools
             Me.Factory = factory
             Me.serviceProvider = serviceProvider
             Me.PrimaryCookie = primaryCookie
-            Me.Identifier = identifier
         End Sub
 
         Protected ReadOnly Property Factory As Factory
         Protected ReadOnly Property PrimaryCookie As String
-        Protected ReadOnly Property Identifier As String
 
         Public Event Startup As EventHandler
         Public Event Shutdown As EventHandler

@@ -1,7 +1,5 @@
-' Stand-in for the outside assembly Microsoft.Office.Tools: the members that need types of the
-' Office stand-in (Microsoft.Office.Core.IRibbonExtensibility, MsoCTPDockPosition,
-' MsoCTPDockPositionRestrict). Kept out of the build by Microsoft.Office.Tools.vbproj until
-' stubs/Office has those types.
+' Stand-in for the outside assembly Microsoft.Office.Tools: the members that take types of
+' Microsoft.Office.Core (the add-in's ribbon and automation object, a task pane's dock position).
 Imports Microsoft.Office.Core
 
 Namespace Microsoft.Office.Tools
