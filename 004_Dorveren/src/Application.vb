@@ -323,6 +323,8 @@ Public NotInheritable Class Application
         ' Does nothing when not connected; Dispose relies on this.
         If Me._xlApp Is Nothing Then Exit Sub
         UI.ShutDown()
+        ' The add-in workbook is open in this Excel, not in the next one connected.
+        My.Macros.Unload()
         If Me._versionChecker IsNot Nothing Then
             If Me._versionChecker.IsBusy Then Me._versionChecker.CancelAsync()
             Me._versionChecker.Dispose()
