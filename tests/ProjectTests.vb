@@ -143,6 +143,7 @@ Public Class ProjectTests
         prj.Pairs.AddMatched()
         Dorveren.Application.CalledFromInterop = True
         prj.Execute(True)
+        Dorveren.Application.CalledFromInterop = False
         ' B2 holds 1 in the source and 2 in the target on Alpha and Beta; Gamma and Delta have no partner.
         Dim res = prj.ToInterop.Results
         Assert.Equal(2, res.DifferentContents)

@@ -99,21 +99,6 @@ Public Class Files
     End Property
 
 
-    ''' <summary>
-    ''' The side by its id, as File; callers name it Item or Side.
-    ''' </summary>
-    Public ReadOnly Property Item(id As SideID) As FileSide
-        Get
-            Return File(id)
-        End Get
-    End Property
-
-    Public ReadOnly Property Side(id As SideID) As FileSide
-        Get
-            Return File(id)
-        End Get
-    End Property
-
     Public ReadOnly Property Source As FileSide
         Get
             Return _Sides(0)

@@ -131,13 +131,6 @@ Public Enum ResultStatus
     Outlined = 8
     UpdateErrorSrc = 16
     UpdateErrorTgt = 32
-    ''' <summary>
-    ''' The same bits under the names ResultMiss uses.
-    ''' </summary>
-    UpdatedSource = UpdatedSrc
-    UpdatedTarget = UpdatedTgt
-    NotUpdatedSource = UpdateErrorSrc
-    NotUpdatedTarget = UpdateErrorTgt
 End Enum
 
 

@@ -91,9 +91,9 @@ Public Class ResultMiss : Inherits ObservableBase : Implements IResult
         If idToUpdate = ID Then
 #Enable Warning BC42016
             If _Refs.mapItm.Delete(idToUpdate) Then
-                _Status.SetFlag(If(idToUpdate = SideID.src, ResultStatus.UpdatedSource, ResultStatus.UpdatedTarget), True)
+                _Status.SetFlag(If(idToUpdate = SideID.src, ResultStatus.UpdatedSrc, ResultStatus.UpdatedTgt), True)
             Else
-                _Status.SetFlag(If(idToUpdate = SideID.src, ResultStatus.NotUpdatedSource, ResultStatus.NotUpdatedTarget), True)
+                _Status.SetFlag(If(idToUpdate = SideID.src, ResultStatus.UpdateErrorSrc, ResultStatus.UpdateErrorTgt), True)
             End If
             ' Raising the side's property name tells bindings that this side's status has changed.
             OnPropertyChanged(If(idToUpdate = SideID.src, "Source", "Target"))
@@ -101,9 +101,9 @@ Public Class ResultMiss : Inherits ObservableBase : Implements IResult
             ' AndAlso means Transfer runs only when Insert succeeded. A failed insert is marked
             ' NotUpdated without a transfer attempt.
             If _Refs.mapItm.Insert(idToUpdate) AndAlso _Refs.mapItm.Transfer(idToUpdate) Then
-                _Status.SetFlag(If(idToUpdate = SideID.src, ResultStatus.UpdatedSource, ResultStatus.UpdatedTarget), True)
+                _Status.SetFlag(If(idToUpdate = SideID.src, ResultStatus.UpdatedSrc, ResultStatus.UpdatedTgt), True)
             Else
-                _Status.SetFlag(If(idToUpdate = SideID.src, ResultStatus.NotUpdatedSource, ResultStatus.NotUpdatedTarget), True)
+                _Status.SetFlag(If(idToUpdate = SideID.src, ResultStatus.UpdateErrorSrc, ResultStatus.UpdateErrorTgt), True)
             End If
             OnPropertyChanged(If(idToUpdate = SideID.src, "Source", "Target"))
         End If

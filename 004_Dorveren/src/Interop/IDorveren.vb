@@ -51,12 +51,12 @@ Namespace Interop
             With base
                 If NoArrange Then .Project.PreventArrange = True
                 .Clear()
-                .Item(SideID.src).Name = FileName0
-                .Item(SideID.tgt).Name = FileName1
+                .File(SideID.src).Name = FileName0
+                .File(SideID.tgt).Name = FileName1
                 If Not .IsValid Then _
                     Throw New ArgumentException("File load error:" & vbLf &
-                                                 "File0 valid? " & vbTab & .Item(SideID.src).IsValid & vbLf &
-                                                 "File1 valid? " & vbTab & .Item(SideID.tgt).IsValid)
+                                                 "File0 valid? " & vbTab & .File(SideID.src).IsValid & vbLf &
+                                                 "File1 valid? " & vbTab & .File(SideID.tgt).IsValid)
             End With
         End Sub
 
@@ -219,8 +219,8 @@ Namespace Interop
                     hwnds.Add(xl.Handle)
                 Else
                     With DirectCast(UI.mgr, UX.WndManager)
-                        hwnds.Add(base.ActiveProject.Files.Item(SideID.tgt).WindowHandleApp)
-                        hwnds.Add(base.ActiveProject.Files.Item(SideID.src).WindowHandleApp)
+                        hwnds.Add(base.ActiveProject.Files.File(SideID.tgt).WindowHandleApp)
+                        hwnds.Add(base.ActiveProject.Files.File(SideID.src).WindowHandleApp)
                         hwnds.Add(.Ovl.Handle)
                         hwnds.Add(.Wnd.Handle)
                     End With

@@ -810,7 +810,7 @@ Partial Friend Class ProjectControl
                 ' e.Parameter names the side (SideID.src or SideID.tgt). Setting Name opens the
                 ' workbook there. A Nothing Workbook means the open failed and errMessage is
                 ' shown.
-                With Project.Files.Side(CType(e.Parameter, SideID))
+                With Project.Files.File(CType(e.Parameter, SideID))
                     .Name = fname
                     If .Workbook Is Nothing Then
                         UI.Msg($"Error:{vbLf}{.errMessage}", UI.Owner.Excel, MessageBoxImage.Hand, MessageBoxButton.OK, MessageBoxResult.OK, "Dorveren 11")
