@@ -108,6 +108,19 @@ Public Class CompareTests
     End Sub
 
     <Fact>
+    Public Sub DatabaseGroupOptionSortsUnmatchedRowsBelowTheMatchedOnes()
+        Dim prj = Open(Keyed({0, 1, 2, 3}, 30), Keyed({3, 2, 0}, 33), "1")
+        prj.Pairs(0).DBOptions = DBOptionFlag.Group
+        prj.Execute(True)
+        ' Group's helper column goes left of the key range at column A and is removed again.
+        ' The source is regrouped to K1, K3, K4, K2: K3 is row 3 on both sides, the missing K2 row 5.
+        Assert.Equal({"$C$3|$C$3"}, Found(prj, ResultType.DifferentContent))
+        Dim miss = prj.Pairs(0).Results(ResultType.NotSet).OfType(Of ResultMiss).Single
+        Assert.Equal("$5:$5|K2", miss.Source.Adr & "|" & miss.Source.Val)
+        prj.Close(True)
+    End Sub
+
+    <Fact>
     Public Sub SparseSheetIsCompared()
         ' Only A1 and B2 filled: column B links on a later pass of the column linker.
         Dim prj = Open(Book(Sub(ws)

@@ -25,6 +25,7 @@ Namespace Microsoft.Office.Interop.Excel
             Me.Boxes = boxes.ToList()
             Me.Kind = kind
             If Me.Boxes.Count = 0 Then Throw XL.ComError("No cells were found.")
+            sheet.Track(Me)
         End Sub
 
         Friend Sub New(sheet As Worksheet, b As Box, Optional kind As RangeKind = RangeKind.Cells)
@@ -807,16 +808,18 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
 
         Public Function Insert(Optional Shift As Object = Nothing, Optional CopyOrigin As Object = Nothing) As Object
-            For Each b In Boxes
+            For i = 0 To Boxes.Count - 1
+                Dim b = Boxes(i), down = b.IsEntireRows OrElse (Not b.IsEntireCols AndAlso ShiftsDown(Shift, b))
                 If b.IsEntireRows Then
                     X.Row(b.R1).InsertRowsAbove(b.Rows)
                 ElseIf b.IsEntireCols Then
                     X.Column(b.C1).InsertColumnsBefore(b.Cols)
-                ElseIf ShiftsDown(Shift, b) Then
+                ElseIf down Then
                     XRange(b).InsertRowsAbove(b.Rows)
                 Else
                     XRange(b).InsertColumnsBefore(b.Cols)
                 End If
+                Sheet.Shift(b, down, False)
             Next
             Dirty()
             Return True
@@ -831,6 +834,7 @@ Namespace Microsoft.Office.Interop.Excel
                 Else
                     XRange(b).Delete(If(ShiftsDown(Shift, b), XLShiftDeletedCells.ShiftCellsUp, XLShiftDeletedCells.ShiftCellsLeft))
                 End If
+                Sheet.Shift(b, b.IsEntireRows OrElse (Not b.IsEntireCols AndAlso ShiftsDown(Shift, b)), True)
             Next
             Sheet.ListObjects.Forget(Me)
             Dirty()

@@ -43,6 +43,26 @@ Namespace Microsoft.Office.Interop.Excel
             result = New Box(r1, c1, r2, c2)
             Return True
         End Function
+        ''' <summary>This box after the cells of s are inserted or deleted (shifting rows when rows, else columns), moved as Excel moves a reference.</summary>
+        Public Function Shifted(s As Box, rows As Boolean, del As Boolean) As Box
+            ' Only a box lying within the shifted band moves; one spanning the whole sheet that way stays.
+            If If(rows, C1 < s.C1 OrElse C2 > s.C2, R1 < s.R1 OrElse R2 > s.R2) Then Return Me
+            Dim a1 = If(rows, R1, C1), a2 = If(rows, R2, C2), s1 = If(rows, s.R1, s.C1), s2 = If(rows, s.R2, s.C2)
+            Dim max = If(rows, XL.MaxRow, XL.MaxCol), n = s2 - s1 + 1, len = a2 - a1 + 1
+            If a1 = 1 AndAlso a2 = max Then Return Me
+            If Not del Then
+                If a1 >= s1 Then a1 += n
+                If a2 >= s1 Then a2 = Math.Min(a2 + n, max)
+            ElseIf a1 > s2 Then
+                a1 -= n : a2 -= n
+            Else
+                Dim k = Math.Max(0, Math.Min(a2, s2) - Math.Max(a1, s1) + 1)
+                If k = len Then Return Me ' wholly deleted: Excel leaves no cells to point at
+                a1 = Math.Min(a1, s1) : a2 = a1 + len - k - 1
+            End If
+            If a1 > max Then Return Me
+            Return If(rows, New Box(a1, C1, a2, C2), New Box(R1, a1, R2, a2))
+        End Function
     End Structure
 
     Friend Module XL

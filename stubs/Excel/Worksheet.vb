@@ -22,6 +22,30 @@ Namespace Microsoft.Office.Interop.Excel
             Tab = New Tab(Me)
         End Sub
 
+        Private ReadOnly _live As New List(Of WeakReference(Of Range))
+        Private _pruneAt As Integer = 4096
+
+        ''' <summary>Keeps the sheet's ranges so that inserted and deleted cells move them, as in Excel.</summary>
+        Friend Sub Track(r As Range)
+            If _live.Count >= _pruneAt Then
+                _live.RemoveAll(Function(w) Not w.TryGetTarget(Nothing))
+                _pruneAt = Math.Max(4096, _live.Count * 2)
+            End If
+            _live.Add(New WeakReference(Of Range)(r))
+        End Sub
+
+        ''' <summary>Moves every live range of the sheet for the cells of b inserted or deleted (rows when rows, else columns).</summary>
+        Friend Sub Shift(b As Box, rows As Boolean, del As Boolean)
+            For Each w In _live
+                Dim r As Range = Nothing
+                If w.TryGetTarget(r) Then
+                    For i = 0 To r.Boxes.Count - 1
+                        r.Boxes(i) = r.Boxes(i).Shifted(b, rows, del)
+                    Next
+                End If
+            Next
+        End Sub
+
         ''' <summary>The box of all used cells (values, formats, comments, merges), or Nothing on an empty sheet.</summary>
         Friend Function UsedBox() As Box?
             Dim r = X.RangeUsed(XLCellsUsedOptions.All)
