@@ -140,4 +140,34 @@ Public Class ConsoleTests
         Assert.Contains("Done!", log)
     End Sub
 
+    <Fact>
+    Public Sub ANegativeReportSkipsThePairWithoutDifferences()
+        Dorveren.Application.Instance.ExcelInstance = Nothing
+        Dim prc As New Processor
+        Dim text As String
+        prc.Start()
+        Try
+            For Each f In {"x/one", "x/two", "y/one", "y/two"}
+                Dim wb = Dorveren.Application.Instance.ExcelInstance.Workbooks.Add()
+                Dim ws As Microsoft.Office.Interop.Excel.Worksheet = wb.Worksheets(1)
+                ws.Range("A1").Value2 = If(f = "y/one", 2, 1)
+                Directory.CreateDirectory(Path.Combine(dir, Path.GetDirectoryName(f)))
+                wb.SaveAs(Path.Combine(dir, f & ".xlsx"))
+                wb.Close(False)
+            Next
+            With prc.Batch
+                .Dir = dir
+                .Src = "x"
+                .Tgt = "y"
+                .Rep = "b"
+                .Report = CType(-1, ReportType)
+            End With
+            text = Output(Sub() Call New BatchCompare(prc.Batch).Compare(False))
+        Finally
+            prc.Close(False)
+        End Try
+        Assert.Contains("Report skipped.", text)
+        Assert.Equal({"dorveren_one_one_"}, Directory.GetFiles(Path.Combine(dir, "b"), "Dorveren_*.xlsx").Select(Function(f) Path.GetFileName(f).Substring(0, 17).ToLower))
+    End Sub
+
 End Class

@@ -550,8 +550,9 @@ Public Class Project
         Next
     End Sub
 
-    ''' <summary>Builds the report Settings.Report selects.</summary>
+    ''' <summary>Builds the report Settings.Report selects; a negative one only where something differs.</summary>
     Public Sub DoReport()
+        If _settings.Report < 0 AndAlso Not _pairs.Any(Function(p) p.Results(ResultType.NotSet).Any) Then Exit Sub
         Select Case Math.Abs(CInt(_settings.Report))
             Case ReportType.Standard, ReportType.Hyperlinks
                 ReportWorkbook = New Report.Wkb.Report(Me).wkb

@@ -145,12 +145,25 @@ Public Class Settings
     End Property
 
     Private _Report As ReportType
+    ''' <summary>A negative value selects the report of its absolute value, skipped when nothing differs.</summary>
+    <XmlIgnore>
     Public Property Report As ReportType Implements _IVelrerenSettings.Report
         Get
             Return _Report
         End Get
         Set(value As ReportType)
             If _Report <> value Then _Report = value : OnPropertyChanged()
+        End Set
+    End Property
+
+    ''' <summary>Report written as its number, as the negative values have no XmlEnum.</summary>
+    <XmlElement("Report"), EditorBrowsable(EditorBrowsableState.Never)>
+    Public Property ReportCode As Integer
+        Get
+            Return _Report
+        End Get
+        Set(value As Integer)
+            Report = CType(value, ReportType)
         End Set
     End Property
 
