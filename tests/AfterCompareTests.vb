@@ -212,4 +212,27 @@ Public Class AfterCompareTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub CloseAsksInTheUndoDialogAndOkUndoesTheHighlight()
+        Dim prj = Changed()
+        prj.Settings.Highlight = HighlightType.Standard
+        prj.Execute(True)
+        Dim p = prj.Pairs(0)
+        Dim keep = Dorveren.My.Settings.UndoHighlighting
+        ' The dialog is modal: the timer ticks in its message loop and presses OK.
+        Using t As New System.Windows.Forms.Timer With {.Interval = 200, .Enabled = True}
+            AddHandler t.Tick, Sub() System.Windows.Forms.Application.OpenForms.OfType(Of UndoDialog).FirstOrDefault()?.btn.PerformClick()
+            Try
+                Dorveren.My.Settings.UndoHighlighting = UndoResponse.Ask
+                Dorveren.Application.CalledFromInterop = False
+                prj.Close(False)
+            Finally
+                Dorveren.My.Settings.UndoHighlighting = keep
+            End Try
+        End Using
+        Assert.Empty(Fills(p.Source))
+        Assert.Equal({"$A$6", "$B$4"}, Fills(p.Target).Keys.OrderBy(Function(k) k))
+        prj.Close(True)
+    End Sub
+
 End Class

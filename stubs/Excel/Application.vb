@@ -10,20 +10,17 @@ Namespace Microsoft.Office.Interop.Excel
 
     <ComVisible(True), ProgId("Excel.Application")>
     Public Class Application
-        Private Shared _lastHwnd As Integer = &H20000
-
         Public Event WorkbookBeforeClose(Wb As Workbook, ByRef Cancel As Boolean)
         Public Event SheetSelectionChange(Sh As Object, Target As Range)
         Public Event SheetActivate(Sh As Object)
 
         Public Sub New()
             Workbooks = New Workbooks(Me)
-            _lastHwnd += 2
-            Hwnd = _lastHwnd
         End Sub
 
         Public ReadOnly Property Workbooks As Workbooks
         Public ReadOnly Property Version As String = "16.0"
+        ''' <summary>0: the stand-in has no window, so no window call reaches user32.</summary>
         Public ReadOnly Property Hwnd As Integer
         Public ReadOnly Property Ready As Boolean = True
         Public ReadOnly Property CommandBars As New Core.CommandBars

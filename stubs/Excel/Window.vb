@@ -59,17 +59,15 @@ Namespace Microsoft.Office.Interop.Excel
         Private ReadOnly _activeCell As New Dictionary(Of Worksheet, Range)
         Private _caption As Object
         Private _state As XlWindowState = XlWindowState.xlNormal
-        Private Shared _lastHwnd As Integer = &H10000
         Private ReadOnly _panes As New List(Of Pane)
 
         Friend Sub New(book As Workbook)
             Me.Book = book
             ActiveSheetObj = book.SheetList.FirstOrDefault(Function(s) s.Visible = XlSheetVisibility.xlSheetVisible)
-            _lastHwnd += 2
-            hWnd = _lastHwnd
             _panes.Add(New Pane(Me))
         End Sub
 
+        ''' <summary>0, as the application's Hwnd: no window.</summary>
         Public ReadOnly Property hWnd As Integer
 
         Public ReadOnly Property Application As Application
