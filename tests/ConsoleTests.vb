@@ -135,6 +135,7 @@ Public Class ConsoleTests
         End Try
         Assert.Equal(2, Directory.GetFiles(Path.Combine(dir, "b"), "Dorveren_*.xlsx").Length)
         Assert.Equal(2, Directory.GetFiles(Path.Combine(dir, "x"), "velreren*src-*.xlsx").Length)
+        Assert.Equal(2, Directory.GetFiles(dir, "velreren*tgt-* (Copy!) 1.xlsx").Length)
         Dim log = File.ReadAllText(Path.Combine(dir, "run.log"))
         Assert.Contains("Report Saved:", log)
         Assert.Contains("Done!", log)

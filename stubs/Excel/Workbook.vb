@@ -218,8 +218,10 @@ Namespace Microsoft.Office.Interop.Excel
             If Not XL.IsMissing(AddToMru) AndAlso CBool(AddToMru) Then App.RecentFiles.Add(file)
         End Sub
 
+        ''' <summary>Writes a copy, adding .xlsx to a name without an extension as SaveAs does.</summary>
         Public Sub SaveCopyAs(Optional Filename As Object = Nothing)
-            WriteTo(IO.Path.GetFullPath(CStr(Filename)))
+            Dim file = IO.Path.GetFullPath(CStr(Filename))
+            WriteTo(If(IO.Path.GetExtension(file).Length = 0, file & ".xlsx", file))
         End Sub
 
         Public Sub Save()
