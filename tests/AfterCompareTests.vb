@@ -117,6 +117,19 @@ Public Class AfterCompareTests
     End Sub
 
     <Fact>
+    Public Sub ClickingADifferingCellSelectsTheMatchingCellOnTheOtherSide()
+        Dim prj = Changed()
+        prj.Execute(True)
+        Dim p = prj.Pairs(0)
+        ' As the selection handler does: the result under the clicked cell, then its range on the other side.
+        Dim res = p.LocateResult(SideID.src, p.Source.Worksheet.Range("B4"))
+        prj.Window(SideID.tgt).Activate()
+        res.Refs.Ranges(SideID.tgt, True, True).Select()
+        Assert.Equal("$B$4", CStr(prj.Window(SideID.tgt).Selection.Address))
+        prj.Close(True)
+    End Sub
+
+    <Fact>
     Public Sub UpdateCopiesTheSourceValueAndTheDifferenceIsGoneOnTheNextRun()
         Dim prj = Changed()
         prj.Execute(True)

@@ -355,7 +355,7 @@ Public Class Pair
             For Each s As SideID In {SideID.src, SideID.tgt}
                 If TypeOf res.Refs.mapItm IsNot Linkers.LnkMapItem AndAlso res.Refs.mapItm.ID <> s Then Continue For
                 Dim color = sy.Colors.GetColor(res.Type, s)
-                Dim rng As Excel.Range = res.Refs.Ranges(s, TypeOf res.Refs.mapItm IsNot Linkers.LnkMapItem, False)
+                Dim rng As Excel.Range = res.Refs.Ranges(s, True, False)
                 If rng Is Nothing OrElse color Is Nothing Then Continue For
                 If _savedColors(s) Is Nothing Then _savedColors(s) = New Dictionary(Of String, Object)
                 ' Per cell, so a mixed block comes back as it was; Nothing stands for no fill.

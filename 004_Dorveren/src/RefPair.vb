@@ -66,17 +66,15 @@ Public Class RefPair
     End Property
 
     ''' <summary>
-    ''' With whole, the item's block on that side (the cells of a missing row or column, or the
-    ''' linked block); otherwise the one cell of this result. Entire widens the block to the
-    ''' sheet's entire rows or columns of a row or column item.
+    ''' With whole, the item's block on that side (the cells of a missing row or column);
+    ''' otherwise, and always for a cell of a linked block, the one cell of this result. Entire
+    ''' widens the block to the sheet's entire rows or columns of a row or column item.
     ''' </summary>
     Public Function Ranges(id As SideID, whole As Boolean, entire As Boolean) As Excel.Range
         Dim rng As Excel.Range = mapItm(id)
         If rng Is Nothing Then Return Nothing
-        If Not whole Then
-            If TypeOf mapItm Is Linkers.LnkMapItem Then Return CType(rng.Cells(rowPos, colPos), Excel.Range)
-            Return CType(rng.Cells(If(mapItm.row Is Nothing, rowPos, 1), If(mapItm.col Is Nothing, colPos, 1)), Excel.Range)
-        End If
+        If TypeOf mapItm Is Linkers.LnkMapItem Then Return CType(rng.Cells(rowPos, colPos), Excel.Range)
+        If Not whole Then Return CType(rng.Cells(If(mapItm.row Is Nothing, rowPos, 1), If(mapItm.col Is Nothing, colPos, 1)), Excel.Range)
         If entire AndAlso TypeOf mapItm Is Linkers.RowMapItem Then Return rng.EntireRow
         If entire AndAlso TypeOf mapItm Is Linkers.ColMapItem Then Return rng.EntireColumn
         Return rng
