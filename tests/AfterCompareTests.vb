@@ -182,8 +182,6 @@ Public Class AfterCompareTests
                                         For r = 1 To 8 : ws.Cell(r, 2).Value = "new" & r : Next
                                     End Sub)
         Dim prj = CompareTests.Open(CompareTests.Book(AddressOf CompareTests.Stock), tgt)
-        ' The host loads the add-in's macros (inserted cells are coloured by SetColorsByAddr).
-        Dorveren.My.Macros.Load()
         prj.Settings.Highlight = HighlightType.Standard
         prj.Execute(True)
         Dim p = prj.Pairs(0)

@@ -5,12 +5,12 @@ Imports Excel = Microsoft.Office.Interop.Excel
 
 Public Class ReportTests
 
-    ''' <summary>Two one-sheet workbooks that differ in A2 (text) and B3 (number), compared with the given report.</summary>
-    Private Shared Function Compare(report As ReportType, ByRef dir As String) As Project
+    ''' <summary>Two one-sheet workbooks src{name}.xlsx and tgt{name}.xlsx in a new folder dir that differ in A2 (text) and B3 (number).</summary>
+    Private Shared Function Books(name As String, ByRef dir As String) As String()
         dir = Path.Combine(Path.GetTempPath(), "dorveren-report-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dir)
         ' Names differ per test: a workbook of the same name still open would be loaded as a copy.
-        Dim files = {Path.Combine(dir, $"src{report}.xlsx"), Path.Combine(dir, $"tgt{report}.xlsx")}
+        Dim files = {Path.Combine(dir, $"src{name}.xlsx"), Path.Combine(dir, $"tgt{name}.xlsx")}
         For i = 0 To 1
             Using wb As New XLWorkbook()
                 Dim ws = wb.Worksheets.Add("Stock")
@@ -20,11 +20,14 @@ Public Class ReportTests
                 wb.SaveAs(files(i))
             End Using
         Next
+        Return files
+    End Function
 
+    ''' <summary>The two workbooks of Books compared with the given report.</summary>
+    Private Shared Function Compare(report As ReportType, ByRef dir As String) As Project
+        Dim files = Books(report.ToString, dir)
         Dim sy = Dorveren.Application.Instance
         If sy.ExcelInstance Is Nothing Then sy.ExcelInstance = New Excel.Application
-        ' The report takes its style names from the add-in and marks changed text with its WriteDiffs.
-        Dorveren.My.Macros.Load()
         sy.Settings.ReportFolder = dir
         Project.Create()
         Dim prj = sy.ActiveProject
@@ -61,6 +64,23 @@ Public Class ReportTests
             prj.ReportWorkbook?.Close(False)
             prj.Close(True)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub BatchReportThroughTheApiListsTheDifferences()
+        ' The API's Excel connected afresh, as the add-in connects it; RunBatch runs BatchCompare after its licence check.
+        Dim sy = Dorveren.Application.Instance
+        sy.ExcelInstance = Nothing
+        sy.ExcelInstance = New Excel.Application
+        Dim dir As String = Nothing
+        Books("Batch", dir)
+        Dim bt As New Dorveren.Interop.Batch(Nothing) With {.Dir = dir, .Src = "srcBatch.xlsx", .Tgt = "tgtBatch.xlsx", .Rep = dir, .Report = ReportType.Standard}
+        Dim cmp As New BatchCompare(bt)
+        cmp.Compare(True)
+        cmp.ShutDown()
+        ' The report takes its style names from the add-in; without it only the summary is written.
+        Dim r = Rows(Directory.GetFiles(dir, "Dorveren_*.xlsx").Single)
+        Assert.Contains(r, Function(e) e(0) = "$B$3" AndAlso e(1) = "$B$3" AndAlso e(4) = "20" AndAlso e(5) = "25")
     End Sub
 
     <Fact>

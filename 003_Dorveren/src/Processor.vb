@@ -61,7 +61,6 @@ Public Class Processor
         xlApp = New Excel.Application
         Try
             Dorveren.Application.Instance.ExcelInstance = xlApp
-            My.Macros.Load()
         Catch
             Close(False)
             Throw

@@ -317,6 +317,8 @@ Public NotInheritable Class Application
         ClipboardStopCollecting(Me._xlApp)
         Me.UILanguage = My.Settings.Language
         My.Globals.intlSeps = Separators(My.Globals.xl)
+        ' The add-in's macros and styles, which every compare job and report needs; Disconnect unloads them.
+        My.Macros.Load()
     End Sub
 
     Friend Sub Disconnect()

@@ -108,8 +108,6 @@ Public Module UI
     ''' </summary>
     Private Sub Initialize()
         If mgr IsNot Nothing Then Return
-        ' The add-in's macros (colouring, report comments) are needed by every compare job.
-        My.Macros.Load()
         If System.Windows.Application.Current Is Nothing Then
             ' The constructor makes it Application.Current.
             Dim wpfApp As New Wpf.Application
