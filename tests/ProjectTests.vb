@@ -154,6 +154,15 @@ Public Class ProjectTests
     End Sub
 
     <Fact>
+    Public Sub InteropSaveWithoutANameIsRefused()
+        Dim files As String() = Nothing
+        Dim prj = NewProject(files)
+        Assert.Throws(Of ArgumentException)(Sub() prj.ToInterop.Save(""))
+        Assert.False(Dorveren.Application.CalledFromInterop)
+        prj.Close(True)
+    End Sub
+
+    <Fact>
     Public Sub SavedProjectOpensWithTheSameFilesPairsAndSettings()
         Dim files As String() = Nothing
         Dim prj = NewProject(files)

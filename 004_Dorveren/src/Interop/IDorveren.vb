@@ -556,7 +556,12 @@ Namespace Interop
 
         Public Sub Save(FileName As String) Implements _IVelrerenProject.Save
             If IsDisposed Then Throw New ObjectDisposedException("Project")
-            base.Save(FileName)
+            Try
+                Dorveren.Application.CalledFromInterop = True
+                base.Save(FileName)
+            Finally
+                Dorveren.Application.CalledFromInterop = False
+            End Try
         End Sub
 
         Public Sub Close(CloseFiles As Boolean, Optional DisplayUndo As Boolean = False) Implements _IVelrerenProject.Close
