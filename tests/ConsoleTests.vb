@@ -86,6 +86,15 @@ Public Class ConsoleTests
     End Sub
 
     <Fact>
+    Public Sub BatchSaveWritesItsSettingsIntoDir()
+        Dim bt As New Dorveren.Interop.Batch(Nothing) With {.Dir = dir, .Highlight = HighlightType.WithReset}
+        Output(AddressOf bt.Save)
+        Dim xml = XDocument.Load(Path.Combine(dir, "batch.xml")).Root
+        Assert.Equal(bt.Dir, xml.Element("Dir").Value)
+        Assert.Equal("2", xml.Element("Highlight").Value)
+    End Sub
+
+    <Fact>
     Public Sub CompareWithoutDeveloperLicenceIsRefusedAndLogged()
         ' The console owns the one Excel it starts: drop the instance another test class connected.
         Dorveren.Application.Instance.ExcelInstance = Nothing

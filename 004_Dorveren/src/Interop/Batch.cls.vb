@@ -260,6 +260,7 @@ Public Class Batch
     ''' </summary>
     ''' <remarks>Pay no attention until value is attached.
     ''' </remarks>
+    <XmlIgnore>
     Public Property CurrentProject As _IVelrerenProject Implements _IVelrerenBatch.CurrentProject
         Get
             Return _current
@@ -289,6 +290,11 @@ Public Class Batch
             Dir = My.Computer.FileSystem.SpecialDirectories.MyDocuments
         End If
         InitBase()
+    End Sub
+
+    ''' <summary>For the XmlSerializer of Save.</summary>
+    Private Sub New()
+        Me.New(Nothing)
     End Sub
 
     ''' <summary>
