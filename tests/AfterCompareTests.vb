@@ -89,6 +89,29 @@ Public Class AfterCompareTests
     End Sub
 
     <Fact>
+    Public Sub HighlightNoneAndOutlineOffUndoWhatTheRunDid()
+        Dim prj = Changed()
+        prj.Settings.Highlight = HighlightType.Standard
+        prj.Settings.Outline = OutlineFlag.Enabled Or OutlineFlag.IdenticalRows
+        prj.Execute(True)
+        Dim p = prj.Pairs(0)
+        Assert.True(prj.HasHighlights AndAlso prj.HasOutlines)
+        ' The ribbon's undo-highlight command sets None and its split button runs DoHighlight.
+        prj.Settings.Highlight = HighlightType.None
+        prj.DoHighlight()
+        Assert.Empty(Fills(p.Source))
+        Assert.Equal({"$A$6", "$B$4"}, Fills(p.Target).Keys.OrderBy(Function(k) k))
+        ' Unchecking Enabled in the outline popup runs DoOutline as the popup closes.
+        prj.Settings(OutlineFlag.Enabled) = False
+        prj.DoOutline()
+        For Each s In {SideID.src, SideID.tgt}
+            Assert.All(Enumerable.Range(1, 7), Sub(r) Assert.Equal(1, CInt(p(s).Worksheet.Rows(r).OutlineLevel)))
+        Next
+        Assert.False(prj.HasHighlights OrElse prj.HasOutlines)
+        prj.Close(True)
+    End Sub
+
+    <Fact>
     Public Sub LocateMapsRowsAcrossAnInsertedRowAndFindsTheResult()
         Dim tgt = CompareTests.Book(Sub(ws)
                                         CompareTests.Stock(ws)

@@ -560,17 +560,25 @@ Public Class Project
         End Select
     End Sub
 
+    ''' <summary>Highlights the pairs to do; None (also the undo command's tag) undoes their highlight.</summary>
     Public Sub DoHighlight()
-        If _settings.Highlight = HighlightType.None Then Exit Sub
         For Each p In TodoList()
-            If p.IsMapped Then p.Highlight()
+            If _settings.Highlight = HighlightType.None Then
+                If p.Results.Status.IsHighlighted Then p.UndoHighlight()
+            ElseIf p.IsMapped Then
+                p.Highlight()
+            End If
         Next
     End Sub
 
+    ''' <summary>Outlines the pairs to do; with outlining off, ungroups what it outlined.</summary>
     Public Sub DoOutline()
-        If Not _settings.OutlineIsActive Then Exit Sub
         For Each p In TodoList()
-            p.Outline(_settings.Outline)
+            If _settings.OutlineIsActive Then
+                p.Outline(_settings.Outline)
+            ElseIf p.Results.Status.IsOutlined Then
+                p.UndoOutline()
+            End If
         Next
     End Sub
 #End Region
