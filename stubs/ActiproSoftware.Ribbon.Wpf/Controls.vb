@@ -52,7 +52,7 @@ Namespace ActiproSoftware.Windows.Controls.Ribbon.Controls
     End Class
 
     Public Class RecentDocumentMenu
-        Inherits System.Windows.Controls.Control
+        Inherits Menu
 
         Public Shared ReadOnly RecentDocumentManagerProperty As DependencyProperty =
             DependencyProperty.Register("RecentDocumentManager", GetType(RecentDocumentManager), GetType(RecentDocumentMenu))
@@ -86,6 +86,18 @@ Namespace ActiproSoftware.Windows.Controls.Ribbon.Controls
 
     Public Class Button
         Inherits System.Windows.Controls.Control
+
+        ' The command the control sends (the real control is an ICommandSource).
+        Public Shared ReadOnly CommandProperty As DependencyProperty = System.Windows.Controls.Primitives.ButtonBase.CommandProperty.AddOwner(GetType(Button))
+
+        Public Property Command As System.Windows.Input.ICommand
+            Get
+                Return CType(GetValue(CommandProperty), System.Windows.Input.ICommand)
+            End Get
+            Set(value As System.Windows.Input.ICommand)
+                SetValue(CommandProperty, value)
+            End Set
+        End Property
 
         Public Shared ReadOnly ImageSourceSmallProperty As DependencyProperty =
             DependencyProperty.Register("ImageSourceSmall", GetType(ImageSource), GetType(Button))
@@ -171,10 +183,38 @@ Namespace ActiproSoftware.Windows.Controls.Ribbon.Controls
         Inherits System.Windows.Controls.ComboBox
     End Class
 
+    Public Class TextBox
+        Inherits System.Windows.Controls.TextBox
+
+        ' The command the control sends (the real control is an ICommandSource).
+        Public Shared ReadOnly CommandProperty As DependencyProperty = System.Windows.Controls.Primitives.ButtonBase.CommandProperty.AddOwner(GetType(TextBox))
+
+        Public Property Command As System.Windows.Input.ICommand
+            Get
+                Return CType(GetValue(CommandProperty), System.Windows.Input.ICommand)
+            End Get
+            Set(value As System.Windows.Input.ICommand)
+                SetValue(CommandProperty, value)
+            End Set
+        End Property
+    End Class
+
     ''' <summary>A button with a popup; its XAML content is the popup content. Opening and closing raise PopupOpened and PopupClosed.</summary>
     <ContentProperty("PopupContent")>
     Public Class PopupButton
         Inherits System.Windows.Controls.Control
+
+        ' The command the control sends (the real control is an ICommandSource).
+        Public Shared ReadOnly CommandProperty As DependencyProperty = System.Windows.Controls.Primitives.ButtonBase.CommandProperty.AddOwner(GetType(PopupButton))
+
+        Public Property Command As System.Windows.Input.ICommand
+            Get
+                Return CType(GetValue(CommandProperty), System.Windows.Input.ICommand)
+            End Get
+            Set(value As System.Windows.Input.ICommand)
+                SetValue(CommandProperty, value)
+            End Set
+        End Property
 
         Public Shared ReadOnly PopupContentProperty As DependencyProperty =
             DependencyProperty.Register("PopupContent", GetType(Object), GetType(PopupButton))
