@@ -80,10 +80,11 @@ Public Class LicensingTests
         Assert.Contains("NODE", lic.LicDump())
     End Sub
 
+    ' The library is version 11: the server's same version is up to date, a newer one is not.
     <Theory>
-    <InlineData("0.0", True)>
-    <InlineData("9999.0", False)>
-    Public Sub VersionCheckSetsLatestVersion(answer As String, upToDate As Boolean)
+    <InlineData("11.0.0.0", True)>
+    <InlineData("11.1.0.0", False)>
+    Public Sub VersionCheckComparesLibraryVersion11(answer As String, upToDate As Boolean)
         Dim port = FreePort()
         Using VersionServer.Start(port, answer)
             Dorveren.My.MySettings.Default.VersionServerUrl = $"http://127.0.0.1:{port}/scripts/version11.php"
