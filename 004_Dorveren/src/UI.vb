@@ -51,8 +51,7 @@ Public Module UI
         Try
             Initialize()
             XlCloseEmptyAndProtected()
-            ' A disposed project is replaced just like a missing one.
-            If sy.ActiveProject Is Nothing OrElse sy.ActiveProject.IsDisposed Then Project.Create()
+            ' The pane creates or opens the project when it loads (ProjectControl.LoadProject).
             mgr.Show()
         Catch ex As Exception When IsWpfMissing(ex)
             TT("UI", $"Show:no UI:{ex.Message}")
