@@ -22,7 +22,9 @@ Public Class Pairs
     End Sub
 
     Private Sub OnFilePropertyChanged(sender As Object, e As PropertyChangedEventArgs)
-        If e.PropertyName = "Workbook" Then RaiseEvent MatcherSourcesChanged()
+        If e.PropertyName <> "Workbook" Then Return
+        OnPropertyChanged(If(sender Is _project.Files.Source, NameOf(SourceSheets), NameOf(TargetSheets)))
+        RaiseEvent MatcherSourcesChanged()
     End Sub
 
     Public ReadOnly Property Project As Project
@@ -211,6 +213,19 @@ Public Class Pairs
     Friend ReadOnly Property matcher As SheetMatcher
         Get
             Return _matcher
+        End Get
+    End Property
+
+    ''' <summary>The sheets of the source workbook, as the select page's sheet combo lists them.</summary>
+    Public ReadOnly Property SourceSheets As List(Of SheetSide)
+        Get
+            Return _project.Files.Source.SheetList
+        End Get
+    End Property
+
+    Public ReadOnly Property TargetSheets As List(Of SheetSide)
+        Get
+            Return _project.Files.Target.SheetList
         End Get
     End Property
 
