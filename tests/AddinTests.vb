@@ -1,4 +1,7 @@
+Imports System.Reflection
+Imports System.Reflection.Emit
 Imports System.Text.RegularExpressions
+Imports Microsoft.Win32
 Imports Microsoft.Office.Tools
 Imports Microsoft.VisualStudio.Tools.Applications.Runtime
 Imports Dorveren.Interop
@@ -70,6 +73,48 @@ Public Class AddinTests
         AddHandler CType(bt, Batch).Feedback, Sub(type, text) feedback.Add(text)
         Assert.False(api.RunBatch(bt))
         Assert.Contains(feedback, Function(f) f.EndsWith("Requires Developer License"))
+    End Sub
+
+    <Fact>
+    Public Sub CacheCleanupRemovesOnlyTheFolderOfAnOlderBuild()
+        ' A download cache as the registry names it: this build in g\v11, an older Dorveren.dll in g\v10.
+        Dim root = Path.Combine(Path.GetTempPath(), "AddinCache", Guid.NewGuid.ToString("N"))
+        Dim cache = Path.Combine(root, "cache"), host = Path.Combine(root, "host")
+        Dim current = Path.Combine(cache, "g", "v11"), older = Path.Combine(cache, "g", "v10")
+        ' The add-in runs from the cache, in a domain of its own whose base (host) holds the rest with this test.
+        For Each f In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory).Select(AddressOf Path.GetFileName)
+            Dim dest = If(f.StartsWith("Dorveren.Tests"), {host}, If(f.StartsWith("DorverenAddin"), {current}, {host, current}))
+            For Each d In dest
+                Directory.CreateDirectory(d)
+                File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, f), Path.Combine(d, f))
+            Next
+        Next
+        Dim old = AppDomain.CurrentDomain.DefineDynamicAssembly(New AssemblyName("Dorveren") With {.Version = New Version(10, 0, 0, 0)}, AssemblyBuilderAccess.Save, older)
+        old.DefineDynamicModule("Dorveren", "Dorveren.dll")
+        old.DefineVersionInfoResource("Dorveren 10", "10.0.0.0", Nothing, Nothing, Nothing)
+        Directory.CreateDirectory(older)
+        old.Save("Dorveren.dll")
+        Using key = Registry.CurrentUser.CreateSubKey("SOFTWARE\Microsoft\Fusion")
+            key.SetValue("DownloadCacheLocation", cache)
+        End Using
+        Dim domain = AppDomain.CreateDomain("cache", Nothing, New AppDomainSetup With {.ApplicationBase = host})
+        Try
+            domain.SetData("addin", Path.Combine(current, "DorverenAddin.dll"))
+            domain.DoCallBack(AddressOf CleanCacheOfTheCopy)
+        Finally
+            AppDomain.Unload(domain)
+            Using key = Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Fusion", True)
+                key.DeleteValue("DownloadCacheLocation")
+            End Using
+        End Try
+        Assert.True(File.Exists(Path.Combine(current, "DorverenAddin.dll")))
+        Assert.False(Directory.Exists(older))
+        Directory.Delete(root, True)
+    End Sub
+
+    Private Shared Sub CleanCacheOfTheCopy()
+        Dim addin = Assembly.LoadFrom(CStr(AppDomain.CurrentDomain.GetData("addin"))).GetType("Dorveren.Addin.ThisAddIn")
+        addin.GetMethod("CleanCache", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Runtime.Serialization.FormatterServices.GetUninitializedObject(addin), Nothing)
     End Sub
 
 End Class

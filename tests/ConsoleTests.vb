@@ -87,11 +87,13 @@ Public Class ConsoleTests
 
     <Fact>
     Public Sub BatchSaveWritesItsSettingsIntoDir()
-        Dim bt As New Dorveren.Interop.Batch(Nothing) With {.Dir = dir, .Highlight = HighlightType.WithReset}
+        ' A negative report (r=-1: no report when nothing differs) is written as its number.
+        Dim bt As New Dorveren.Interop.Batch(Nothing) With {.Dir = dir, .Highlight = HighlightType.WithReset, .Report = CType(-1, ReportType)}
         Output(AddressOf bt.Save)
         Dim xml = XDocument.Load(Path.Combine(dir, "batch.xml")).Root
         Assert.Equal(bt.Dir, xml.Element("Dir").Value)
         Assert.Equal("2", xml.Element("Highlight").Value)
+        Assert.Equal("-1", xml.Element("Report").Value)
     End Sub
 
     <Fact>

@@ -226,12 +226,24 @@ Public Class Batch
             End If
         End Set
     End Property
+    <XmlIgnore>
     Public Property Report As Dorveren.ReportType Implements _IVelrerenBatch.Report
         Get
             Return base.Settings.Report
         End Get
         Set(value As Dorveren.ReportType)
             base.Settings.Report = value
+        End Set
+    End Property
+
+    ''' <summary>Report written as its number, as Settings writes it: the negative values have no XmlEnum.</summary>
+    <XmlElement("Report"), ComponentModel.EditorBrowsable(ComponentModel.EditorBrowsableState.Never)>
+    Public Property ReportCode As Integer
+        Get
+            Return Report
+        End Get
+        Set(value As Integer)
+            Report = CType(value, Dorveren.ReportType)
         End Set
     End Property
 
