@@ -51,11 +51,13 @@ Namespace ActiproSoftware.Windows.Controls.Ribbon.Controls
         Inherits System.Windows.Controls.Separator
     End Class
 
+    ''' <summary>Lists its manager's Documents, each in a button that sends ApplicationCommands.Open with its document.</summary>
     Public Class RecentDocumentMenu
         Inherits Menu
 
         Public Shared ReadOnly RecentDocumentManagerProperty As DependencyProperty =
-            DependencyProperty.Register("RecentDocumentManager", GetType(RecentDocumentManager), GetType(RecentDocumentMenu))
+            DependencyProperty.Register("RecentDocumentManager", GetType(RecentDocumentManager), GetType(RecentDocumentMenu),
+                New PropertyMetadata(Nothing, Sub(d, e) CType(d, RecentDocumentMenu).ItemsSource = CType(e.NewValue, RecentDocumentManager)?.Documents))
 
         Public Property RecentDocumentManager As RecentDocumentManager
             Get
@@ -65,6 +67,15 @@ Namespace ActiproSoftware.Windows.Controls.Ribbon.Controls
                 SetValue(RecentDocumentManagerProperty, value)
             End Set
         End Property
+
+        Protected Overrides Function GetContainerForItemOverride() As DependencyObject
+            Return New System.Windows.Controls.Button With {.Command = System.Windows.Input.ApplicationCommands.Open}
+        End Function
+
+        Protected Overrides Sub PrepareContainerForItemOverride(element As DependencyObject, item As Object)
+            MyBase.PrepareContainerForItemOverride(element, item)
+            CType(element, System.Windows.Controls.Button).CommandParameter = item
+        End Sub
     End Class
 
     Public Class ButtonGroup

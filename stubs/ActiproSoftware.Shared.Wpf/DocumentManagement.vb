@@ -23,14 +23,14 @@ Namespace ActiproSoftware.Windows.DocumentManagement
     End Class
 
     Public Class DocumentReferenceCollection
-        Inherits Collection(Of IDocumentReference)
+        Inherits ObservableCollection(Of IDocumentReference)
 
         Public Sub AddRange(items As IEnumerable(Of IDocumentReference))
             For Each doc In items
                 Add(doc)
             Next
         End Sub
-        ''' <summary>The stand-in raises no change notifications, so there is nothing to defer.</summary>
+        ''' <summary>The stand-in notifies each change at once, so there is nothing to defer.</summary>
         Public Sub BeginUpdate()
         End Sub
         Public Sub EndUpdate()
