@@ -59,6 +59,8 @@ Partial Friend Class ProjectControl
     Private IsWaiting As Boolean
     Private ReadOnly nagsRandom As New Random()
     Private nags As Integer
+    ''' <summary>A project activated before PostLoad subscribed (COM, BatchCompare), activated by LoadProject.</summary>
+    Private unseenProject As Project
     Private _LoadState As LoadStates = LoadStates.Constructed
     ''' <summary>
     ''' Every Can* handler sets CanExecute only when this is True. Otherwise the event is left
@@ -104,6 +106,7 @@ Partial Friend Class ProjectControl
             AddHandler Dispatcher.ShutdownStarted, AddressOf OnShutdown
             AddHandler My.Globals.sy.ProjectActivate, AddressOf OnProjectActivate
             AddHandler My.Globals.sy.ProjectDispose, AddressOf OnProjectDispose
+            unseenProject = My.Globals.sy.ActiveProject
 
         Catch ex As Exception
             TT("Wpf.ProjectControl", $"PostLoad Exception:{ex.Message}")
@@ -220,7 +223,12 @@ Partial Friend Class ProjectControl
             UI.Monitor.IsEnabled = False
             UI.Scroller.IsEnabled = False
             UI.IsProcessing = True
-            If Project Is Nothing OrElse Project.IsDisposed Then Dorveren.Project.Load()
+            If Project Is Nothing OrElse Project.IsDisposed Then
+                Dorveren.Project.Load()
+            ElseIf Project Is unseenProject Then
+                OnProjectActivate()
+            End If
+            unseenProject = Nothing
             ' Cleared here so that ArrangeWindows in the Finally block lays out the windows.
             Project.PreventArrange = False
         Catch ex As Exception

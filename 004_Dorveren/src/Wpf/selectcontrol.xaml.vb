@@ -130,7 +130,7 @@ Friend Class SelectControl
         WorkbookListManager.Refresh()
 
         Dim cbo As ComboBox = DirectCast(sender, ComboBox)
-        Dim scroller As ScrollViewer = DirectCast(cbo.Template.FindName("dropDownScrollViewer", cbo), ScrollViewer)
+        Dim scroller As ScrollViewer = DirectCast(cbo.Template.FindName("DropDownScrollViewer", cbo), ScrollViewer)
 
         ' Posted to the dispatcher so it runs after this handler returns, once the drop-down has
         ' opened.
