@@ -131,15 +131,15 @@ Partial Public NotInheritable Class ThisAddIn
 
         If obsoletes.Length > 0 Then
           Dim collects As New System.Text.StringBuilder(1024)
-          Dim folders = obsoletes.Select(Function(e) e.Directory).Distinct.ToArray
-          Dim upfolders = obsoletes.Select(Function(e) e.Directory.Parent).Distinct.ToArray
+          Dim folders = obsoletes.Select(Function(e) e.Directory.FullName).Distinct(StringComparer.OrdinalIgnoreCase).Select(Function(n) New DirectoryInfo(n)).ToArray
+          Dim upfolders = obsoletes.Select(Function(e) e.Directory.Parent.FullName).Distinct(StringComparer.OrdinalIgnoreCase).Select(Function(n) New DirectoryInfo(n)).ToArray
 
           ' Each folder holding an obsolete DLL is deleted recursively, including any other files
           ' in it.
           For Each fi In folders
-            collects.AppendLine("  \" & RelativePath(cacheDirectory, fi))
             Try
               fi.Delete(True)
+              collects.AppendLine("  \" & RelativePath(cacheDirectory, fi))
             Catch ex As Exception
             End Try
           Next
@@ -147,9 +147,9 @@ Partial Public NotInheritable Class ThisAddIn
           ' A parent folder is removed only once none of its subfolders remain.
           For Each fi In upfolders
             If fi.Exists AndAlso fi.EnumerateDirectories.Count = 0 Then
-              collects.AppendLine("  \" & RelativePath(cacheDirectory, fi))
               Try
                 fi.Delete(True)
+                collects.AppendLine("  \" & RelativePath(cacheDirectory, fi))
               Catch ex As Exception
               End Try
             End If
@@ -159,9 +159,9 @@ Partial Public NotInheritable Class ThisAddIn
           ' unrelated to the obsolete builds.
           For Each fi In cacheDirectory.GetDirectories
             If fi.EnumerateFiles("*.*", IO.SearchOption.AllDirectories).Count = 0 Then
-              collects.AppendLine("  \" & RelativePath(cacheDirectory, fi))
               Try
                 fi.Delete(True)
+                collects.AppendLine("  \" & RelativePath(cacheDirectory, fi))
               Catch ex As Exception
               End Try
             End If
