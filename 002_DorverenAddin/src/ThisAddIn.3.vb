@@ -21,10 +21,12 @@ Public NotInheritable Class ThisAddIn
   End Sub
 
   ''' <summary>
-  ''' Assumes the engine was created; it is disposed before the smart tags and task panes.
+  ''' Disposes the engine when it was created; it is disposed before the smart tags and task panes.
   ''' </summary>
   Private Sub BeginShutdown()
-    My.Globals.Dorveren.Dispose()
+    If My.Globals.Dorveren IsNot Nothing Then
+      My.Globals.Dorveren.Dispose()
+    End If
   End Sub
 
   ''' <summary>
@@ -141,22 +143,22 @@ Public NotInheritable Class ThisAddIn
           Dim log As New StringBuilder(1024)
           ' Each folder holding an older copy is deleted whole, including any other files inside
           ' it.
-          Dim folderlist = (From fl As DirectoryInfo In (From oc As FileInfo In olderCopies Select oc.Directory).Distinct.ToArray Select fl).ToArray
+          Dim folderlist = olderCopies.Select(Function(oc) oc.Directory.FullName).Distinct(StringComparer.OrdinalIgnoreCase).Select(Function(n) New DirectoryInfo(n)).ToArray
           ' Parent folders are removed only if no subfolders remain after the first pass.
-          Dim toplist = (From fl As DirectoryInfo In (From oc As FileInfo In olderCopies Select oc.Directory.Parent).Distinct.ToArray Select fl).ToArray
+          Dim toplist = olderCopies.Select(Function(oc) oc.Directory.Parent.FullName).Distinct(StringComparer.OrdinalIgnoreCase).Select(Function(n) New DirectoryInfo(n)).ToArray
           For Each dir As DirectoryInfo In folderlist
-            log.AppendLine("  \" & RelativePath(workDirectory, dir))
             Try
               dir.Delete(True)
+              log.AppendLine("  \" & RelativePath(workDirectory, dir))
             Catch ex As Exception
 
             End Try
           Next
           For Each dir In toplist
             If dir.Exists AndAlso dir.EnumerateDirectories.Count = 0 Then
-              log.AppendLine("  \" & RelativePath(workDirectory, dir))
               Try
                 dir.Delete(True)
+                log.AppendLine("  \" & RelativePath(workDirectory, dir))
               Catch ex As Exception
 
               End Try
@@ -166,9 +168,9 @@ Public NotInheritable Class ThisAddIn
           ' held an older copy.
           For Each dir In workDirectory.GetDirectories
             If dir.EnumerateFiles("*.*", SearchOption.AllDirectories).Count = 0 Then
-              log.AppendLine("  \" & RelativePath(workDirectory, dir))
               Try
                 dir.Delete(True)
+                log.AppendLine("  \" & RelativePath(workDirectory, dir))
               Catch ex As Exception
 
               End Try
