@@ -94,6 +94,10 @@ Public Class AddinTests
         old.DefineVersionInfoResource("Dorveren 10", "10.0.0.0", Nothing, Nothing, Nothing)
         Directory.CreateDirectory(older)
         old.Save("Dorveren.dll")
+        Dim old2 = AppDomain.CurrentDomain.DefineDynamicAssembly(New AssemblyName("Dorveren.Core") With {.Version = New Version(10, 0, 0, 0)}, AssemblyBuilderAccess.Save, older)
+        old2.DefineDynamicModule("Dorveren.Core", "Dorveren.Core.dll")
+        old2.DefineVersionInfoResource("Dorveren 10", "10.0.0.0", Nothing, Nothing, Nothing)
+        old2.Save("Dorveren.Core.dll")
         Using key = Registry.CurrentUser.CreateSubKey("SOFTWARE\Microsoft\Fusion")
             key.SetValue("DownloadCacheLocation", cache)
         End Using
@@ -109,6 +113,7 @@ Public Class AddinTests
         End Try
         Assert.True(File.Exists(Path.Combine(current, "DorverenAddin.dll")))
         Assert.False(Directory.Exists(older))
+        Assert.Single(File.ReadAllLines(Path.Combine(cache, "DorverenCleanup.log")).Where(Function(l) l.Contains("v10")))
         Directory.Delete(root, True)
     End Sub
 

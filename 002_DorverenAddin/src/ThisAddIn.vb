@@ -125,27 +125,27 @@ Partial Public NotInheritable Class ThisAddIn
                 If synarr.Length > 0 Then
                     Dim log As New Text.StringBuilder(1024)
                     'add parent directory (version cache level) for each different file version detected into log
-                    Dim dirs = synarr.Select(Function(e) e.Directory).Distinct.ToArray
+                    Dim dirs = synarr.Select(Function(e) e.Directory).GroupBy(Function(d) d.FullName, StringComparer.OrdinalIgnoreCase).Select(Function(g) g.First).ToArray
                     ' Deleting a whole version folder removes that build copy. A delete that fails
                     ' leaves the folder and is not counted.
                     For Each d In dirs
-                        log.AppendLine("  \" & RelativePath(cache, d))
                         Try
                             d.Delete(True)
+                            log.AppendLine("  \" & RelativePath(cache, d))
                             dircount += 1
                         Catch ex As Exception
                         End Try
                     Next
 
                     'add parent directory (version group level) for each directory detected above into log
-                    Dim updirs = synarr.Select(Function(e) e.Directory.Parent).Distinct.ToArray
+                    Dim updirs = synarr.Select(Function(e) e.Directory.Parent).GroupBy(Function(d) d.FullName, StringComparer.OrdinalIgnoreCase).Select(Function(g) g.First).ToArray
                     For Each d In updirs
                         If d.Exists Then 'could have been deleted previously by above loop
                             ' Group folders that still hold another version folder are kept.
                             If d.EnumerateDirectories.Count = 0 Then 'only delete dirs without subdirs
-                                log.AppendLine("  \" & RelativePath(cache, d))
                                 Try
                                     d.Delete(True)
+                                    log.AppendLine("  \" & RelativePath(cache, d))
                                     dircount += 1
                                 Catch ex As Exception
                                 End Try
@@ -157,9 +157,9 @@ Partial Public NotInheritable Class ThisAddIn
                     ' folders that have no files at any depth.
                     For Each c In cache.GetDirectories()
                         If c.EnumerateFiles("*.*", SearchOption.AllDirectories).Count = 0 Then
-                            log.AppendLine("  \" & RelativePath(cache, c))
                             Try
                                 c.Delete(True) 'delete empty root level dirs
+                                log.AppendLine("  \" & RelativePath(cache, c))
                                 dircount += 1
                             Catch ex As Exception
                             End Try
