@@ -52,7 +52,7 @@ Class API_Color
     ''' </remarks>
     Public Shared Function ResetScreenColors() As Integer
         ' First we TRY resetting the foreground color.
-        Dim foregroundResult As Integer = Dorveren.API_Color.NativeMethods.SetColor(ConsoleColor.Gray, Color.Gray)
+        Dim foregroundResult As Integer = Dorveren.API_Color.NativeMethods.SetColor(ConsoleColor.Gray, Color.Silver)
 
         ' If the TRY failed (returned a non-zero error value) we will exit
         ' the function by returning the error value, otherwise we will
