@@ -99,4 +99,20 @@ Public Class LicensingTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AnEmptyVersionAnswerIsAParseErrorAndEndsTheCheck()
+        Dim port = FreePort()
+        Using VersionServer.Start(port, "")
+            Dorveren.My.MySettings.Default.VersionServerUrl = $"http://127.0.0.1:{port}/scripts/version11.php"
+            Dim app = CType(Activator.CreateInstance(GetType(Dorveren.Application), True), Dorveren.Application)
+            Dim done = New Threading.ManualResetEventSlim
+            AddHandler app.PropertyChanged, Sub(s, e) If e.PropertyName = "VersionIsUptodate" Then done.Set()
+            Assert.Null(app.LatestVersion)
+            Assert.True(done.Wait(10000))
+            Assert.Equal(New Version(0, 0, 0, 0), app.LatestVersion)
+            Assert.Equal("Error parsing version info.", app.VersionError)
+            Assert.True(app.VersionIsUptodate)
+        End Using
+    End Sub
+
 End Class

@@ -256,6 +256,9 @@ Public NotInheritable Class Application
                 ' value.
                 _latestVersion = New Version("11.9")
             End Try
+        Else
+            _versionError = "Error parsing version info."
+            _latestVersion = New Version("0.0.0.0")
         End If
 
         With _versionChecker
