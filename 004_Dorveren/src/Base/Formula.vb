@@ -259,7 +259,7 @@ Namespace Base
 
                     n = .tok(m).value.Length
                     Dim t0 As String = .tok(m).value
-                    Dim t1 As String = .fml(1).Substring(iter, n)
+                    Dim t1 As String = .fml(1).Substring(iter, Math.Min(n, .fml(1).Length - iter))
 
                     If t1 <> t0 Then
                         Select Case True
