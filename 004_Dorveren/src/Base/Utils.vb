@@ -330,8 +330,10 @@ Namespace Base
             Dim n As Integer = pos(0).CompareTo(other.pos(0))
             If n = 0 Then n = pos(1).CompareTo(other.pos(1))
             ' On equal positions, equal lengths compare as 0; otherwise a line with a non-zero
-            ' source length sorts after.
-            If n = 0 Then n = If(len(0) = other.len(0) AndAlso len(1) = other.len(1), 0, If(len(0) <> 0, 1, -1))
+            ' source length sorts after, and the source then target lengths decide the rest.
+            If n = 0 Then n = (len(0) <> 0).CompareTo(other.len(0) <> 0)
+            If n = 0 Then n = len(0).CompareTo(other.len(0))
+            If n = 0 Then n = len(1).CompareTo(other.len(1))
             Return n
         End Function
 
