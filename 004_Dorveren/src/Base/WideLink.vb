@@ -14,7 +14,7 @@ Friend Class WideLink
 
     Public Sub New(ByVal src As Integer, ByVal tgt As Integer, ByVal hits As Integer)
         MyBase.New(src, tgt)
-        Me.hits = hits
+        Me.hits = hits * 1000
         nulls = nulls
         types = types
     End Sub
