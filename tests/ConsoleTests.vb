@@ -182,4 +182,40 @@ Public Class ConsoleTests
         Assert.Equal({"dorveren_one_one_"}, Directory.GetFiles(Path.Combine(dir, "b"), "Dorveren_*.xlsx").Select(Function(f) Path.GetFileName(f).Substring(0, 17).ToLower))
     End Sub
 
+    <Fact>
+    Public Sub AReportThatThrowsLeavesNoProjectOpenNorInteropSetNorTheReportFolderMoved()
+        Dorveren.Application.Instance.ExcelInstance = Nothing
+        Dim prc As New Processor
+        Dim folder = Dorveren.My.Settings.ReportFolder
+        Dim template = Dorveren.My.Settings.ReportTemplate
+        prc.Start()
+        Try
+            For Each f In {"x/one", "y/one"}
+                Dim wb = Dorveren.Application.Instance.ExcelInstance.Workbooks.Add()
+                Directory.CreateDirectory(Path.Combine(dir, Path.GetDirectoryName(f)))
+                wb.SaveAs(Path.Combine(dir, f & ".xlsx"))
+                wb.Close(False)
+            Next
+            ' Under interop a missing template makes the XML workbook report throw inside Execute.
+            Dorveren.My.Settings.ReportTemplate = Path.Combine(dir, "missing.xltx")
+            With prc.Batch
+                .Dir = dir
+                .Src = "x"
+                .Tgt = "y"
+                .Rep = "b"
+                .Report = ReportType.XmlWorkbook
+            End With
+            Dim text = Output(Sub() Call New BatchCompare(prc.Batch).Compare(False))
+            Assert.Contains("Report template not found", text)
+            Assert.False(Dorveren.Application.CalledFromInterop)
+            Assert.True(Dorveren.Application.Instance.ActiveProject.IsDisposed)
+            Assert.Equal(folder, Dorveren.My.Settings.ReportFolder)
+        Finally
+            Dorveren.My.Settings.ReportTemplate = template
+            Dorveren.My.Settings.ReportFolder = folder
+            Dorveren.Application.CalledFromInterop = False
+            prc.Close(False)
+        End Try
+    End Sub
+
 End Class

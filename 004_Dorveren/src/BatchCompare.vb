@@ -137,6 +137,12 @@ Friend Class BatchCompare
             msg &= vbCrLf & "Full exception details saved in " & vbCrLf & errfile
             batch.OnFeedback(Interop.FeedbackType.error, msg)
 
+            If Project IsNot Nothing AndAlso Not Project.IsDisposed Then
+                Project.UndoOverride = False
+                Project.Close(True)
+                Project.Dispose()
+            End If
+
         End Try
 
     End Sub
@@ -187,6 +193,12 @@ Friend Class BatchCompare
             Dim errfile = DumpError(cx)
             msg &= vbCrLf & "Full exception details saved in " & vbCrLf & errfile
             batch.OnFeedback(Interop.FeedbackType.error, msg)
+
+            If Project IsNot Nothing AndAlso Not Project.IsDisposed Then
+                Project.UndoOverride = False
+                Project.Close(True)
+                Project.Dispose()
+            End If
 
         End Try
 
@@ -288,179 +300,187 @@ Friend Class BatchCompare
             GoTo closing
         End Try
 
-        With Project
+        Try
+            With Project
 
-            ' Cloned per pair so each pair starts from the same template settings.
-            .Settings.CloneFrom(template.Settings)
+                ' Cloned per pair so each pair starts from the same template settings.
+                .Settings.CloneFrom(template.Settings)
 
-            .Files.Source.Name = src
-            .Files.Target.Name = tgt
+                .Files.Source.Name = src
+                .Files.Target.Name = tgt
 
-            If Not .Files.IsValid Then
-                batch.OnFeedback(Interop.FeedbackType.error, "Can't load files for this project.")
-                GoTo closing
-            End If
+                If Not .Files.IsValid Then
+                    batch.OnFeedback(Interop.FeedbackType.error, "Can't load files for this project.")
+                    GoTo closing
+                End If
 
-            Select Case batch.Report
-                ' Both the Interop and the local enum values are accepted.
-                Case Interop.ReportType.XmlOnly, Interop.ReportType.XmlWorkbook, ReportType.XmlOnly, ReportType.XmlWorkbook
-                    If Not String.IsNullOrEmpty(batch.Rep(False)) Then
-                        My.Settings.ReportFolder = batch.Rep(True)
-                    End If
-            End Select
-
-            .Pairs.MatchInclude = template.Pairs.MatchInclude
-            .Pairs.MatchProperty = template.Pairs.MatchProperty
-            .Pairs.MatchScope = template.Pairs.MatchScope
-            .Pairs.PasswordList = template.Pairs.PasswordList
-            Dim hasErrors As Boolean
-            ' A template pair that fails to add is reported and skipped. The remaining pairs
-            ' are still added.
-            If template.Pairs.Count > 0 Then
-                'add pairs from template
-                For Each pair In template.Pairs
-                    Try
-                        If Not pair.IsDB Then
-                            .Pairs.Add(pair.Source.SheetName, pair.Target.SheetName, pair.Source.RangeAddr, pair.Target.RangeAddr, pair.WSOptions, Nothing, Nothing, Nothing)
-                        Else
-                            .Pairs.Add(pair.Source.SheetName, pair.Target.SheetName, pair.Source.RangeAddr, pair.Target.RangeAddr, Nothing, pair.DBKeys, pair.DBRow, pair.DBOptions)
+                Select Case batch.Report
+                    ' Both the Interop and the local enum values are accepted.
+                    Case Interop.ReportType.XmlOnly, Interop.ReportType.XmlWorkbook, ReportType.XmlOnly, ReportType.XmlWorkbook
+                        If Not String.IsNullOrEmpty(batch.Rep(False)) Then
+                            My.Settings.ReportFolder = batch.Rep(True)
                         End If
-                    Catch ex As Exception
-                        hasErrors = True
-                        batch.OnFeedback(Interop.FeedbackType.error, $"Pair is invalid: {pair.Source.SheetName} / {pair.Target.SheetName}")
-                    End Try
-                Next
-            End If
-            ' Auto-matching runs only when the template gave no pairs and none failed. If any
-            ' template pair failed and none were added, the error below is reported.
-            If .Pairs.Count = 0 And Not hasErrors Then .Pairs.AddMatched()
-            If .Pairs.Count = 0 Then
-                batch.OnFeedback(Interop.FeedbackType.error, "No matched worksheets found.")
-                GoTo closing
-            End If
+                End Select
 
-            Application.CalledFromInterop = True
-            .IsExecuting = True
-            ' Cleared so a cancel from a previous pair does not stop this one.
-            .IsCancelled = False
-            .Execute(True)
-            .IsExecuting = False
-            Application.CalledFromInterop = False
+                .Pairs.MatchInclude = template.Pairs.MatchInclude
+                .Pairs.MatchProperty = template.Pairs.MatchProperty
+                .Pairs.MatchScope = template.Pairs.MatchScope
+                .Pairs.PasswordList = template.Pairs.PasswordList
+                Dim hasErrors As Boolean
+                ' A template pair that fails to add is reported and skipped. The remaining pairs
+                ' are still added.
+                If template.Pairs.Count > 0 Then
+                    'add pairs from template
+                    For Each pair In template.Pairs
+                        Try
+                            If Not pair.IsDB Then
+                                .Pairs.Add(pair.Source.SheetName, pair.Target.SheetName, pair.Source.RangeAddr, pair.Target.RangeAddr, pair.WSOptions, Nothing, Nothing, Nothing)
+                            Else
+                                .Pairs.Add(pair.Source.SheetName, pair.Target.SheetName, pair.Source.RangeAddr, pair.Target.RangeAddr, Nothing, pair.DBKeys, pair.DBRow, pair.DBOptions)
+                            End If
+                        Catch ex As Exception
+                            hasErrors = True
+                            batch.OnFeedback(Interop.FeedbackType.error, $"Pair is invalid: {pair.Source.SheetName} / {pair.Target.SheetName}")
+                        End Try
+                    Next
+                End If
+                ' Auto-matching runs only when the template gave no pairs and none failed. If any
+                ' template pair failed and none were added, the error below is reported.
+                If .Pairs.Count = 0 And Not hasErrors Then .Pairs.AddMatched()
+                If .Pairs.Count = 0 Then
+                    batch.OnFeedback(Interop.FeedbackType.error, "No matched worksheets found.")
+                    GoTo closing
+                End If
 
-            If Show Then
-                My.Globals.xl.Visible = True
-                ' Lets Excel handle pending messages before and after the results are shown.
-                UI.DoEvents(False, "Process")
-                UI.Show()
-                UI.DoEvents(False, "Process")
-            End If
+                Application.CalledFromInterop = True
+                .IsExecuting = True
+                ' Cleared so a cancel from a previous pair does not stop this one.
+                .IsCancelled = False
+                Try
+                    .Execute(True)
+                Finally
+                    .IsExecuting = False
+                    Application.CalledFromInterop = False
+                End Try
 
-            ' One time value is shared by the saved copies and the report name.
-            Dim timetag = Now
-            If Save Then
+                If Show Then
+                    My.Globals.xl.Visible = True
+                    ' Lets Excel handle pending messages before and after the results are shown.
+                    UI.DoEvents(False, "Process")
+                    UI.Show()
+                    UI.DoEvents(False, "Process")
+                End If
 
-                ' Copies are saved only when highlighting or outlining has marked the
-                ' workbooks.
-                If .Settings.Highlight <> HighlightType.None OrElse .Settings.OutlineIsActive Then
+                ' One time value is shared by the saved copies and the report name.
+                Dim timetag = Now
+                If Save Then
 
-                    Try
+                    ' Copies are saved only when highlighting or outlining has marked the
+                    ' workbooks.
+                    If .Settings.Highlight <> HighlightType.None OrElse .Settings.OutlineIsActive Then
 
-                        ' Indexed by SideID. A side left with an empty path is not saved.
-                        Dim savepath = {"", ""}
-                        Dim savereport = String.Empty
-                        GetAutoSavePaths({.Files(SideID.src).Name, .Files(SideID.tgt).Name}, timetag, savepath)
+                        Try
 
-                        For Each side As SideID In {SideID.src, SideID.tgt}
+                            ' Indexed by SideID. A side left with an empty path is not saved.
+                            Dim savepath = {"", ""}
+                            Dim savereport = String.Empty
+                            GetAutoSavePaths({.Files(SideID.src).Name, .Files(SideID.tgt).Name}, timetag, savepath)
 
-                            If Not String.IsNullOrEmpty(savepath(side)) Then
-                                ' An existing file stops the remaining saves. The catch below
-                                ' reports it, and the pair still counts as a success.
-                                If File.Exists(savepath(side)) Then
-                                    Throw New Exception($"File {savepath(side)} exists.")
-                                Else
-                                    .Files(side).Workbook.SaveCopyAs(savepath(side))
-                                    If String.IsNullOrEmpty(savereport) Then
-                                        savereport = "   Saved as:".PadRight(33) & vbTab & savepath(side) & vbCrLf
+                            For Each side As SideID In {SideID.src, SideID.tgt}
+
+                                If Not String.IsNullOrEmpty(savepath(side)) Then
+                                    ' An existing file stops the remaining saves. The catch below
+                                    ' reports it, and the pair still counts as a success.
+                                    If File.Exists(savepath(side)) Then
+                                        Throw New Exception($"File {savepath(side)} exists.")
                                     Else
-                                        savereport = savereport & "".PadRight(33) & vbTab & savepath(side) & vbCrLf
+                                        .Files(side).Workbook.SaveCopyAs(savepath(side))
+                                        If String.IsNullOrEmpty(savereport) Then
+                                            savereport = "   Saved as:".PadRight(33) & vbTab & savepath(side) & vbCrLf
+                                        Else
+                                            savereport = savereport & "".PadRight(33) & vbTab & savepath(side) & vbCrLf
+                                        End If
                                     End If
                                 End If
+
+                            Next
+
+                            If Not String.IsNullOrEmpty(savereport) Then
+                                batch.OnFeedback(Interop.FeedbackType.info, savereport)
                             End If
 
-                        Next
+                        Catch ex As Exception
+                            batch.OnFeedback(Interop.FeedbackType.error, "File save: " & vbCrLf & ex.Message)
+                        End Try
 
-                        If Not String.IsNullOrEmpty(savereport) Then
-                            batch.OnFeedback(Interop.FeedbackType.info, savereport)
-                        End If
-
-                    Catch ex As Exception
-                        batch.OnFeedback(Interop.FeedbackType.error, "File save: " & vbCrLf & ex.Message)
-                    End Try
+                    End If
 
                 End If
 
-            End If
+                Dim pathFormat = "   {1,-30}{0}{2}"
 
-            Dim pathFormat = "   {1,-30}{0}{2}"
+                Dim fbt = Interop.FeedbackType.info
 
-            Dim fbt = Interop.FeedbackType.info
+                Select Case batch.Report 'report type
 
-            Select Case batch.Report 'report type
-
-                Case Interop.ReportType.XmlOnly, ReportType.XmlOnly
-                    If String.IsNullOrEmpty(.ReportXML) Then
-                        batch.OnFeedback(fbt, String.Format(pathFormat, vbTab, "Report (XML only) skipped.", vbCrLf))
-                    Else
-                        batch.OnFeedback(fbt, String.Format(pathFormat, vbTab, "Report (XML only) saved.", .ReportXML & vbCrLf))
-                    End If
-
-                Case Interop.ReportType.XmlWorkbook, ReportType.XmlWorkbook
-                    If String.IsNullOrEmpty(.ReportXML) Then
-                        batch.OnFeedback(fbt, String.Format(pathFormat, vbTab, "Report (XML workbook) skipped.", vbCrLf))
-                    Else
-                        If .ReportWorkbook IsNot Nothing Then
-                            ' For example, "C:\r\a.xml" becomes "C:\r\a.xlsx".
-                            Dim repxl = .ReportXML.Replace(".xml", ".xlsx")
-                            .ReportWorkbook.SaveAs(repxl, AddToMru:=False)
-                            batch.OnFeedback(fbt, String.Format(pathFormat, vbTab, "Report (XML workbook) saved.", repxl & vbCrLf))
+                    Case Interop.ReportType.XmlOnly, ReportType.XmlOnly
+                        If String.IsNullOrEmpty(.ReportXML) Then
+                            batch.OnFeedback(fbt, String.Format(pathFormat, vbTab, "Report (XML only) skipped.", vbCrLf))
+                        Else
+                            batch.OnFeedback(fbt, String.Format(pathFormat, vbTab, "Report (XML only) saved.", .ReportXML & vbCrLf))
                         End If
-                    End If
 
-                Case Interop.ReportType.Standard, Interop.ReportType.Hyperlinks, ReportType.Standard, ReportType.Hyperlinks 'standard and hyperlink
-
-                    If .ReportWorkbook Is Nothing Then
-                        batch.OnFeedback(fbt, String.Format(pathFormat, vbTab, "Report skipped.", vbCrLf))
-                    Else
-                        Dim dirname = String.Empty
-                        Dim fname = String.Empty
-                        Dim fpath = String.Empty
-                        Try
-                            dirname = batch.Rep(True)
-                            ' A value that is not an existing folder is treated as a file
-                            ' path, and its folder is used.
-                            If Not Directory.Exists(dirname) Then
-                                dirname = Path.GetDirectoryName(dirname)
+                    Case Interop.ReportType.XmlWorkbook, ReportType.XmlWorkbook
+                        If String.IsNullOrEmpty(.ReportXML) Then
+                            batch.OnFeedback(fbt, String.Format(pathFormat, vbTab, "Report (XML workbook) skipped.", vbCrLf))
+                        Else
+                            If .ReportWorkbook IsNot Nothing Then
+                                ' For example, "C:\r\a.xml" becomes "C:\r\a.xlsx".
+                                Dim repxl = Path.ChangeExtension(.ReportXML, ".xlsx")
+                                .ReportWorkbook.SaveAs(repxl, AddToMru:=False)
+                                batch.OnFeedback(fbt, String.Format(pathFormat, vbTab, "Report (XML workbook) saved.", repxl & vbCrLf))
                             End If
-                            ' Names are lower-cased without extensions, e.g.
-                            ' "Dorveren_budget_budget2_(yyyyMMdd-HHmmss).xlsx".
-                            fname = String.Format("Dorveren_{0}_{1}_({2}).xlsx", Path.GetFileNameWithoutExtension(src).ToLower, Path.GetFileNameWithoutExtension(tgt).ToLower, timetag.ToString("yyyyMMdd-HHmmss"))
-                            fpath = Path.Combine(dirname, fname)
-                            .ReportWorkbook.SaveAs(fpath)
-                            batch.OnFeedback(fbt, String.Format(pathFormat, vbTab, "Report Saved:", fpath & vbCrLf))
-                        Catch ex As Exception
-                            ' A failed report save is reported but does not make the pair
-                            ' fail.
-                            batch.OnFeedback(Interop.FeedbackType.error, String.Format(pathFormat, vbTab, "Report could not be saved.", fpath & vbCrLf))
-                        End Try
-                    End If
+                        End If
 
-            End Select
+                    Case Interop.ReportType.Standard, Interop.ReportType.Hyperlinks, ReportType.Standard, ReportType.Hyperlinks 'standard and hyperlink
 
-            batch.OnProjectComplete(batch.CurrentProject)
+                        If .ReportWorkbook Is Nothing Then
+                            batch.OnFeedback(fbt, String.Format(pathFormat, vbTab, "Report skipped.", vbCrLf))
+                        Else
+                            Dim dirname = String.Empty
+                            Dim fname = String.Empty
+                            Dim fpath = String.Empty
+                            Try
+                                dirname = batch.Rep(True)
+                                ' A value that is not an existing folder is treated as a file
+                                ' path, and its folder is used.
+                                If Not Directory.Exists(dirname) Then
+                                    dirname = Path.GetDirectoryName(dirname)
+                                End If
+                                ' Names are lower-cased without extensions, e.g.
+                                ' "Dorveren_budget_budget2_(yyyyMMdd-HHmmss).xlsx".
+                                fname = String.Format("Dorveren_{0}_{1}_({2}).xlsx", Path.GetFileNameWithoutExtension(src).ToLower, Path.GetFileNameWithoutExtension(tgt).ToLower, timetag.ToString("yyyyMMdd-HHmmss"))
+                                fpath = Path.Combine(dirname, fname)
+                                .ReportWorkbook.SaveAs(fpath)
+                                batch.OnFeedback(fbt, String.Format(pathFormat, vbTab, "Report Saved:", fpath & vbCrLf))
+                            Catch ex As Exception
+                                ' A failed report save is reported but does not make the pair
+                                ' fail.
+                                batch.OnFeedback(Interop.FeedbackType.error, String.Format(pathFormat, vbTab, "Report could not be saved.", fpath & vbCrLf))
+                            End Try
+                        End If
 
-            Process = True
+                End Select
 
-        End With
+                batch.OnProjectComplete(batch.CurrentProject)
+
+                Process = True
+
+            End With
+        Finally
+            ' An exception skips closing, so the report folder is restored here as well.
+            My.Settings.ReportFolder = rep
+        End Try
 
 closing:
         My.Settings.ReportFolder = rep
