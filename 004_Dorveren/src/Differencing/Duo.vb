@@ -64,7 +64,7 @@ Namespace Differencing
         Dim ob As Duo(Of T) = DirectCast(obj, Duo(Of T))
         Return one.Equals(ob.one) AndAlso two.Equals(ob.two)
       End If
-      Throw New Exception("appels en peren")
+      Return False
     End Function
 
     ''' <summary>
