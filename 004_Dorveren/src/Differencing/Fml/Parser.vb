@@ -476,7 +476,7 @@ Class Parser
                             ' Anything that parses as a Double becomes a Number, and exactly
                             ' "TRUE" or "FALSE" becomes Logical. Every other plain operand,
                             ' defined names included, counts as a Range reference.
-                            If Double.TryParse(current.Value, Globalization.NumberStyles.AllowExponent, Globalization.CultureInfo.CurrentCulture, number) Then
+                            If Double.TryParse(current.Value, Globalization.NumberStyles.AllowExponent Or Globalization.NumberStyles.AllowDecimalPoint, Globalization.CultureInfo.InvariantCulture, number) Then
                                 current.Subtype = TokenSubType.Number
                             ElseIf current.Value = "TRUE" OrElse current.Value = "FALSE" Then
                                 current.Subtype = TokenSubType.Logical
