@@ -94,9 +94,9 @@ Namespace Differencing.Fml
                         'multi-character-members (referencing i.e. sheet's name 'formula1' as ranges 'A1' etc.)
                         Dim tmp As String = src.Fml.Substring(xtd.Cur.Pos, xtd.Cur.Len)
 
-                        ' If the target is shorter than pos plus the token length, Substring
-                        ' throws. The catch then adds no Side and pos stays put.
-                        If tgt.Fml.Substring(pos, xtd.Cur.Len) = tmp Then
+                        ' Math.Min keeps Substring inside the target text near its end, so a
+                        ' short tail compares unequal instead of throwing.
+                        If tgt.Fml.Substring(pos, Math.Min(xtd.Cur.Len, tgt.Fml.Length - pos)) = tmp Then
 
                             'accepting adjacent matching sides as is
                             shadow = xtd.Cur.Len
