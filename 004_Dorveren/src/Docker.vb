@@ -100,8 +100,8 @@ Friend Class Docker
     sameSeq = ptrXL.SequenceEqual(ptrSEQ)
     If sameSeq Then
       r = ptrXL.Take(ptrWND.Count)
-      r.Reverse()
-      sameSeq = ptrWND.SequenceEqual(ptrWND)
+      r = r.Reverse()
+      sameSeq = ptrWND.SequenceEqual(r)
     End If
 
     If Not sameSeq Then
