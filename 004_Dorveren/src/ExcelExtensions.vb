@@ -513,7 +513,7 @@ Module ExcelExtensions
                     fullName = LoadWorkbook.FullName
                 End If
 
-                If app.Visible AndAlso app.IsSDI AndAlso LoadWorkbook.Windows(1).Visible Then
+                If app.Visible AndAlso app.IsSDI AndAlso LoadWorkbook.Windows(1).Visible AndAlso rc1.Right > rc1.Left AndAlso rc1.Bottom > rc1.Top Then
                     NativeMethods.SetWindowPlace(LoadWorkbook.Windows(1).WindowHandleApp, rc1, NativeMethods.SW.ShowNoActivate)
                 End If
             End If
@@ -725,11 +725,11 @@ Module ExcelExtensions
         Dim HKLM As Object = Registry.GetValue(String.Format("HKEY_LOCAL_MACHINE\{0}", regKeyVBOM), "AccessVBOM", 0)
         ' The machine-wide setting is checked first, and the per-user one only when it is not
         ' 1. A stored DWORD reads back as Integer, so Equals(1) matches it.
-        If HKLM.Equals(1) Then
+        If Object.Equals(HKLM, 1) Then
             Return True
         Else
             Dim HKCU As Object = Registry.GetValue(String.Format("HKEY_CURRENT_USER\{0}", regKeyVBOM), "AccessVBOM", 0)
-            Return HKCU.Equals(1)
+            Return Object.Equals(HKCU, 1)
         End If
 
     End Function
@@ -1037,14 +1037,14 @@ Module ExcelExtensions
         ' When triggered, the length is reset so the block ends at row MAXROW: pos 1048570
         ' with len 10 gives 7 rows. Max keeps at least one row. Positions count within rng, so
         ' the bound matches sheet rows only when rng starts at row 1.
-        If pos + len >= MAXROW Then len = Max(1, MAXROW - pos + 1)
+        If pos + len > MAXROW Then len = Max(1, MAXROW - pos + 1)
         Return rng.Rows(pos).Resize(len)
     End Function
 
     <Extension()> Public Function GetCols(rng As Excel.Range, pos As Integer, Optional len As Integer = 1) As Excel.Range
         If rng Is Nothing OrElse len <= 0 Then Return Nothing
         ' Same clamp for columns against MAXCOL.
-        If pos + len >= MAXCOL Then len = Max(1, MAXCOL - pos + 1)
+        If pos + len > MAXCOL Then len = Max(1, MAXCOL - pos + 1)
         Return rng.Columns(pos).Resize(, len)
     End Function
 
@@ -1052,8 +1052,8 @@ Module ExcelExtensions
                                           Optional rowLen As Integer = 1, Optional colLen As Integer = 1) As Excel.Range
         If rng Is Nothing OrElse rowLen <= 0 OrElse colLen <= 0 Then Return Nothing
         ' Same clamp for rows and columns separately.
-        If rowPos + rowLen >= MAXROW Then rowLen = Max(1, MAXROW - rowPos + 1)
-        If colpos + colLen >= MAXCOL Then colLen = Max(1, MAXCOL - colpos + 1)
+        If rowPos + rowLen > MAXROW Then rowLen = Max(1, MAXROW - rowPos + 1)
+        If colpos + colLen > MAXCOL Then colLen = Max(1, MAXCOL - colpos + 1)
         Return rng.Cells(rowPos, colpos).Resize(rowLen, colLen)
     End Function
 
