@@ -197,7 +197,7 @@ Module ExcelFunctions
         If IsNothing(strtAXY(0)) OrElse IsNothing(strtAXY(1)) OrElse IsNothing(strtDXY(0)) OrElse IsNothing(strtDXY(1)) Then
             Return wks.UsedRange.Cells(1)
         Else
-            Return xlRngU.Range(xlRngU.Cells(strtAXY(0).Row, strtDXY(0).Column), xlRngU.Cells(strtAXY(1).Row, strtDXY(1).Column))
+            Return wks.Range(wks.Cells(strtAXY(0).Row, strtDXY(0).Column), wks.Cells(strtAXY(1).Row, strtDXY(1).Column))
         End If
     End Function
 
@@ -314,6 +314,7 @@ Module ExcelFunctions
                     If r.HorizontalAlignment = Excel.XlHAlign.xlHAlignCenterAcrossSelection Then
                         If Not String.IsNullOrEmpty(r.Formula) Then Exit Do
                     Else
+                        r = r.Cells(1, 2)
                         Exit Do
                     End If
                 Loop
@@ -325,8 +326,8 @@ Module ExcelFunctions
                 ' stepping ahead
                 Dim r As Excel.Range = rng
                 Dim cols As Integer = rng.Worksheet.Columns.Count
-                Do While r.Column < cols AndAlso r.HorizontalAlignment = Excel.XlHAlign.xlHAlignCenterAcrossSelection
-                    If Not String.IsNullOrEmpty(r.Formula) Then Exit Do
+                Do While r.Column < cols AndAlso r.Cells(1, 2).HorizontalAlignment = Excel.XlHAlign.xlHAlignCenterAcrossSelection
+                    If Not String.IsNullOrEmpty(r.Cells(1, 2).Formula) Then Exit Do
                     r = r.Cells(1, 2)
                 Loop
                 If rng.Column < r.Column Then
