@@ -339,6 +339,7 @@ Public Class Files
                         Oppo()._wnd.Close()
                         Oppo()._wnd = Me._wnd
                         Oppo()._hwndDoc = Me._hwndDoc
+                        Oppo()._hwndApp = Me._hwndApp
                     End If
 
                 End If
@@ -451,22 +452,25 @@ Public Class Files
                     ' AllowClose stays set while windows are closed, so LoadWorkbook and
                     ' LoadWindow calls triggered meanwhile exit early.
                     files.Project.AllowClose = True
+                    Try
 
-                    If _wkb.Windows.Count <> bef Then
-                        If _wkb.Windows.Count > bef Then
-                            For Each wn As Ex.Window In _
-                                (From wnd In _wkb.Windows.Cast(Of Ex.Window)() Where wnd.WindowNumber > bef).ToList
-                                wn.Close()
-                            Next
+                        If _wkb.Windows.Count <> bef Then
+                            If _wkb.Windows.Count > bef Then
+                                For Each wn As Ex.Window In _
+                                    (From wnd In _wkb.Windows.Cast(Of Ex.Window)() Where wnd.WindowNumber > bef).ToList
+                                    wn.Close()
+                                Next
+                            End If
+
+                            ' Only the target side creates the missing copy, so a mono workbook gets
+                            ' exactly one extra window, cloned from window 1.
+                            If side = SideID.tgt AndAlso _wkb.Windows.Count < bef Then CreateWindowCopy(_wkb.Windows(1))
+
                         End If
 
-                        ' Only the target side creates the missing copy, so a mono workbook gets
-                        ' exactly one extra window, cloned from window 1.
-                        If side = SideID.tgt AndAlso _wkb.Windows.Count < bef Then CreateWindowCopy(_wkb.Windows(1))
-
-                    End If
-
-                    files.Project.AllowClose = False
+                    Finally
+                        files.Project.AllowClose = False
+                    End Try
 
                 End If
 
