@@ -86,6 +86,23 @@ Public Class ConsoleTests
     End Sub
 
     <Fact>
+    Public Sub ARelativeDirResolvesAgainstTheCurrentFolder()
+        Dim cwd = Environment.CurrentDirectory
+        Dim text As String
+        Environment.CurrentDirectory = Path.GetDirectoryName(dir)
+        Try
+            text = Output(Sub()
+                              Program.ProcessInp("dir=" & Path.GetFileName(dir))
+                              Program.ProcessInp("v")
+                          End Sub)
+        Finally
+            Environment.CurrentDirectory = cwd
+        End Try
+        Assert.DoesNotContain("produced following error", text)
+        Assert.Contains(dir, text.Substring(text.LastIndexOf("Variables")))
+    End Sub
+
+    <Fact>
     Public Sub BatchSaveWritesItsSettingsIntoDir()
         ' A negative report (r=-1: no report when nothing differs) is written as its number.
         Dim bt As New Dorveren.Interop.Batch(Nothing) With {.Dir = dir, .Highlight = HighlightType.WithReset, .Report = CType(-1, ReportType)}

@@ -94,7 +94,7 @@ Public Class Batch
         Set(value As String)
             ' Clearing _dir first means RelativePath inside ValidateFolder has no root to strip,
             ' so the folder is stored as a full path with a trailing separator. A rooted value
-            ' never reads _dir, but a relative one is combined with it.
+            ' never reads _dir, and a relative one resolves against the current directory.
             _dir = Nothing
             ValidateFolder(value)
             If String.IsNullOrWhiteSpace(value) Then
@@ -451,7 +451,7 @@ Public Class Batch
 
     Private Sub ValidateFolder(ByRef s As String)
         If String.IsNullOrWhiteSpace(s) Then s = String.Empty : Exit Sub
-        If Not IO.Path.IsPathRooted(s) Then s = IO.Path.Combine(_dir, s)
+        If Not IO.Path.IsPathRooted(s) Then s = IO.Path.Combine(If(_dir, ""), s)
         If Not IO.Directory.Exists(s) Then Throw New IO.DirectoryNotFoundException("Directory not found: " & IO.Path.GetDirectoryName(s))
         s = IO.Path.GetFullPath(s)
         ' The trailing separator marks the value as a folder for later GetDirectoryName and
@@ -461,14 +461,14 @@ Public Class Batch
     End Sub
     Private Sub ValidateFile(ByRef s As String)
         If String.IsNullOrWhiteSpace(s) Then s = String.Empty : Exit Sub
-        If Not IO.Path.IsPathRooted(s) Then s = IO.Path.Combine(_dir, s)
+        If Not IO.Path.IsPathRooted(s) Then s = IO.Path.Combine(If(_dir, ""), s)
         If Not IO.File.Exists(s) Then Throw New IO.FileNotFoundException("File not found", s)
         s = IO.Path.GetFullPath(s)
         s = RelativePath(s, _dir)
     End Sub
     Private Sub ValidateLog(ByRef s As String)
         If String.IsNullOrWhiteSpace(s) Then s = String.Empty : Exit Sub
-        If Not IO.Path.IsPathRooted(s) Then s = IO.Path.Combine(_dir, s)
+        If Not IO.Path.IsPathRooted(s) Then s = IO.Path.Combine(If(_dir, ""), s)
         ' An existing folder gets the default file name VelrerenLog.txt.
         If IO.Directory.Exists(s) Then
             Dim di As New IO.DirectoryInfo(s)
@@ -492,7 +492,7 @@ Public Class Batch
     Public Sub ValidateMask(ByRef s As String)
         If String.IsNullOrWhiteSpace(s) Then s = String.Empty : Exit Sub
         'Verify mask - mask may designate non-existant file.
-        If Not IO.Path.IsPathRooted(s) Then s = IO.Path.Combine(_dir, s)
+        If Not IO.Path.IsPathRooted(s) Then s = IO.Path.Combine(If(_dir, ""), s)
         If s.Contains(IO.Path.AltDirectorySeparatorChar) Then s = s.Replace(IO.Path.AltDirectorySeparatorChar, IO.Path.DirectorySeparatorChar)
         Dim i As Integer = s.LastIndexOf(IO.Path.DirectorySeparatorChar)
         ' A last segment with no non-word character, such as "Input2", is treated as a folder
@@ -665,7 +665,7 @@ Public Class Batch
                 ' rather than as a file mask.
                 If IO.Directory.Exists(sDir) AndAlso sFile.Length > 0 AndAlso Not (sFile.Contains("?") OrElse sFile.Contains("*")) AndAlso IO.Directory.Exists(path) Then
                     sDir = New IO.DirectoryInfo(path).FullName
-                    sFile = String.Empty
+                    sFile = "*.xls*"
                 End If
 
                 If IO.Directory.Exists(sDir) Then
