@@ -163,6 +163,17 @@ Public Class ProjectTests
     End Sub
 
     <Fact>
+    Public Sub InteropSaveToAnotherFolderUnderTheSameNameWritesTheFile()
+        Dim files As String() = Nothing
+        Dim prj = NewProject(files)
+        Dim copy = Path.Combine(Path.GetDirectoryName(files(0)), "saved", Path.GetFileName(files(0)))
+        Directory.CreateDirectory(Path.GetDirectoryName(copy))
+        prj.ToInterop.Files.Save(True, False, copy)
+        Assert.True(File.Exists(copy))
+        prj.Close(True)
+    End Sub
+
+    <Fact>
     Public Sub SavedProjectOpensWithTheSameFilesPairsAndSettings()
         Dim files As String() = Nothing
         Dim prj = NewProject(files)

@@ -86,6 +86,8 @@ Namespace Interop
                                            Then Throw New Exception(nm(id) & " workbook cannot be saved. " & "Workbook with that full path is currently open.")
                                         If File.Exists(paths(id)) Then File.Delete(paths(id))
                                         .Workbook.SaveCopyAs(paths(id))
+                                    Else
+                                        .Workbook.SaveAs(paths(id))
                                     End If
                                 Else
                                     .Workbook.SaveAs(paths(id))
@@ -566,11 +568,14 @@ Namespace Interop
 
         Public Sub Close(CloseFiles As Boolean, Optional DisplayUndo As Boolean = False) Implements _IVelrerenProject.Close
             If IsDisposed Then Exit Sub
-            Dorveren.Application.CalledFromInterop = True
-            base.UndoOverride = DisplayUndo
-            base.Close(CloseFiles)
-            base.UndoOverride = Nothing
-            Dorveren.Application.CalledFromInterop = False
+            Try
+                Dorveren.Application.CalledFromInterop = True
+                base.UndoOverride = DisplayUndo
+                base.Close(CloseFiles)
+            Finally
+                base.UndoOverride = Nothing
+                Dorveren.Application.CalledFromInterop = False
+            End Try
         End Sub
 
         Public Sub Execute() Implements _IVelrerenProject.Execute
