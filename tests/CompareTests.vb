@@ -232,4 +232,24 @@ Public Class CompareTests
         prj.Close(True)
     End Sub
 
+    <Fact>
+    Public Sub ColumnInsertedBeforeMergedCellsIsMissingOnTheOtherSide()
+        ' Each merged area reads its value in all its cells: the source's x,x,y,y links to the target's B, not to the inserted x,x,z,z.
+        Dim merged = Sub(ws As IXLWorksheet, col As String, v3 As String)
+                         ws.Cell(col & "1").Value = "x" : ws.Range(col & "1:" & col & "2").Merge()
+                         ws.Cell(col & "3").Value = v3 : ws.Range(col & "3:" & col & "4").Merge()
+                     End Sub
+        Dim prj = Open(Book(Sub(ws) merged(ws, "A", "y")),
+                       Book(Sub(ws)
+                                merged(ws, "A", "z")
+                                merged(ws, "B", "y")
+                            End Sub))
+        prj.Execute(True)
+        Dim miss = Assert.IsType(Of ResultMiss)(Assert.Single(prj.Pairs(0).Results(ResultType.NotSet)))
+        Assert.Equal(ResultType.MissingCol, miss.Type)
+        Assert.Equal(SideID.tgt, miss.ID)
+        Assert.Equal("$A:$A", miss.Target.Adr)
+        prj.Close(True)
+    End Sub
+
 End Class

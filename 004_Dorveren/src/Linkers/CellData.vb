@@ -50,7 +50,7 @@ Friend Class CellList : Inherits Generic.List(Of CellData)
                 Dim r As Integer = 1 + cll.Row - rng.Row, c As Integer = 1 + cll.Column - rng.Column
                 ' Only a merge area's top-left cell holds the value, so only filled anchors are
                 ' copied across.
-                If data(r, c) IsNot Nothing Then
+                If data(r, c) IsNot Nothing AndAlso cll.Row = cll.MergeArea.Row AndAlso cll.Column = cll.MergeArea.Column Then
                     Dim rc = cll.MergeArea
                     For i As Integer = 0 To rc.Rows.Count - 1
                         For j As Integer = 0 To rc.Columns.Count - 1
