@@ -366,7 +366,6 @@ RestartLinking:
                         .Apply()
                         .SortFields.Clear()
                     End With
-                Catch ex As Exception
                 Finally
                     ' The helper column is removed in Finally, so the sheet regains its layout
                     ' even when the sort fails.
