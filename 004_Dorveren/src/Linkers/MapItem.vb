@@ -129,11 +129,15 @@ Namespace Linkers
                         End If
 
                     End If
+                    ExcelExtensions.COMRelease(toRgTo) : ExcelExtensions.COMRelease(toRgSrc)
                 Next ln
             Catch ex As Exception
                 ' Any exception stops the remaining lines. Cells already written keep their new
                 ' content.
                 rslt = False
+            Finally
+                ExcelExtensions.COMRelease(toRgTo) : ExcelExtensions.COMRelease(toRgSrc)
+                ExcelExtensions.COMRelease(fmRgTo) : ExcelExtensions.COMRelease(fmRgSrc)
             End Try
             Return rslt
 
@@ -476,11 +480,11 @@ Namespace Linkers
                                 If IsDBNull(toBx.LineStyle) OrElse toBx.LineStyle <> fmV Then toBx.LineStyle = fmV
 
                                 fmV = frBx.Weight
-                                If Not IsDBNull(fmV) AndAlso IsDBNull(toBx.Weight) OrElse toBx.Weight <> fmV Then toBx.Weight = fmV
+                                If Not IsDBNull(fmV) AndAlso (IsDBNull(toBx.Weight) OrElse toBx.Weight <> fmV) Then toBx.Weight = fmV
 
 
                                 fmV = frBx.Color
-                                If Not IsDBNull(fmV) AndAlso IsDBNull(toBx.Color) OrElse toBx.Color <> fmV Then
+                                If Not IsDBNull(fmV) AndAlso (IsDBNull(toBx.Color) OrElse toBx.Color <> fmV) Then
 
                                     If frBx.ColorIndex < 0 Then
                                         If toBx.ColorIndex <> frBx.ColorIndex Then toBx.ColorIndex = frBx.ColorIndex
@@ -517,17 +521,17 @@ Namespace Linkers
                                         If frBx1.LineStyle <> Excel.XlLineStyle.xlLineStyleNone Then
                                             If toBx1.Weight <> frBx1.Weight Then toBx1.Weight = frBx1.Weight
 
-                                            If frBx.ColorIndex < 0 Then
-                                                If toBx.ColorIndex <> frBx.ColorIndex Then toBx.ColorIndex = frBx.ColorIndex
+                                            If frBx1.ColorIndex < 0 Then
+                                                If toBx1.ColorIndex <> frBx1.ColorIndex Then toBx1.ColorIndex = frBx1.ColorIndex
 
-                                            ElseIf toBx.Color <> frBx.Color Then
-                                                Dim fmClr = If(frBx.ColorIndex < 0, frBx.Color, -ThemeClr(frBx))
-                                                Dim toClr = If(toBx.ColorIndex < 0, toBx.Color, -ThemeClr(toBx))
+                                            ElseIf toBx1.Color <> frBx1.Color Then
+                                                Dim fmClr = If(frBx1.ColorIndex < 0, frBx1.Color, -ThemeClr(frBx1))
+                                                Dim toClr = If(toBx1.ColorIndex < 0, toBx1.Color, -ThemeClr(toBx1))
                                                 If fmClr < 0 AndAlso toClr <> fmClr Then
-                                                    toBx.ThemeColor = -fmClr
-                                                    toBx.TintAndShade = frBx.TintAndShade
+                                                    toBx1.ThemeColor = -fmClr
+                                                    toBx1.TintAndShade = frBx1.TintAndShade
                                                 Else
-                                                    toBx.Color = frBx.Color
+                                                    toBx1.Color = frBx1.Color
                                                 End If
 
                                             End If
@@ -729,6 +733,7 @@ Namespace Linkers
                 ' date.
                 toCell.NumberFormat = "@"
                 toCell.Value = txPipe
+                Return True
 
             Catch ex As Exception
             End Try
