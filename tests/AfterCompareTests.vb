@@ -225,6 +225,34 @@ Public Class AfterCompareTests
     End Sub
 
     <Fact>
+    Public Sub UpdateDeletesTwoExtraRowsInsideATable()
+        Dim tgt = CompareTests.Book(Sub(ws)
+                                        CompareTests.Stock(ws)
+                                        ws.Row(4).InsertRowsAbove(2)
+                                        ws.Cell("A4").Value = "cherry" : ws.Cell("A5").Value = "date"
+                                    End Sub)
+        Dim prj = CompareTests.Open(CompareTests.Book(AddressOf CompareTests.Stock), tgt)
+        Dim p = prj.Pairs(0)
+        ' Rows are deleted as table rows only in a range of the pair's own with UpdateEntireRange off.
+        ' Both ranges reach row 9, so after the update both end in two blank rows.
+        p.Source.RangeAddr = "A1:C9" : p.Target.RangeAddr = "A1:C9"
+        p.Target.Worksheet.ListObjects.Add(Excel.XlListObjectSourceType.xlSrcRange, p.Target.Range)
+        Dim keep = Dorveren.My.Settings.UpdateEntireRange
+        Try
+            Dorveren.My.Settings.UpdateEntireRange = False
+            prj.Execute(True)
+            p.Activate()
+            prj.ActiveView.Type = ResultType.MissingRow
+            prj.ActiveView.DoUpdate(SideID.tgt, SideID.tgt)
+        Finally
+            Dorveren.My.Settings.UpdateEntireRange = keep
+        End Try
+        prj.Execute(False)
+        Assert.Empty(p.Results(ResultType.NotSet))
+        prj.Close(True)
+    End Sub
+
+    <Fact>
     Public Sub CloseUndoesTheHighlightBeforeTheWorkbooksAreSaved()
         Dim prj = Changed()
         prj.Settings.Highlight = HighlightType.Standard

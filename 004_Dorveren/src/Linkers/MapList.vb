@@ -299,7 +299,8 @@ Friend Class MapList : Inherits Collections.Generic.List(Of MapItem)
                         If Not entireRange AndAlso _cols.ListObject IsNot Nothing Then
                             ' It's a list column
                             Dim _col As Integer = GetListColIndex(_cols)
-                            _cols.ListObject.ListColumns(_col).Delete()
+                            Dim _list As Microsoft.Office.Interop.Excel.ListObject = _cols.ListObject
+                            For idx As Integer = 1I To line.len(id) : _list.ListColumns(_col).Delete() : Next
                         ElseIf entireRange OrElse .AutoFilterMode OrElse .FilterMode OrElse My.Settings.UpdateEntireRange Then
                             ' It's a special column type...
                             _cols.EntireColumn.Delete()
@@ -447,7 +448,8 @@ Friend Class MapList : Inherits Collections.Generic.List(Of MapItem)
                             Dim _row As Integer = GetListRowIndex(_rows)
                             ' Table rows are deleted through ListRows by their 1-based index
                             ' within the data body.
-                            _rows.ListObject.ListRows(_row).Delete()
+                            Dim _list As Microsoft.Office.Interop.Excel.ListObject = _rows.ListObject
+                            For idx As Integer = 1I To line.len(id) : _list.ListRows(_row).Delete() : Next
                         ElseIf entireRange OrElse .AutoFilterMode OrElse .FilterMode Then
                             ' It's a special row type...
                             _rows.EntireRow.Delete()
