@@ -51,4 +51,12 @@ Public Class LinkersTests
         Assert.Contains("Operand/Range/!B4", t)
     End Sub
 
+    <Fact>
+    Public Sub R1C1ReferenceWithABareROrCStaysOnTheCurrentRowOrColumn()
+        ' Read at row 5, column 3: a bare R or C is an offset of zero.
+        Assert.Equal({3, 4, 0, 0}, New Linkers.RefParser("R[-1]C", 5, 3).Pos)
+        Assert.Equal({5, 5, 0, 0}, New Linkers.RefParser("RC[2]", 5, 3).Pos)
+        Assert.Equal("R[-1]C", New Linkers.RefParser("R[-1]C", 5, 3).ToString(5, 3, False))
+    End Sub
+
 End Class

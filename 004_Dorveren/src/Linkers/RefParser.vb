@@ -116,7 +116,7 @@ Namespace Linkers
                         If isr AndAlso (hasbr OrElse sb.Length = 0) Then
                             ' An empty buffer parses as an offset of zero only because the bare
                             ' case is handled here before Integer.Parse sees an empty string.
-                            Pos(1 + m) = row + Integer.Parse(sb.ToString)
+                            Pos(1 + m) = row + If(sb.Length = 0, 0, Integer.Parse(sb.ToString))
                             isr = False : hasbr = False
                         End If
                         If isr AndAlso sb.Length Then
@@ -127,14 +127,14 @@ Namespace Linkers
                         sb.Clear() : isC = True
                     Case ":"c
                         If isr AndAlso (hasbr OrElse sb.Length = 0) Then
-                            Pos(1 + m) = row + Integer.Parse(sb.ToString)
+                            Pos(1 + m) = row + If(sb.Length = 0, 0, Integer.Parse(sb.ToString))
                             isr = False : hasbr = False
                         ElseIf isr AndAlso sb.Length Then
                             Pos(1 + m) = Integer.Parse(sb.ToString)
                             Abs(1 + m) = True
                             isr = False
                         ElseIf isC AndAlso (hasbr OrElse sb.Length = 0) Then
-                            Pos(0 + m) = col + Integer.Parse(sb.ToString)
+                            Pos(0 + m) = col + If(sb.Length = 0, 0, Integer.Parse(sb.ToString))
                         ElseIf isC AndAlso sb.Length Then
                             Pos(0 + m) = Integer.Parse(sb.ToString)
                             Abs(0 + m) = True
