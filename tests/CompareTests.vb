@@ -252,4 +252,25 @@ Public Class CompareTests
         prj.Close(True)
     End Sub
 
+    <Fact>
+    Public Sub RowInsertedBetweenAMergedCellAndABlankCellIsMissingOnTheOtherSide()
+        ' Names: plum merged over A4:A5, then A6 blank. A blank cell below a merge is no part of it.
+        Dim merged = Sub(ws As IXLWorksheet)
+                         Stock(ws)
+                         ws.Range("A5:A6").Clear()
+                         ws.Range("A4:A5").Merge()
+                     End Sub
+        Dim tgt = Book(Sub(ws)
+                           merged(ws)
+                           ws.Row(6).InsertRowsAbove(1)
+                           ws.Cell("A6").Value = "cherry" : ws.Cell("B6").Value = 50 : ws.Cell("C6").FormulaA1 = "B6*2"
+                       End Sub)
+        Dim prj = Open(Book(merged), tgt)
+        prj.Execute(True)
+        Dim miss = Assert.IsType(Of ResultMiss)(Assert.Single(prj.Pairs(0).Results(ResultType.NotSet)))
+        Assert.Equal(ResultType.MissingRow, miss.Type)
+        Assert.Equal("$6:$6", miss.Target.Adr)
+        prj.Close(True)
+    End Sub
+
 End Class

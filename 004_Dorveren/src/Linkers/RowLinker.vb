@@ -115,8 +115,8 @@ Namespace Linkers
     If Not done AndAlso numFlds > 1 Then
      ' if there are Duplicate Fields and little Fields, there is little Data for Uniq-Keys
      ' check for duplicates on first field
-     Dim hsrc() As Int32 = src.hash
-     Dim htgt() As Int32 = tgt.hash
+     Dim hsrc() As Int32 = CType(src.hash.Clone(), Int32())
+     Dim htgt() As Int32 = CType(tgt.hash.Clone(), Int32())
      ' SetKeys overwrites the whole hash range with first-field keys, so the full-field hashes are
      ' saved above and restored below.
      src.SetKeys(bounds.pos(0), bounds.len(0), 1)
@@ -606,7 +606,7 @@ Namespace Linkers
             item.MergeArea.Rows.Count > 1 Then
 
           For Each mr As Excel.Range In item.MergeArea.Rows
-           mergedRows.Add(mr.Row)
+           If mr.Row > item.MergeArea.Row Then mergedRows.Add(mr.Row - sheet.Row)
           Next mr
          End If
         Next item
@@ -620,7 +620,7 @@ Namespace Linkers
        ' Excel keeps a merged value only in the first cell, so a blank cell in a multi-row merge
        ' repeats the field of the row above.
        If elem Is Nothing AndAlso
-          row > 1 AndAlso
+          row > 0 AndAlso
           mergedRows.Contains(row) Then
         flds(row, c) = flds(row - 1, c)
         typs(row, c) = typs(row - 1, c)
