@@ -36,7 +36,7 @@ Namespace My
 			' CodeBase is a URI, so LocalPath turns it into a file path; the XLAM is expected in
 			' the same folder as this assembly.
 			Dim wbPath = IO.Path.Combine(IO.Path.GetDirectoryName(New System.Uri(System.Reflection.Assembly.GetExecutingAssembly.CodeBase).LocalPath), File)
-			If Not IO.File.Exists(wbPath) Then UI.Msg(String.Format("Failed to find required XLAM{0}{1}{2}{3}\{4}", vbLf, wbPath, vbLf, My.Application.Info.DirectoryPath, File), UI.Owner.Excel, Windows.MessageBoxImage.Error, Windows.MessageBoxButton.OK, Windows.MessageBoxResult.OK, "Dorveren 11")
+			If Not IO.File.Exists(wbPath) Then UI.Msg(String.Format("Failed to find required XLAM{0}{1}{2}{3}\{4}", vbLf, wbPath, vbLf, My.Application.Info.DirectoryPath, File), UI.Owner.Excel, Windows.MessageBoxImage.Error, Windows.MessageBoxButton.OK, Windows.MessageBoxResult.OK, "Dorveren 11") : Exit Sub
 			' Alerts are suppressed only while opening; the Finally puts back whatever setting the
 			' user had.
 			Dim _roDiag = xl.DisplayAlerts
