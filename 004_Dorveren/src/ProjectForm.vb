@@ -32,11 +32,22 @@ Partial Class ProjectForm : Inherits System.Windows.Forms.Form
     End Property
 
 
+    <DllImport("user32.dll")>
+    Private Shared Function DestroyIcon(ByVal hIcon As IntPtr) As Boolean
+    End Function
     Private Shared Function GetVelrerenIcon() As Icon
         Dim bmp As Bitmap = CType(My.Globals.sy.GetNamedResourceObject("velreren11"), Bitmap)
-        Return Icon.FromHandle(bmp.GetHicon)
+        Dim hIcon As IntPtr = bmp.GetHicon
+        Try
+            Using tmp As Icon = Icon.FromHandle(hIcon)
+                Return CType(tmp.Clone(), Icon)
+            End Using
+        Finally
+            DestroyIcon(hIcon)
+        End Try
     End Function
     Private Sub ProjectForm_Disposed(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Disposed
+        RemoveHandler My.Globals.sy.WindowStateChange, AddressOf Excel_WindowStateChange
         mon.ReleaseHandle()
         ' Hiding here runs the hidden branch of VisibleChanged (dock save, project close, window
         ' restore) before the WPF dispatcher is shut down below.
@@ -297,7 +308,7 @@ Friend Class ExcelMonitor : Inherits NativeWindow 'used for Excel go the front
             ' The user is asked only when at least one side holds a workbook. Answering No leaves
             ' the project and Excel open.
             If Not (p(sideID.src) Is Nothing AndAlso p(sideID.tgt) Is Nothing) Then
-                If MsgBox(My.Resources.Dialog_ApplicationClose, MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.Critical + MsgBoxStyle.DefaultButton2, "Dorveren 11") = MsgBoxResult.No Then
+                If MsgBox(My.Resources.Dialog_ApplicationClose, MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2, "Dorveren 11") = MsgBoxResult.No Then
                     Return False
                 Else
                     If excelVisible Then
