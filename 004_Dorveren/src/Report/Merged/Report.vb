@@ -31,18 +31,21 @@ Namespace Report.Merged
 
             '----------------------------
 
-            MergeMiss()
-            ' Order matters: missing rows and columns go into the source first, then formulas
-            ' become values, and only then are differing contents written.
-            DoValues()
-            MergeDiff()
+            Try
+                MergeMiss()
+                ' Order matters: missing rows and columns go into the source first, then formulas
+                ' become values, and only then are differing contents written.
+                DoValues()
+                MergeDiff()
 
-            '-----------------
+                '-----------------
 
-            xl.DisplayAlerts = True
-            If cacheInteractive Then xl.Interactive = True
-            xl.Cursor = cacheCursor
-            xl.Calculation = cacheCalculationState
+            Finally
+                xl.DisplayAlerts = True
+                If cacheInteractive Then xl.Interactive = True
+                xl.Cursor = cacheCursor
+                xl.Calculation = cacheCalculationState
+            End Try
         End Sub
 
         Public Sub MergeMiss()
