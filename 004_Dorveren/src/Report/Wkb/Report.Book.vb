@@ -124,6 +124,7 @@ L0:
 L1:
             errMsg = $"Error in ReportWriter.{vbLf}LineID:{Err.Erl}{vbLf}{Err.Description}"
             ' Resume Next lets every restore step under L0 run even if some of them fail too.
+            On Error GoTo -1
             On Error Resume Next
             ' After any error, Interactive is forced back on by the cleanup, even if Excel was not
             ' interactive when the report started.
