@@ -473,12 +473,15 @@ onfinally:
         Next
 
         ' The restore has already run. Only the error message survives the rethrow.
+        On Error GoTo 0
         If Not String.IsNullOrEmpty(errstr) Then Throw New Exception(errstr)
         Exit Sub
 
 
 onerr:
         errstr = Err.Description
+        ' GoTo -1 ends the active handler, so the Resume Next at onfinally takes effect.
+        On Error GoTo -1
         GoTo onfinally
     End Sub
 
