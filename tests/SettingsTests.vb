@@ -77,4 +77,25 @@ Public Class SettingsTests
         Assert.Equal(HighlightType.Standard, s.Highlight)
     End Sub
 
+    <Fact>
+    Public Sub TraceLevelFromTheRegistryFiltersTheTraceSource()
+        Const k = "Software\Dorveren\Dorveren 11\11.0"
+        Using key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(k)
+            key.SetValue("TraceTargets", "2")
+            key.SetValue("TraceLevel", "3")
+        End Using
+        Try
+            TrackAndTrace.Start()
+            Assert.True(TrackAndTrace.Source.Switch.ShouldTrace(Diagnostics.TraceEventType.Error))
+            Assert.False(TrackAndTrace.Source.Switch.ShouldTrace(Diagnostics.TraceEventType.Information))
+        Finally
+            TrackAndTrace.Close()
+            Using key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(k, True)
+                key.SetValue("TraceTargets", "0")
+                TrackAndTrace.Start() ' Targets back to None
+                key.DeleteValue("TraceTargets") : key.DeleteValue("TraceLevel")
+            End Using
+        End Try
+    End Sub
+
 End Class

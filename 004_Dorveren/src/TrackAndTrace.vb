@@ -67,9 +67,9 @@ Public Class TrackAndTrace
         End If
 
         If Targets.HasFlag(TraceTargets.Trace) Then
-            ' The With clause replaces the switch built from clvl, so the level comes from this
-            ' SourceSwitch.
-            _Source = New System.Diagnostics.TraceSource("TT", clvl) With {.Switch = New System.Diagnostics.SourceSwitch("SS", 15)}
+            ' The With clause replaces the switch built from clvl with a SourceSwitch that uses the
+            ' same level.
+            _Source = New System.Diagnostics.TraceSource("TT", clvl) With {.Switch = New System.Diagnostics.SourceSwitch("SS", clvl.ToString())}
             _LogPath = Path.Combine(Path.GetTempPath, "Dorveren_Trace.log")
             Try
                 ' A failed delete is ignored and the listener then writes into the existing file.
@@ -118,9 +118,13 @@ Public Class TrackAndTrace
     Private Shared Sub LogRegistry(msg As String)
         Using key As RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey(sLOGKEY, True)
             ' The timestamp is the value name, so an equal stamp would overwrite an entry. The
-            ' spin lets the clock move on before the second stamp is taken.
-            If key.GetValue(GetTimeStamp) IsNot Nothing Then Threading.Thread.SpinWait(1000)
-            key.SetValue(GetTimeStamp, msg, RegistryValueKind.String)
+            ' spin repeats until the clock gives a stamp that is not yet in use.
+            Dim stamp As String = GetTimeStamp
+            While key.GetValue(stamp) IsNot Nothing
+                Threading.Thread.SpinWait(1000)
+                stamp = GetTimeStamp
+            End While
+            key.SetValue(stamp, msg, RegistryValueKind.String)
         End Using
     End Sub
 
