@@ -232,6 +232,7 @@ Public Class UIManager
         Mouse.OverrideCursor = Nothing
         ' COM callers get the report as an exception message instead of a modal dialog.
         If Application.CalledFromInterop Then
+            On Error GoTo 0
             Throw New Exception(sbText.ToString)
         Else
             ' The owner is the project form only in SDI mode when the form exists. Otherwise
