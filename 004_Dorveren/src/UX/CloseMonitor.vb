@@ -72,11 +72,10 @@ Friend Class CloseMonitor
                 If fTop Then Dorveren.Wnd.Topmost = True
             End If
         Catch ex As Exception
-            Try
-                tmr.Stop()
-                tmr = Nothing
-            Catch
-            End Try
+            ' A busy Excel is asked again on the next poll. A failed rearrangement is not
+            ' repeated, but a lowered pane is raised again.
+            TT("CloseMonitor", $"OnTick error {ex.Message}")
+            If tmr Is Nothing AndAlso fTop Then Dorveren.Wnd.Topmost = True
         End Try
         TT("CloseMonitor", $"OnTick {s}|{String.Format("tmr:{0} ena:{1}", tmr IsNot Nothing, tmr?.IsEnabled)}")
     End Sub
