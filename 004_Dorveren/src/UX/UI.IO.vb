@@ -163,7 +163,10 @@ End If
 
 If crow <> -1 OrElse ccol <> -1 Then
     UI.HideOverlay(-1)
-    SetScroll(cwin, ccol, crow)
+    ' An axis left at -1 keeps the other window's current position on that axis.
+    Dim ccur As Integer = -1, rcur As Integer = -1
+    GetScroll(cwin, ccur, rcur)
+    SetScroll(cwin, If(ccol <> -1, ccol, ccur), If(crow <> -1, crow, rcur))
     timer.Interval = tsBoost
     iBoost = 0
 End If
