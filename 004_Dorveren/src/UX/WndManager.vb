@@ -168,9 +168,9 @@ Namespace UX
             ' Each later step still runs if an earlier one throws, so one failed teardown step
             ' does not skip the saves that follow.
             On Error Resume Next
-            Dim IsVis As Boolean = Wnd.IsVisible
-            ' Returns at once when Wnd is already hidden, so a repeated call does nothing.
-            If Not IsVis Then Return
+            ' Returns at once when the teardown has already run (MyS is cleared), so a repeated
+            ' call does nothing.
+            If MyS Is Nothing Then Return
             Wnd.IsEnabled = False
             Monitor.IsEnabled = False
             Scroller.IsEnabled = False
