@@ -5,6 +5,7 @@ Partial Class ColorGrid
         ' Skips the selection made while loading.
         If Me.IsLoaded Then
             CType(Resources("dataBrushes"), ColorGridBrushData).ResetPickersBrushes()
+            CType(Resources("dataBrushes"), ColorGridBrushData).ResetSelected()
             For Each cp As ColorPicker In _gridPickers.Children.OfType(Of ColorPicker)
                 ' Setting the same Purpose again reselects from the rebuilt brush instances.
                 cp.Purpose = cp.Purpose
