@@ -93,7 +93,8 @@ Class ColorGridBrushData
             If _selected Is Nothing Then
                 _selected = New List(Of SolidColorBrush)
                 For Each p As Object In [Enum].GetValues(GetType(ColorMap.ColorPurpose))
-                    _selected.Add(PickerBrushes(My.Globals.sy.Colors.SelectedIndex(CType(p, ColorMap.ColorPurpose))))
+                    Dim idx As Integer = My.Globals.sy.Colors.SelectedIndex(CType(p, ColorMap.ColorPurpose))
+                    _selected.Add(If(idx < 0, Nothing, PickerBrushes(idx)))
                 Next
             End If
 
