@@ -46,7 +46,7 @@ Partial Class ColorPicker
     Private Sub cpGallery_PreviewMouseDown(sender As Object, e As Input.MouseButtonEventArgs) Handles cpGallery.PreviewMouseDown
         ' Because the event is marked handled, the gallery does not process the press, so the
         ' active item is selected here.
-        Me.cpGallery.SelectedItem = Me.cpGallery.ActiveItem
+        If Me.cpGallery.ActiveItem IsNot Nothing Then Me.cpGallery.SelectedItem = Me.cpGallery.ActiveItem
 
         If puPicker.IsPopupOpen Then puPicker.IsPopupOpen = False
         e.Handled = True
