@@ -83,7 +83,7 @@ Class Commands
     ' Execute commands
     Shared Property ExecuteStart As New RibbonCommand("ExecuteStart", GetType(Ribbon), My.Resources.ExecuteStart) With {.Tag = Nothing}
     Shared Property ExecuteRefresh As New RibbonCommand("ExecuteRefresh", GetType(Ribbon), My.Resources.ExecuteRefresh) With {.Tag = Nothing}
-    Shared Property ExecuteScopePopup As New RibbonCommand("ExecuteScopePopup", GetType(Ribbon), My.Resources.ExecuteRefresh) With {.Tag = Nothing}
+    Shared Property ExecuteScopePopup As New RibbonCommand("ExecuteScopePopup", GetType(Ribbon), My.Resources.ExecuteScope) With {.Tag = Nothing}
     ''' <summary>
     ''' Scope, match, content, format, filter, highlight, report and outline options each carry
     ''' their enum member in the Tag, so one handler per group can read the choice from the Tag.
