@@ -41,6 +41,7 @@ Partial Friend Class ProgressCircle
     End Sub
 
     Private Sub _canvas_Loaded(ByVal sender As Object, ByVal e As Windows.RoutedEventArgs) Handles _canvas.Loaded
+        _canvas.Children.Clear()
         For i As Integer = 0 To 11
             Dim ellipse As New Shapes.Ellipse With {.Opacity = 1 - (i / 16)}
             ' The step is π/8, or 22.5°, so the 12 dots span 0° to 247.5°. Opacity fades from 1
