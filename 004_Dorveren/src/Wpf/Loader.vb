@@ -84,7 +84,7 @@ Namespace Wpf
                             ' Registering under the catalog's own theme name makes that name
                             ' usable as sTheme.
                             ThemeManager.RegisterThemeCatalog(excelCatalog.CustomTheme, excelCatalog)
-                        Case 15, 16
+                        Case 15
                             excelCatalog = New TintedThemeCatalog("ExcelWhite", ThemeName.MetroWhite.ToString())
                             With excelCatalog.TintGroups
                                 .AddRange(TintGroupSets.ApplicationMenu, expColorBlue)
