@@ -44,7 +44,7 @@ Namespace Wpf
       manf = manf.ToLowerInvariant
       ' Matches on manufacturer and model text. If the query fails the string stays empty, so the
       ' result is False.
-      Return manf.Contains("microsoft corporation") OrElse manf.Contains("vmware") OrElse manf.Contains("virtual")
+      Return manf.Contains("vmware") OrElse manf.Contains("virtual")
     End Function
   End Class
 End Namespace
