@@ -232,7 +232,7 @@ Partial Friend Class ProjectControl
             ' Cleared here so that ArrangeWindows in the Finally block lays out the windows.
             Project.PreventArrange = False
         Catch ex As Exception
-
+            TT("Wpf.ProjectControl", $"LoadProject Exception:{ex.Message}")
         Finally
             UI.DoEvents(True, "LoadProject")
             UI.ArrangeWindows()
@@ -240,7 +240,7 @@ Partial Friend Class ProjectControl
             UI.Scroller.IsEnabled = UI.Scroller.IsAllowed
             UI.IsProcessing = False
             IsEnabled = True
-            If Project.IsValid Then Project.Pairs.First.Activate()
+            If Project IsNot Nothing AndAlso Project.IsValid Then Project.Pairs.First.Activate()
         End Try
     End Sub
     ''' <summary>
@@ -840,6 +840,8 @@ Partial Friend Class ProjectControl
                 End With
             End If
         Catch ex As Exception
+            TT("Wpf.ProjectControl", $"OnFileDialog Exception:{ex.Message}")
+            UI.Msg(ex.Message, UI.Owner.Excel, MessageBoxImage.Hand, MessageBoxButton.OK, MessageBoxResult.OK, "Dorveren 11")
         End Try
         e.Handled = True
     End Sub
@@ -1067,8 +1069,11 @@ Partial Friend Class ProjectControl
             ' IsReporting makes CanReport leave the event unhandled while the report runs, so the
             ' report commands stay disabled.
             IsReporting = True
-            Project.DoReport()
-            IsReporting = False
+            Try
+                Project.DoReport()
+            Finally
+                IsReporting = False
+            End Try
             My.Globals.Status(Nothing, Nothing, -1, -1)
             UI.Focus()
         End If
@@ -1094,8 +1099,11 @@ Partial Friend Class ProjectControl
             ' 0.001 opens the progress view and 1 closes it again (see SetProgress).
             SetProgress(0.001)
             Project.OnExecProgress(Nothing, ExecuteStage.Highlight, 0)
-            Project.DoHighlight()
-            SetProgress(1)
+            Try
+                Project.DoHighlight()
+            Finally
+                SetProgress(1)
+            End Try
             theResult.DetailsSelectAndScroll()
         End If
         e.Handled = True
@@ -1126,8 +1134,11 @@ Partial Friend Class ProjectControl
                 UI.HideOverlay(CType(-1, SideID))
                 SetProgress(0.001)
                 Project.OnExecProgress(Nothing, ExecuteStage.Outline, 0)
-                Project.DoOutline()
-                SetProgress(1)
+                Try
+                    Project.DoOutline()
+                Finally
+                    SetProgress(1)
+                End Try
                 theResult.DetailsSelectAndScroll()
             End If
         End If
@@ -1328,7 +1339,10 @@ Partial Friend Class ProjectControl
     ''' </summary>
     Private Sub ExecProject_Completed(sender As Object, e As EventArgs) Handles dopExecProject.Completed
         SetProgress(0)
-        If (Project Is Nothing) OrElse Project.IsDisposed Then Return
+        If (Project Is Nothing) OrElse Project.IsDisposed Then
+            dopExecProject = Nothing
+            Return
+        End If
         Project.IsExecuting = False
         Project.IsCancelled = False
         If Not Project.IsValid Then
