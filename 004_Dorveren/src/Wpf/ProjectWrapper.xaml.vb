@@ -95,6 +95,12 @@ Friend Class ProjectWrapper
         End If
     End Sub
 
+    Private Sub ParentForm_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles mForm.FormClosed
+        ' Detach from the shared culture and theme events once the hosting form is closed
+        RemoveHandler CultureManager.UICultureChanged, AddressOf OnUICultureChanged
+        RemoveHandler ThemeManager.CurrentThemeChanged, AddressOf OnCurrentThemeChanged
+    End Sub
+
     Private Sub MoveSize_SizeChanged(ByVal sender As Object, ByVal e As SizeChangedEventArgs) Handles _Resizer.SizeChanged
         ' Synchronize the WinForms resizer with the WPF resizer
         If AllowResize Then
