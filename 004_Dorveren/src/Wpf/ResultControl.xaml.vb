@@ -90,6 +90,7 @@ Friend Class ResultControl
     End Sub
 
     Private Sub OnUserSheetChanged(ByVal side As SideID, ByVal pair As Pair)
+        If Project Is Nothing OrElse Project.IsDisposed Then Exit Sub
         IsUserSelection = True
         If pair IsNot Project.ActivePair Then pair.Activate()
         SelectActiveResult()
