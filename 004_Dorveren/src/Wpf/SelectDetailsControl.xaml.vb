@@ -67,7 +67,7 @@ Friend Class SelectDetailsControl
             Dim cboMe = TryCast(e.OriginalSource, ComboBox)
             If cboMe IsNot Nothing Then
                 Dim dbVal As DBItem = CType(cboMe.SelectedItem, DBItem)
-                Me.thePair.DBPrim.Add(dbVal)
+                If dbVal IsNot Nothing Then Me.thePair.DBPrim.Add(dbVal)
                 e.Handled = True
             End If
         End If
