@@ -226,7 +226,7 @@ Friend Class SelectControl
             Handles expWkb.Collapsed
 
         ' The workbook section cannot stay collapsed until both files are valid.
-        If Not Project.Files.IsValid Then
+        If Project Is Nothing OrElse Not Project.Files.IsValid Then
             expWkb.IsExpanded = True
         Else
             expWks.IsExpanded = True
