@@ -9,9 +9,8 @@ Namespace Differencing.Fml
             Me.Subtype = subtype
         End Sub
         Public Overrides Function Equals(ByVal obj As Object) As Boolean
-            ' Anything that is not a Token, including Nothing, throws ArgumentOutOfRangeException
-            ' instead of returning False.
-            If Not TypeOf obj Is Token Then Throw New ArgumentOutOfRangeException
+            ' Anything that is not a Token, including Nothing, is unequal.
+            If Not TypeOf obj Is Token Then Return False
             Return Equals(CType(obj, Token))
         End Function
 
