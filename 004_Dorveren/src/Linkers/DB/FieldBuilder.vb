@@ -90,12 +90,15 @@ Namespace Linkers.DB
             For Each area As Excel.Range In merged.Areas
                 For Each cell As Excel.Range In area.Cells
                     Dim mc As Excel.Range = cell.MergeArea
+                    ' Only the merge's top-left cell moves its text, so the other cells of the
+                    ' area do not copy the emptied text over it.
+                    If cell.Row <> mc.Row OrElse cell.Column <> mc.Column Then Continue For
 
                     Try
                         ' The merge's text moves to the bottom row of its area, clipped to the
                         ' header, and is copied across all its columns. In a two-row header, a
                         ' merge over C1:E2 names C2, D2 and E2. A merge starting above or left of
-                        ' the header gives negative indices and is dropped by the catch.
+                        ' the header has its top-left cell outside it and is skipped above.
                         Dim r As Integer = mc.Row - minR
                         Dim c As Integer = mc.Column - minC
                         Dim R2 As Integer = Math.Min(r + mc.Rows.Count - 1, str.GetUpperBound(0))
