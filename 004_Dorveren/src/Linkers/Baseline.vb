@@ -112,8 +112,8 @@ Namespace Linkers
 
 		''' <summary>
 		''' Orders by source position, then target position; returns 0 exactly when Equals is True.
-		''' On equal positions with unequal lengths only this line's lengths decide: empty source
-		''' sorts after, empty target before, any other mix throws.
+		''' On equal positions with unequal lengths an empty source sorts after; then the source and
+		''' target lengths decide.
 		''' </summary>
 		Public Function CompareTo(ByVal other As BaseLine) As Integer Implements IComparable(Of BaseLine).CompareTo
 			Dim cnd As Boolean = True
@@ -123,12 +123,11 @@ Namespace Linkers
 				Return _pos(1).CompareTo(other._pos(1))
 			ElseIf cnd = ((_len(0) = other._len(0)) AndAlso (_len(1) = other._len(1))) Then
 				Return 0
-			ElseIf cnd = ((_len(0) = 0) AndAlso (_len(1) <> 0)) Then
-				Return 1
-			ElseIf cnd = ((_len(0) <> 0) AndAlso (_len(1) = 0)) Then
-				Return -1
 			Else
-				Throw New System.ApplicationException("Line.CompareTo: this should not happen!")
+				Dim n As Integer = (_len(0) = 0).CompareTo(other._len(0) = 0)
+				If n = 0 Then n = _len(0).CompareTo(other._len(0))
+				If n = 0 Then n = _len(1).CompareTo(other._len(1))
+				Return n
 			End If
 		End Function
 
