@@ -409,7 +409,7 @@ Public Class Files
                 OnPropertyChanged("Name")
             ElseIf _name <> wkb Then
                 If UI.IsOpen Then errMessage = "OneDriveSwap"
-                _name = wkb 'issue #55
+                _name = wkb
                 OnPropertyChanged("Name")
             End If
 
@@ -434,7 +434,7 @@ Public Class Files
 
             If files.Project.AllowClose Then Exit Sub
 
-            If bOverlayed Then UI.HideOverlay(SideID.both) 'issue #19
+            If bOverlayed Then UI.HideOverlay(SideID.both)
 
             Dim xlScreen As Boolean = xl.ScreenUpdating
             Dim xlEvents As Boolean = xl.EnableEvents
@@ -707,7 +707,7 @@ Public Class Files
                 If Window Is Nothing OrElse xl.IsMDI Then
                     Exit Sub
                 Else
-                    UI.HideOverlay(side) 'issue #19: fix bug for multi-monitor setups
+                    UI.HideOverlay(side) ' for multi-monitor setups
                 End If
 
                 ' In the mono case both sides receive events from the same workbook, so the
