@@ -25,10 +25,8 @@ Partial Public NotInheritable Class ThisAddIn
     End Sub
 
     Private Sub ApplicationDispose()
-        Dim sw = Stopwatch.StartNew()
         Dorveren.Application.Instance.Dispose()
         TrackAndTrace.Close()
-        sw.Stop()
         ' Forcing a collection lets pending finalizers run before shutdown goes on.
         GC.Collect()
         GC.WaitForPendingFinalizers()
@@ -42,14 +40,11 @@ Partial Public NotInheritable Class ThisAddIn
     End Sub
 
     Private Sub Me_Shutdown(sender As Object, e As EventArgs) Handles Me.Shutdown
-        Dim sw = Stopwatch.StartNew()
         If System.Runtime.InteropServices.Marshal.IsComObject(Me.Application) Then
             System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.Application)
             System.Runtime.InteropServices.Marshal.FinalReleaseComObject(Me.Application)
         End If
         Me.Application = Nothing
-
-        sw.Stop()
     End Sub
 
 

@@ -20,7 +20,6 @@ Module ExcelFunctions
     Public Function UsedRangeData(wks As Worksheet) As Excel.Range
         Dim xlRng As Excel.Range
         Dim xlRngU As Excel.Range = wks.UsedRange
-        Const xlwhole As Integer = 1
 
         Try
             Dim xlApp As Excel.Application = wks.Application
@@ -393,7 +392,6 @@ Module ExcelFunctions
                     Case DataProperty.Value : prop = DataProperty.Value2 : Continue While
                     Case DataProperty.Value2 : Exit While
                 End Select
-                Dim myErrorInt As Integer = comEx.ErrorCode ''(&H1EC0)
                 ' On a protected sheet with hidden formulas, formulas cannot be read, so plain
                 ' values are read instead.
                 If ExcelExtensions.IsProtected(rng.Worksheet) AndAlso NullOrBoolean(rng.FormulaHidden) Then
