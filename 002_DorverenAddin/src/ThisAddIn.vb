@@ -182,7 +182,7 @@ Partial Public NotInheritable Class ThisAddIn
     End Function
     Private Function GetCacheLocation() As DirectoryInfo
         Using key = Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Fusion") ' HKEY_CURRENT_USER 
-            Return If(key IsNot Nothing, New IO.DirectoryInfo(CStr(key?.GetValue("DownloadCacheLocation", ""))), Nothing)
+            Return If(key IsNot Nothing, New IO.DirectoryInfo(CStr(key.GetValue("DownloadCacheLocation", ""))), Nothing)
         End Using
     End Function
     Private Function RelativePath(root As DirectoryInfo, fldr As DirectoryInfo) As String
@@ -191,7 +191,7 @@ Partial Public NotInheritable Class ThisAddIn
         Return Path.GetFullPath(fldr.FullName).Substring(Path.GetFullPath(root.FullName).Length + 1)
     End Function
     Private Function GetFileVersion(f As FileInfo) As Version
-        Return New Version(FileVersionInfo.GetVersionInfo(f.FullName).ProductVersion.ToString())
+        Return New Version(FileVersionInfo.GetVersionInfo(f.FullName).ProductVersion)
     End Function
 
 End Class

@@ -35,10 +35,9 @@ Class API_Color
         Else
             ' NOW we TRY to change the background color, and return its error
             ' value.
-            Dim backgroundResult As Integer = Dorveren.API_Color.NativeMethods.SetColor(ConsoleColor.Black, backgroundColor)
             ' If this step fails, the foreground change has already been applied and is not
             ' undone.
-            Return backgroundResult
+            Return Dorveren.API_Color.NativeMethods.SetColor(ConsoleColor.Black, backgroundColor)
         End If
     End Function
 
@@ -62,8 +61,7 @@ Class API_Color
         Else
             ' NOW we TRY to reset the background color, and return its error 
             ' value.
-            Dim backgroundResult As Integer = Dorveren.API_Color.NativeMethods.SetColor(ConsoleColor.Black, Color.Black)
-            Return backgroundResult
+            Return Dorveren.API_Color.NativeMethods.SetColor(ConsoleColor.Black, Color.Black)
         End If
     End Function
 

@@ -419,33 +419,31 @@ Friend Class BatchCompare
 
                 Dim pathFormat = "   {1,-30}{0}{2}"
 
-                Dim fbt = Interop.FeedbackType.info
-
                 Select Case batch.Report 'report type
 
                     Case Interop.ReportType.XmlOnly, ReportType.XmlOnly
                         If String.IsNullOrEmpty(.ReportXML) Then
-                            batch.OnFeedback(fbt, String.Format(pathFormat, vbTab, "Report (XML only) skipped.", vbCrLf))
+                            batch.OnFeedback(Interop.FeedbackType.info, String.Format(pathFormat, vbTab, "Report (XML only) skipped.", vbCrLf))
                         Else
-                            batch.OnFeedback(fbt, String.Format(pathFormat, vbTab, "Report (XML only) saved.", .ReportXML & vbCrLf))
+                            batch.OnFeedback(Interop.FeedbackType.info, String.Format(pathFormat, vbTab, "Report (XML only) saved.", .ReportXML & vbCrLf))
                         End If
 
                     Case Interop.ReportType.XmlWorkbook, ReportType.XmlWorkbook
                         If String.IsNullOrEmpty(.ReportXML) Then
-                            batch.OnFeedback(fbt, String.Format(pathFormat, vbTab, "Report (XML workbook) skipped.", vbCrLf))
+                            batch.OnFeedback(Interop.FeedbackType.info, String.Format(pathFormat, vbTab, "Report (XML workbook) skipped.", vbCrLf))
                         Else
                             If .ReportWorkbook IsNot Nothing Then
                                 ' For example, "C:\r\a.xml" becomes "C:\r\a.xlsx".
                                 Dim repxl = Path.ChangeExtension(.ReportXML, ".xlsx")
                                 .ReportWorkbook.SaveAs(repxl, AddToMru:=False)
-                                batch.OnFeedback(fbt, String.Format(pathFormat, vbTab, "Report (XML workbook) saved.", repxl & vbCrLf))
+                                batch.OnFeedback(Interop.FeedbackType.info, String.Format(pathFormat, vbTab, "Report (XML workbook) saved.", repxl & vbCrLf))
                             End If
                         End If
 
                     Case Interop.ReportType.Standard, Interop.ReportType.Hyperlinks, ReportType.Standard, ReportType.Hyperlinks 'standard and hyperlink
 
                         If .ReportWorkbook Is Nothing Then
-                            batch.OnFeedback(fbt, String.Format(pathFormat, vbTab, "Report skipped.", vbCrLf))
+                            batch.OnFeedback(Interop.FeedbackType.info, String.Format(pathFormat, vbTab, "Report skipped.", vbCrLf))
                         Else
                             Dim dirname = String.Empty
                             Dim fname = String.Empty
@@ -462,7 +460,7 @@ Friend Class BatchCompare
                                 fname = String.Format("Dorveren_{0}_{1}_({2}).xlsx", Path.GetFileNameWithoutExtension(src).ToLower, Path.GetFileNameWithoutExtension(tgt).ToLower, timetag.ToString("yyyyMMdd-HHmmss"))
                                 fpath = Path.Combine(dirname, fname)
                                 .ReportWorkbook.SaveAs(fpath)
-                                batch.OnFeedback(fbt, String.Format(pathFormat, vbTab, "Report Saved:", fpath & vbCrLf))
+                                batch.OnFeedback(Interop.FeedbackType.info, String.Format(pathFormat, vbTab, "Report Saved:", fpath & vbCrLf))
                             Catch ex As Exception
                                 ' A failed report save is reported but does not make the pair
                                 ' fail.

@@ -151,10 +151,8 @@ Module ExcelFunctions
 
 
     Private Function RangeCombine(ByRef wks As Worksheet, ByRef rng0 As Excel.Range, ByRef rng1 As Excel.Range) As Excel.Range
-        Dim rngC0, rngC1 As Excel.Range
         ' Bounding rectangle of both ranges. For example, A1:B2 combined with D5 gives A1:D5.
-        rngC0 = wks.Range(wks.Cells(Math.Min(rng0.Row, rng1.Row), Math.Min(rng0.Column, rng1.Column)), wks.Cells(Math.Max(rng0.Row + rng0.Rows.Count - 1, rng1.Row + rng1.Rows.Count - 1), Math.Max(rng0.Column + rng0.Columns.Count - 1, rng1.Column + rng1.Columns.Count - 1)))
-        Return rngC0
+        Return wks.Range(wks.Cells(Math.Min(rng0.Row, rng1.Row), Math.Min(rng0.Column, rng1.Column)), wks.Cells(Math.Max(rng0.Row + rng0.Rows.Count - 1, rng1.Row + rng1.Rows.Count - 1), Math.Max(rng0.Column + rng0.Columns.Count - 1, rng1.Column + rng1.Columns.Count - 1)))
     End Function
 
     Private Function UsedRangeFindComments(ByRef wks As Worksheet) As Excel.Range

@@ -650,7 +650,7 @@ Public Class Files
             Dim wksSrc As Ex.Worksheet = If(TypeOf wnSrc.ActiveSheet Is Ex.Worksheet, wnSrc.ActiveSheet, Nothing)
 
             wnSrc.Activate()
-            For Each wks As Ex.Worksheet In CType(wnSrc.Workbook, Ex.Workbook).Worksheets
+            For Each wks As Ex.Worksheet In wnSrc.Workbook.Worksheets
                 wks.Activate()
                 ws.Add(wks, New Workspace(wnSrc))
             Next

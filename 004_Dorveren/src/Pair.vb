@@ -242,7 +242,7 @@ Public Class Pair
                 If cell Is Nothing Then Continue For
                 Dim wnd As Excel.Window = Project.Window(s)
                 If wnd IsNot Nothing Then wnd.Activate()
-                CType(cell.Worksheet, Excel.Worksheet).Activate()
+                cell.Worksheet.Activate()
                 cell.Select()
                 If scroll AndAlso wnd IsNot Nothing Then
                     wnd.ScrollRow = cell.Row

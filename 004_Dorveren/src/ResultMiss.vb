@@ -388,8 +388,8 @@ Public Class ResultCounts : Inherits ObservableBase
         If t > maxType Then
             Return String.Empty
         ElseIf (t And ResultType.IsContents) = 0 Then
-            Dim i As Integer = CInt(GetCnt(t, SideID.src))
-            Dim i2 As Integer = CInt(GetCnt(t, SideID.tgt))
+            Dim i As Integer = GetCnt(t, SideID.src)
+            Dim i2 As Integer = GetCnt(t, SideID.tgt)
             ' Non-content types show source and target separately. For example, 3 source and 0
             ' target give "3|0", and 0 on both sides gives "-".
             Return If(i + i2 = 0, "-", $"{i}|{i2}")
@@ -402,12 +402,12 @@ Public Class ResultCounts : Inherits ObservableBase
                 Return $"{i2}|{i - i2}"
             Else
                 ' The format "0;0;\-" shows zero as "-" and positive counts as plain digits.
-                Return CStr(i.ToString("0;0;\-"))
+                Return i.ToString("0;0;\-")
             End If
         Else
             ' Other content types count only linked entries, since such a difference exists on
             ' both sides.
-            Return CStr(GetCnt(t, SideID.lnk).ToString("0;0;\-"))
+            Return GetCnt(t, SideID.lnk).ToString("0;0;\-")
         End If
     End Function
 

@@ -21,7 +21,7 @@ Public Class Batch
     ''' example, "   src     \tin\*.xls*".
     ''' </summary>
     Private Const fmtBase As String = "   {0,-8}" & vbTab & "{1}"
-    Private Const fmtLine = fmtBase & "" & vbCrLf
+    Private Const fmtLine = fmtBase & vbCrLf
 
 
 #Region "declarations"
@@ -261,8 +261,7 @@ Public Class Batch
             If base Is Nothing Then
                 Return Nothing
             Else
-                Dim res = base.ToInterop
-                Return res
+                Return base.ToInterop
             End If
         End Get
     End Property

@@ -82,7 +82,7 @@ Friend Class EnumListExtension
 
         If actualEnumType IsNot _enumType Then
             ' A leading Nothing entry stands for the null choice of a nullable enum.
-            stringValues.Add(TryCast(Nothing, String))
+            stringValues.Add(Nothing)
         End If
 
         For Each enumValue In [Enum].GetValues(actualEnumType)

@@ -82,7 +82,7 @@ Namespace Wpf
         Private Sub OnDocumentRemove(ByVal sender As Object, ByVal e As ExecutedRoutedEventArgs)
             Dim recentDocumentReference As DocumentReference = CType(e.Parameter, DocumentReference)
 
-            _recentDocManager.Documents.Remove(CType(recentDocumentReference, IDocumentReference))
+            _recentDocManager.Documents.Remove(recentDocumentReference)
             ' Marks the removal done so the command does not route further.
             e.Handled = True
         End Sub

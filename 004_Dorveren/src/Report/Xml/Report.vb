@@ -34,7 +34,7 @@ Public Class Report
         Dim custom As Boolean     'Da li je korišćen custom template
         If Not String.IsNullOrEmpty(My.Settings.ReportTemplate) Then
             custom = True
-            templ = CStr(My.Settings.ReportTemplate)
+            templ = My.Settings.ReportTemplate
         End If
 
         If String.IsNullOrEmpty(My.Settings.ReportFolder) Then
