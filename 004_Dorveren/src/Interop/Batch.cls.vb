@@ -565,15 +565,15 @@ Public Class Batch
             ' In the single-file cases and the same-folder case, a SideID other than -1 returns an
             ' empty array.
             If lstSrc.Count = 1 AndAlso lstTgt.Count = 1 Then
-                If id = -1 Then result.Add(lstSrc(0) & vbTab & lstTgt(0))
+                If id = SideID.none Then result.Add(lstSrc(0) & vbTab & lstTgt(0))
             ElseIf lstSrc.Count = 1 AndAlso lstTgt.Count > 1 Then
                 Dim src = lstSrc(0)
-                If id = -1 Then result = (From f In lstTgt Select src & vbTab & f).ToList
+                If id = SideID.none Then result = (From f In lstTgt Select src & vbTab & f).ToList
             ElseIf lstTgt.Count = 1 AndAlso lstSrc.Count > 1 Then
                 Dim tgt = lstTgt(0)
-                If id = -1 Then result = (From f In lstSrc Select f & vbTab & tgt).ToList
+                If id = SideID.none Then result = (From f In lstSrc Select f & vbTab & tgt).ToList
             ElseIf String.Compare(dirs(0), dirs(1), True) = 0 Then
-                If id = -1 Then
+                If id = SideID.none Then
                     If String.Compare(files(0), files(1), True) = 0 Then
                         Throw New ArgumentException("Source and Target are the same")
                     End If

@@ -33,7 +33,7 @@ Friend Class CloseMonitor
             TT("CloseMonitor", "WkbBefore:ESCAPE") : Return
         ElseIf Wb Is Prj.Files.Source.Workbook OrElse Wb Is Prj.Files.Target.Workbook Then
             TT("CloseMonitor", "WkbBefore:RUN")
-            HideOverlay(CType(-1, SideID))
+            HideOverlay(SideID.none)
             ' A topmost floating pane would cover the prompt, so it is lowered first. Cancel
             ' restores it at once. OK restores it after the windows are rearranged.
             If IsSDI(My.Globals.xl) AndAlso My.Settings.FormDockPosition = Microsoft.Office.Core.MsoCTPDockPosition.msoCTPDockPositionFloating Then

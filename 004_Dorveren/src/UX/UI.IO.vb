@@ -162,7 +162,7 @@ If row(sd) <> row0 Then
 End If
 
 If crow <> -1 OrElse ccol <> -1 Then
-    UI.HideOverlay(-1)
+    UI.HideOverlay(SideID.none)
     ' An axis left at -1 keeps the other window's current position on that axis.
     Dim ccur As Integer = -1, rcur As Integer = -1
     GetScroll(cwin, ccur, rcur)
@@ -197,17 +197,17 @@ Try
     sd = SideID.tgt
     
     Else
-    Sd = -1
+    sd = SideID.none
     End If
 
-    If Sd <> -1 Then
+    If sd <> SideID.none Then
     Dim res = pr.LocateResult(sd, rng)
     
     If res IsNot Nothing Then
     ' This is set before raising the event so selections made by handlers do not re-enter here or
     ' get synced by the timer. Finally clears it.
     IsSelecting = True
-    UI.HideOverlay(-1)
+    UI.HideOverlay(SideID.none)
     RaiseEvent UserSelectionChanged(sd, res)
     End If
     End If

@@ -6,7 +6,7 @@ Imports System.Windows.Media.Imaging
 Namespace Wpf
 Partial Class OverlayWindow
     Private ReadOnly _wih As WindowInteropHelper = New WindowInteropHelper(Me)
-    Private _Side As SideID = CType(-1, SideID)
+    Private _Side As SideID = SideID.none
 
     ''' <summary>
     ''' Style 0 strips caption and border; WS_EX_TOOLWINDOW keeps the overlay out of the taskbar and

@@ -895,7 +895,7 @@ Partial Friend Class ProjectControl
                 If rc.Tag IsNot Nothing Then
                     Project.Settings.Filters = CType(Project.Settings.Filters Xor rc.Tag, FilterFlag)
                 ElseIf Project.IsValid AndAlso (rc Is Commands.FilterExecute) Then
-                    UI.HideOverlay(CType(-1, SideID))
+                    UI.HideOverlay(SideID.none)
                     With theResult
                         ' DataGridCellInfo is a structure, so FirstOrDefault on an empty selection
                         ' gives a default value whose Item is Nothing. That case falls through to
@@ -1095,7 +1095,7 @@ Partial Friend Class ProjectControl
         Dim rc As RibbonCommand = TryCast(e.Command, RibbonCommand)
         If rc.Tag IsNot Nothing Then Project.Settings.Highlight = CType(rc.Tag, HighlightType)
         If Project.IsValid AndAlso TypeOf e.Source Is RibbonControls.SplitButton Then
-            UI.HideOverlay(CType(-1, SideID))
+            UI.HideOverlay(SideID.none)
             ' 0.001 opens the progress view and 1 closes it again (see SetProgress).
             SetProgress(0.001)
             Project.OnExecProgress(Nothing, ExecuteStage.Highlight, 0)
@@ -1131,7 +1131,7 @@ Partial Friend Class ProjectControl
         Else
             ' Tagless outline commands other than OutlineExecute do nothing here.
             If Project.IsValid AndAlso (rc Is Commands.OutlineExecute) Then
-                UI.HideOverlay(CType(-1, SideID))
+                UI.HideOverlay(SideID.none)
                 SetProgress(0.001)
                 Project.OnExecProgress(Nothing, ExecuteStage.Outline, 0)
                 Try
