@@ -154,13 +154,13 @@ Public Class Pair
 
     Public ReadOnly Property IsDB As Boolean
         Get
-            Return _dbKeys.Length > 0 OrElse _dbOptions <> 0
+            Return _dbKeys.Length > 0 OrElse _dbOptions <> DatabaseOptions.NotSet
         End Get
     End Property
 
     Public ReadOnly Property Is1on1 As Boolean
         Get
-            Return _wsOptions <> 0
+            Return _wsOptions <> WorksheetOptions.NotSet
         End Get
     End Property
 #End Region

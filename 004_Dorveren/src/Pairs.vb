@@ -163,7 +163,7 @@ Public Class Pairs
             If Items.Any(Function(e) e.Source.SheetName.Equals(m.Source, StringComparison.OrdinalIgnoreCase) OrElse
                                      e.Target.SheetName.Equals(m.Target, StringComparison.OrdinalIgnoreCase)) Then Continue For
             Try
-                Add(m.Source, m.Target, Nothing, Nothing, 0, Nothing, 0, 0)
+                Add(m.Source, m.Target, Nothing, Nothing, WorksheetOptions.NotSet, Nothing, 0, DatabaseOptions.NotSet)
             Catch ex As ArgumentException
             End Try
         Next

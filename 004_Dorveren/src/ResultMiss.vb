@@ -354,7 +354,7 @@ Public Class ResultCounts : Inherits ObservableBase
         End If
     End Sub
     Public Sub Clear(Optional Silent As Boolean = False)
-        maxType = CType(0, ResultType)
+        maxType = ResultType.NotSet
         dic.Clear()
         If Not Silent Then Notify()
     End Sub
@@ -363,7 +363,7 @@ Public Class ResultCounts : Inherits ObservableBase
         maxType = typ
         ' Replaces the dictionary rather than adding to it. Counts are summed per (Type, ID), so
         ' one missing block of three rows adds 3, not 1.
-        dic = res(CType(0, ResultType)).GroupBy(Function(e As IResult) (e.Type, e.ID)) _
+        dic = res(ResultType.NotSet).GroupBy(Function(e As IResult) (e.Type, e.ID)) _
             .ToDictionary(Function(g) g.Key, Function(g) g.Sum(Function(e As IResult) e.Count))
         Notify()
     End Sub
@@ -420,7 +420,7 @@ Public Class ResultCounts : Inherits ObservableBase
                 If dic.ContainsKey((t, id)) Then Return t
             Next
         Next
-        Return CType(0, ResultType)
+        Return ResultType.NotSet
     End Function
 
 End Class

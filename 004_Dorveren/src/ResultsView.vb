@@ -82,13 +82,13 @@ Public Class ResultsView : Inherits ObservableCollectionEnhanced(Of ObservableBa
         Get
             ' Types numbered 2049 and up are differences. Everything below counts as structure, so
             ' the two properties are always exact opposites.
-            Return CInt(_type) >= 2049
+            Return _type >= ResultType.DifferentContent
         End Get
     End Property
 
     Public ReadOnly Property TypeIsStructure As Boolean
         Get
-            Return CInt(_type) < 2049
+            Return _type < ResultType.DifferentContent
         End Get
     End Property
 
@@ -149,7 +149,7 @@ Public Class ResultsView : Inherits ObservableCollectionEnhanced(Of ObservableBa
         Select Case TypeIsStructure
             Case True
                 'difs:
-                If (CInt(_type) And 1024) > 0 AndAlso _Project.ActivePair.IsDB AndAlso _Project.ActivePair.DBOptions.HasFlag(DBOptionFlag.Sort) Then
+                If (CInt(_type) And ResultScope.s_rows) > 0 AndAlso _Project.ActivePair.IsDB AndAlso _Project.ActivePair.DBOptions.HasFlag(DBOptionFlag.Sort) Then
                     ' Only types with the 1024 bit, in a database pair with sorting enabled, are
                     ' ordered by source row and then key. All other structure results keep their
                     ' stored order.

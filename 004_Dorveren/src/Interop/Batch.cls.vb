@@ -747,8 +747,8 @@ Public Class Batch
         result.AppendFormat(fmtLine, "log", Log)
         result.AppendLine("Tools")
         Dim sDef = If(String.IsNullOrWhiteSpace(Xml()), "", " (Defined in XML!)")
-        ' The pair count is shown only for match type 0.
-        If CInt(Match) = 0 Then
+        ' The pair count is shown only for MatchType.Manual (0).
+        If Match = MatchType.Manual Then
             result.AppendFormat(fmtLine, String.Format("M={0}", CInt(Match)), String.Format("Match    : {0} with {1} pairs.{2}", Match, base.Pairs.Count, sDef))
         Else
             result.AppendFormat(fmtLine, String.Format("M={0}", CInt(Match)), String.Format("Match    : {0}{1}", Match, sDef))

@@ -575,7 +575,7 @@ Namespace Linkers
                   ByVal id As SideID)
     ' Field order follows arrFlds: primary fields first, then secondary ones, so a key over the
     ' first numPrim fields covers exactly the primary ones.
-    Dim cols As Integer() = (From f In parent.arrFlds Select If(CInt(id) = 0, f.src, f.tgt)).ToArray
+    Dim cols As Integer() = (From f In parent.arrFlds Select If(id = SideID.src, f.src, f.tgt)).ToArray
     Dim sheet As Excel.Range = parent.pair(id).Range
     Dim mer As Excel.Range = Nothing
     Dim val As String

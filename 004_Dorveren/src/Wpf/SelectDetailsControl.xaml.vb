@@ -147,9 +147,9 @@ Friend Class SelectDetailsControl
                             Case 0
                                 ' Switching to Worksheet clears the database keys and options.
                                 ' Switching to Database clears the worksheet options.
-                                If .IsDB Then .DBKeys = String.Empty : .DBOptions = 0
+                                If .IsDB Then .DBKeys = String.Empty : .DBOptions = DatabaseOptions.NotSet
                             Case 1
-                                If .Is1on1 Then .WSOptions = 0
+                                If .Is1on1 Then .WSOptions = WorksheetOptions.NotSet
                         End Select
                     End With
                 End If

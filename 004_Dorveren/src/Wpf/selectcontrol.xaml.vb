@@ -151,7 +151,7 @@ Friend Class SelectControl
 
             If Not Project Is Nothing AndAlso Not Project.IsDisposed Then
 
-                Dim side As SideID = CType(If(sender Is cboWkb0, 0, 1), SideID)
+                Dim side As SideID = If(sender Is cboWkb0, SideID.src, SideID.tgt)
                 Dim fileSide As Files.FileSide = Project.Files(side)
                 Dim cbo As ComboBox = DirectCast(sender, ComboBox)
 
@@ -338,7 +338,7 @@ Friend Class SelectControl
         If Not IsEnabled Then Exit Sub
 
         Dim cbo As ComboBox = DirectCast(sender, ComboBox)
-        Dim side As SideID = CType(If(cbo Is cboWks0, 0, 1), SideID)
+        Dim side As SideID = If(cbo Is cboWks0, SideID.src, SideID.tgt)
         Dim sht As SheetSide = DirectCast(cbo.SelectedItem, SheetSide)
 
         ' Clearing the source also clears the target. Clearing the target leaves the source alone.

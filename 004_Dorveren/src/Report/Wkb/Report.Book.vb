@@ -47,7 +47,7 @@ Namespace Report.Wkb
             Dim interactive As Boolean = Globals.xl.Interactive
 
 100:        project = prj
-101:        isHyper = Math.Abs(prj.Settings.Report) = 2
+101:        isHyper = Math.Abs(prj.Settings.Report) = ReportType.Hyperlinks
 102:        isDiffed = Globals.sy.Settings.ReportHighlightDiffs
 
 110:        Dim calc = Globals.xl.Calculation
@@ -836,7 +836,7 @@ L0:
 
                 For Each pair In project.Pairs
                     idx += 1
-                    arr(idx, 1) = pair.Results(0).Sum(Function(s) s.Count)
+                    arr(idx, 1) = pair.Results(ResultType.NotSet).Sum(Function(s) s.Count)
                     arr(idx, 2) = pair.Source.Range.AddressLocal(0, 0)
                     arr(idx, 3) = pair.Target.Range.AddressLocal(0, 0)
                     arr(idx, 4) = pair.Source.DisplayName

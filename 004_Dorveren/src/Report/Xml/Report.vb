@@ -58,7 +58,7 @@ Public Class Report
 
         prj.ReportXML = pathValid
         ' Abs makes the sign irrelevant; 3 and -3 both build a workbook.
-        If Math.Abs(CInt(prj.Settings.Report)) = 3 Then
+        If Math.Abs(CInt(prj.Settings.Report)) = ReportType.XmlWorkbook Then
 
             Dim msg As String
 
