@@ -342,7 +342,7 @@ Public Class Program
     ''' The first column is left-aligned and padded to 8 characters, then followed by a tab.
     ''' </summary>
     Private Const fmtBase As String = "   {0,-8}" & vbTab & "{1}"
-    Private Const fmtLine As String = "   {0,-8}" & vbTab & "{1}" & vbCrLf
+    Private Const fmtLine As String = fmtBase & vbCrLf
 
     Public Shared Sub ShowUsage()
 

@@ -561,8 +561,8 @@ Module ExcelExtensions
         Dim fileName As String = System.IO.Path.GetFileName(fullName)
         Dim title As String = System.IO.Path.GetFileNameWithoutExtension(fullName)
         Dim filext As String = System.IO.Path.GetExtension(fullName)
-        Dim path As String = fullName.Replace(filext, String.Format(" (Copy!) {0}", (filext)))
-        Dim fntmp As String = title & " (Copy!) 1"
+        Dim path As String = fullName.Replace(filext, String.Format("{0} {1}", copy, filext))
+        Dim fntmp As String = title & copy & " 1"
 
         Try
 

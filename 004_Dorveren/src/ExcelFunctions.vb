@@ -603,7 +603,7 @@ Module ExcelFunctions
                     value = Nothing
                     Exit Sub
                 End If
-                If s.Contains(ChrW(160)) Then s = s.Replace(ChrW(160), " "c)
+                If s.Contains(syNBSPACE) Then s = s.Replace(syNBSPACE, sySPACE)
                 ' CRLF must become LF before lone CRs are replaced, otherwise each CRLF would turn
                 ' into two LFs.
                 If s.Contains(ChrW(13) & ChrW(10)) Then s = s.Replace(ChrW(13) & ChrW(10), ChrW(10))

@@ -59,9 +59,9 @@ Public Class ResultDiff
     If TypeOf f Is String Then
       If f.StartsWith("=") Then
         ' The leading "=" is replaced, not kept, so "=A1+1" becomes "≈A1+1".
-        f = "≈" & f.Substring(1)
+        f = syIDEQL & f.Substring(1)
       Else
-        f = "≈" & f
+        f = syIDEQL & f
       End If
     End If
   End Sub
@@ -263,8 +263,8 @@ Public Class ResultDiff
       If TypeOf vt Is Decimal Then vt = Convert.ToDouble(vt)
 
       If s.Filters.HasFlag(FilterFlag.SameValues) AndAlso Type = ResultType.DifferentContent AndAlso _
-         ((TypeOf vs Is String AndAlso CType(vs, String).StartsWith("≈")) OrElse _
-          (TypeOf vt Is String AndAlso CType(vt, String).StartsWith("≈"))) Then
+         ((TypeOf vs Is String AndAlso CType(vs, String).StartsWith(syIDEQL)) OrElse _
+          (TypeOf vt Is String AndAlso CType(vt, String).StartsWith(syIDEQL))) Then
         Return False
       End If
       If s.Filters.HasFlag(FilterFlag.DiffValues) AndAlso Type = ResultType.DifferentValue Then Return False
@@ -294,8 +294,8 @@ Public Class ResultDiff
         If s.Filters.HasFlag(FilterFlag.StringCase) _
         AndAlso String.Compare(CType(vs, String), CType(vt, String), True) = 0 Then Return False
         If s.Filters.HasFlag(FilterFlag.SameValues) AndAlso _
-           (CType(vs, String).StartsWith("≈") OrElse _
-            CType(vt, String).StartsWith("≈")) Then Return False
+           (CType(vs, String).StartsWith(syIDEQL) OrElse _
+            CType(vt, String).StartsWith(syIDEQL)) Then Return False
         If s.Filters.HasFlag(FilterFlag.StringSpace) Then
           Dim s1 As String = Regex.Replace(CType(vs, String), "\s", "", RegexOptions.Multiline)
           Dim s2 As String = Regex.Replace(CType(vt, String), "\s", "", RegexOptions.Multiline)

@@ -196,12 +196,12 @@ Public MustInherit Class ResultSide
                 Dim s As String = CStr(Value)
                 If s.Length = 0 Then
                     Return My.Resources.obj_Empty
-                ElseIf s.Trim(" "c, ChrW(160)).Length = 0 Then
+                ElseIf s.Trim(sySPACE, syNBSPACE).Length = 0 Then
                     Return My.Resources.obj_Space
                 Else
                     ' A trailing space becomes a no-break space (160), e.g. "ab " shows as "ab"
                     ' plus a no-break space.
-                    If s.Chars(s.Length - 1) = " "c Then s = s.Substring(0, s.Length - 1) & ChrW(160)
+                    If s.Chars(s.Length - 1) = " "c Then s = s.Substring(0, s.Length - 1) & syNBSPACE
                     If s.Contains(vbLf) Then s = s.Replace(vbLf, "↵")
                     ' Text that starts with "=" or parses as a number or date gets the "@:"
                     ' prefix, which keeps it apart from a real formula or value.

@@ -2,7 +2,7 @@ Imports Dorveren.Base
 
 Namespace Differencing
 Friend Class TxtComparer
-    Private Shared ReadOnly sepText As New HashSet(Of Char)({Chr(32), ChrW(160), "↵"c, "."c, "!"c, "?"c, ";"c, ":"c, ","c, "'"c, Chr(34), "@"c, "="c})
+    Private Shared ReadOnly sepText As New HashSet(Of Char)({Chr(32), syNBSPACE, "↵"c, "."c, "!"c, "?"c, ";"c, ":"c, ","c, "'"c, Chr(34), "@"c, "="c})
     Private Shared ReadOnly sepBase As New HashSet(Of Char)({Chr(32)})
     Private ReadOnly sep As HashSet(Of Char)
     Private ReadOnly txt(1) As String

@@ -123,9 +123,9 @@ Namespace Linkers
                         If TypeOf Me Is ColMapItem Then
                             ' Address(0, 0) gives a relative address such as B2:C5. The color is
                             ' the missing column color of the source side.
-                            My.Macros.Run("Dorveren.11.xlam!SetColorsByAddr", New Object() {toRgTo.Worksheet, New String() {toRgTo.Address(0, 0)}, My.Globals.sy.Colors.GetColor(ResultType.MissingCol, 1 - idTo)})
+                            My.Macros.Run(My.Macros.SetColorAdr, New Object() {toRgTo.Worksheet, New String() {toRgTo.Address(0, 0)}, My.Globals.sy.Colors.GetColor(ResultType.MissingCol, 1 - idTo)})
                         ElseIf TypeOf Me Is RowMapItem Then
-                            My.Macros.Run("Dorveren.11.xlam!SetColorsByAddr", New Object() {toRgTo.Worksheet, New String() {toRgTo.Address(0, 0)}, My.Globals.sy.Colors.GetColor(ResultType.MissingRow, 1 - idTo)})
+                            My.Macros.Run(My.Macros.SetColorAdr, New Object() {toRgTo.Worksheet, New String() {toRgTo.Address(0, 0)}, My.Globals.sy.Colors.GetColor(ResultType.MissingRow, 1 - idTo)})
                         End If
 
                     End If

@@ -146,7 +146,7 @@ L1:
             ' as in ndx, whose cell styles give each style's local name in the user's Excel
             ' language. ndx and nms must stay the same length and order; the underscores exist
             ' only because range names cannot contain spaces.
-            Dim wksXL = CType(Globals.xl.Workbooks("Dorveren.11.xlam").Worksheets(1), Excel.Worksheet)
+            Dim wksXL = CType(Globals.xl.Workbooks(My.Macros.File).Worksheets(1), Excel.Worksheet)
             Dim ndx = Split("Normal;Hyperlink;Warning_Text;Heading_1;Heading_2;Heading_3", ";")
             Dim nms = Split("Normal;Hyperlink;Warning Text;Heading 1;Heading 2;Heading 3", ";")
 
@@ -803,7 +803,7 @@ L0:
                     ' This runs the add-in's VBA macro with the whole table range, header
                     ' included, and one detail string per result row. The add-in must therefore be
                     ' loaded.
-                    My.Macros.Run("Dorveren.11.xlam!WriteDiffs", New Object() { .Cells, cmts.ToArray})
+                    My.Macros.Run(My.Macros.WriteDiffs, New Object() { .Cells, cmts.ToArray})
                 End If
 
                 With .Worksheet.ListObjects.AddEx(Excel.XlListObjectSourceType.xlSrcRange, .Cells,,
