@@ -103,11 +103,11 @@ Partial Public NotInheritable Class ThisAddIn
             ' location set in the registry. If the key is missing, ccache is Nothing, and the
             ' exception lands in the outer Catch, so nothing is deleted.
             If cache.FullName.Equals(ccache.FullName, StringComparison.InvariantCultureIgnoreCase) Then
-                Dim nm = Assembly.GetAssembly(GetType(Dorveren.Application))
-                Dim syn_version = nm.GetName().Version
+                Dim asm = Assembly.GetAssembly(GetType(Dorveren.Application))
+                Dim syn_version = asm.GetName().Version
                 ' First throws if no referenced assembly has this prefix, and that skips the whole
                 ' cleanup.
-                Dim act_version = nm.GetReferencedAssemblies().Where(Function(e) e.Name.StartsWith("Actipro", StringComparison.InvariantCultureIgnoreCase)).First.Version
+                Dim act_version = asm.GetReferencedAssemblies().Where(Function(e) e.Name.StartsWith("Actipro", StringComparison.InvariantCultureIgnoreCase)).First.Version
                 Dim synq As IEnumerable(Of FileInfo)
                 Dim synarr As FileInfo()
 

@@ -247,14 +247,14 @@ Public Class Program
 
 
                 Dim XIT = cmd.Any(Function(e) "-x /x x exit".Split().Contains(e, StringComparer.InvariantCultureIgnoreCase))
-                Dim RCS = cmd.Any(Function(e) "-c /c c comp".Split().Contains(e, StringComparer.InvariantCultureIgnoreCase))
-                Dim CMP = cmd.Any(Function(e) "-cs /cs cs save".Split().Contains(e, StringComparer.InvariantCultureIgnoreCase))
+                Dim compare = cmd.Any(Function(e) "-c /c c comp".Split().Contains(e, StringComparer.InvariantCultureIgnoreCase))
+                Dim save = cmd.Any(Function(e) "-cs /cs cs save".Split().Contains(e, StringComparer.InvariantCultureIgnoreCase))
                 Dim RUN = cmd.Any(Function(e) "-rs /rs rs run".Split().Contains(e, StringComparer.InvariantCultureIgnoreCase))
 
                 ' Compare takes precedence over run, and cs alone means save. For run, the process
                 ' exits with 0 only when RunAndShow returns True.
-                If RCS OrElse CMP Then
-                    prc.Compare(CMP)
+                If compare OrElse save Then
+                    prc.Compare(save)
                     If XIT Then
                         Environment.Exit(Environment.ExitCode)
                     End If

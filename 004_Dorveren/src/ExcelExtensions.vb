@@ -164,13 +164,13 @@ Module ExcelExtensions
     <Extension()> Public Sub FormulaBarUpdate(app As Excel.Application)
         On Error Resume Next
         If app.DisplayFormulaBar Then
-            Dim themf As Boolean = app.ScreenUpdating
+            Dim scrupd As Boolean = app.ScreenUpdating
             ' Screen updating stays off while the formula bar is hidden and shown again, then
             ' returns to its prior state.
             app.ScreenUpdating = False
             app.DisplayFormulaBar = False
             app.DisplayFormulaBar = True
-            app.ScreenUpdating = themf
+            app.ScreenUpdating = scrupd
         End If
     End Sub
 
@@ -584,8 +584,8 @@ Module ExcelExtensions
         End Try
 
         If LoadDuplicate Is Nothing Then
-            Dim themv As Boolean = app.Visible
-            Dim themf As Boolean = app.ScreenUpdating
+            Dim visible As Boolean = app.Visible
+            Dim scrupd As Boolean = app.ScreenUpdating
             Try
                 app.ScreenUpdating = False
                 If System.IO.File.Exists(fullName) Then
@@ -615,8 +615,8 @@ Module ExcelExtensions
                 TrackTraceHelper.TT("Ext.LoadDuplicate", "{0}'{1}'=>'{2}'{3}{4}", "Error:", fullName, path, vbNewLine, ex.ToString)
             Finally
                 ' Only settings that changed are written back.
-                If app.Visible <> themv Then app.Visible = themv
-                If app.ScreenUpdating <> themf Then app.ScreenUpdating = themf
+                If app.Visible <> visible Then app.Visible = visible
+                If app.ScreenUpdating <> scrupd Then app.ScreenUpdating = scrupd
             End Try
         End If
 
@@ -949,22 +949,22 @@ Module ExcelExtensions
         ' A visible defined name wins, then a table name when the range is the whole table or
         ' its data body, otherwise the local address. rng.Name throws when no name is defined,
         ' hence the Try.
-        Dim nme As Excel.Name = Nothing, xls As Excel.ListObject = Nothing
+        Dim nme As Excel.Name = Nothing, tbl As Excel.ListObject = Nothing
         Try
             nme = If(Not rng.Name Is Nothing, TryCast(rng.Name, Excel.Name), Nothing)
         Catch ex As Exception
         End Try
         Try
-            xls = rng.ListObject
+            tbl = rng.ListObject
         Catch ex As Exception
         End Try
 
         If Not nme Is Nothing AndAlso nme.Visible Then
             Return nme.NameLocal
 
-        ElseIf Not xls Is Nothing Then
-            If rng.Address = xls.Range.Address OrElse rng.Address = xls.DataBodyRange.Address Then
-                Return xls.Name
+        ElseIf Not tbl Is Nothing Then
+            If rng.Address = tbl.Range.Address OrElse rng.Address = tbl.DataBodyRange.Address Then
+                Return tbl.Name
             End If
 
         End If

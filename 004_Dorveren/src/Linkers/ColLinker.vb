@@ -270,8 +270,8 @@ Namespace Linkers
                 cur = Nothing
             End While
 
-            Dim jsm = lst.Where(Function(e) e.type = LineType.miss).ToArray
-            For Each x In jsm
+            Dim misses = lst.Where(Function(e) e.type = LineType.miss).ToArray
+            For Each x In misses
                 If x.len(0) <> x.len(1) AndAlso x.len(0) > 0 AndAlso x.len(1) > 0 Then
                     ' An uneven miss becomes two skips. One is source-only with target length 0,
                     ' and the other is target-only, starting right after it, with source length 0.

@@ -200,35 +200,35 @@ Namespace Linkers
         ''' first the source-only part, then the target-only part.
         ''' </summary>
         Public Iterator Function Lines(Optional ByVal Split As Boolean = False) As IEnumerable(Of WideLine)
-            Dim curid As Integer = bnd.Pos(SideID.src)
+            Dim srcid As Integer = bnd.Pos(SideID.src)
             Dim tgtid As Integer = bnd.Pos(SideID.tgt)
-            Dim dbo As List(Of WideLine).Enumerator = lst.GetEnumerator
+            Dim en As List(Of WideLine).Enumerator = lst.GetEnumerator
 
-            While dbo.MoveNext
-                If Split AndAlso dbo.Current.Pos(SideID.src) > curid AndAlso
-                    dbo.Current.Pos(SideID.tgt) > tgtid Then
-                    Yield New WideLine(curid, tgtid, dbo.Current.Pos(SideID.src) - curid, 0, LineType.skip, 0)
-                    Yield New WideLine(dbo.Current.Pos(SideID.src), tgtid, 0, dbo.Current.Pos(SideID.tgt) - tgtid, LineType.skip, 0)
-                ElseIf Not (dbo.Current.Pos(SideID.src) <= curid AndAlso dbo.Current.Pos(SideID.tgt) <= tgtid) Then
-                    Yield New WideLine(curid, tgtid, dbo.Current.Pos(SideID.src) - curid, dbo.Current.Pos(SideID.tgt) - tgtid,
-                                       If(dbo.Current.Pos(SideID.src) - curid > 0 AndAlso
-                                          dbo.Current.Pos(SideID.tgt) - tgtid > 0, LineType.miss, LineType.skip), 0)
+            While en.MoveNext
+                If Split AndAlso en.Current.Pos(SideID.src) > srcid AndAlso
+                    en.Current.Pos(SideID.tgt) > tgtid Then
+                    Yield New WideLine(srcid, tgtid, en.Current.Pos(SideID.src) - srcid, 0, LineType.skip, 0)
+                    Yield New WideLine(en.Current.Pos(SideID.src), tgtid, 0, en.Current.Pos(SideID.tgt) - tgtid, LineType.skip, 0)
+                ElseIf Not (en.Current.Pos(SideID.src) <= srcid AndAlso en.Current.Pos(SideID.tgt) <= tgtid) Then
+                    Yield New WideLine(srcid, tgtid, en.Current.Pos(SideID.src) - srcid, en.Current.Pos(SideID.tgt) - tgtid,
+                                       If(en.Current.Pos(SideID.src) - srcid > 0 AndAlso
+                                          en.Current.Pos(SideID.tgt) - tgtid > 0, LineType.miss, LineType.skip), 0)
                 End If
-                Yield dbo.Current
+                Yield en.Current
                 ' The cursor moves to the end of the link just yielded, so each gap is measured
                 ' from that point.
-                curid = dbo.Current.Nxt(SideID.src)
-                tgtid = dbo.Current.Nxt(SideID.tgt)
+                srcid = en.Current.Nxt(SideID.src)
+                tgtid = en.Current.Nxt(SideID.tgt)
             End While
 
             ' The trailing gap up to the upper bound follows the same rules as the gaps between
             ' links.
-            If Split AndAlso curid < bnd.Nxt(SideID.src) AndAlso tgtid < bnd.Nxt(SideID.tgt) Then
-                Yield New WideLine(curid, tgtid, bnd.Nxt(SideID.src) - curid, 0, LineType.skip, 0)
+            If Split AndAlso srcid < bnd.Nxt(SideID.src) AndAlso tgtid < bnd.Nxt(SideID.tgt) Then
+                Yield New WideLine(srcid, tgtid, bnd.Nxt(SideID.src) - srcid, 0, LineType.skip, 0)
                 Yield New WideLine(bnd.Nxt(SideID.src), tgtid, 0, bnd.Nxt(SideID.tgt) - tgtid, LineType.skip, 0)
-            ElseIf Not (curid >= bnd.Nxt(SideID.src) AndAlso tgtid >= bnd.Nxt(SideID.tgt)) Then
-                Yield New WideLine(curid, tgtid, bnd.Nxt(SideID.src) - curid, bnd.Nxt(SideID.tgt) - tgtid,
-                                   If(bnd.Nxt(SideID.src) - curid > 0 AndAlso
+            ElseIf Not (srcid >= bnd.Nxt(SideID.src) AndAlso tgtid >= bnd.Nxt(SideID.tgt)) Then
+                Yield New WideLine(srcid, tgtid, bnd.Nxt(SideID.src) - srcid, bnd.Nxt(SideID.tgt) - tgtid,
+                                   If(bnd.Nxt(SideID.src) - srcid > 0 AndAlso
                                       bnd.Nxt(SideID.tgt) - tgtid > 0, LineType.miss, LineType.skip), 0)
             End If
         End Function

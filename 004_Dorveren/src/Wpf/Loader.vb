@@ -60,7 +60,7 @@ Namespace Wpf
 
                     ' These tints are reused across all the Excel catalogs, so a change here
                     ' recolors every one of them.
-                    Dim expColorBlue As Color = Color.FromRgb(217, 0, 0)
+                    Dim expColorRed As Color = Color.FromRgb(217, 0, 0)
                     Dim expColorGreen As Color = Color.FromRgb(75, 173, 120)
                     Dim expColorGray As Color = Color.FromRgb(65, 65, 65)
                     Dim excelCatalog As TintedThemeCatalog
@@ -73,10 +73,10 @@ Namespace Wpf
                             ' Excel White
                             excelCatalog = New TintedThemeCatalog("ExcelWhite", ThemeName.MetroWhite.ToString())
                             With excelCatalog.TintGroups
-                                .AddRange(TintGroupSets.ApplicationMenu, expColorBlue)
+                                .AddRange(TintGroupSets.ApplicationMenu, expColorRed)
                                 .AddRange(TintGroupSets.State, expColorGreen)
                                 .AddRange(Split("BackstageTabControl BackstageHeaderSeparator StatusBar " &
-                                                     "WindowTitleBarButtonAlternate", " "), expColorBlue)
+                                                     "WindowTitleBarButtonAlternate", " "), expColorRed)
                                 .AddRange(Split("Window WindowTitleBarButton Edit EditSelection", " "), expColorGreen)
                                 .AddRange(Split("Expander RibbonTabItem", " "), Colors.Black)
                                 .AddRange(Split("TabControl TabItem", " "), Colors.White)
@@ -87,10 +87,10 @@ Namespace Wpf
                         Case 15
                             excelCatalog = New TintedThemeCatalog("ExcelWhite", ThemeName.MetroWhite.ToString())
                             With excelCatalog.TintGroups
-                                .AddRange(TintGroupSets.ApplicationMenu, expColorBlue)
+                                .AddRange(TintGroupSets.ApplicationMenu, expColorRed)
                                 .AddRange(TintGroupSets.State, expColorGreen)
                                 .AddRange(Split("BackstageTabControl BackstageHeaderSeparator StatusBar  " &
-                                                     "WindowTitleBarButtonAlternate", " "), expColorBlue)
+                                                     "WindowTitleBarButtonAlternate", " "), expColorRed)
                                 .AddRange(Split("Window WindowTitleBarButton Edit EditSelection", " "), expColorGreen)
 
                                 ' This depends on your style:
@@ -101,10 +101,10 @@ Namespace Wpf
                             ' Register our second catalog
                             excelCatalog = New TintedThemeCatalog("ExcelLight", ThemeName.MetroLight.ToString())
                             With excelCatalog.TintGroups
-                                .AddRange(TintGroupSets.ApplicationMenu, expColorBlue)
+                                .AddRange(TintGroupSets.ApplicationMenu, expColorRed)
                                 .AddRange(TintGroupSets.State, expColorGreen)
                                 .AddRange(Split("BackstageTabControl BackstageHeaderSeparator StatusBar  " &
-                                                     "WindowTitleBarButtonAlternate", " "), expColorBlue)
+                                                     "WindowTitleBarButtonAlternate", " "), expColorRed)
                                 .AddRange(Split("Window WindowTitleBarButton Edit EditSelection", " "), expColorGreen)
 
                                 ' Choose these to match your style:
@@ -117,10 +117,10 @@ Namespace Wpf
                             excelCatalog = New TintedThemeCatalog("ExcelDark", ThemeName.MetroLight.ToString())
                             With excelCatalog.TintGroups
                                 .AddRange(TintGroupSets.[Default], Colors.Black)
-                                .AddRange(TintGroupSets.ApplicationMenu, expColorBlue)
+                                .AddRange(TintGroupSets.ApplicationMenu, expColorRed)
                                 .AddRange(TintGroupSets.State, expColorGreen)
                                 .AddRange(Split("BackstageTabControl BackstageHeaderSeparator " &
-                                                     " WindowTitleBarButtonAlternate", " "), expColorBlue)
+                                                     " WindowTitleBarButtonAlternate", " "), expColorRed)
                                 .AddRange(Split("WindowTitleBarButton Edit EditSelection",
                                                     " "), expColorGreen)
                                 .AddRange(Split("Window", " "), Colors.LightGray)
@@ -131,9 +131,9 @@ Namespace Wpf
                             ' Excel White
                             excelCatalog = New TintedThemeCatalog("ExcelWhite", ThemeName.MetroWhite.ToString())
                             With excelCatalog.TintGroups
-                                .AddRange(TintGroupSets.ApplicationMenu, expColorBlue)
+                                .AddRange(TintGroupSets.ApplicationMenu, expColorRed)
                                 .AddRange(TintGroupSets.State, expColorGreen)
-                                .AddRange(Split("BackstageTabControl BackstageHeaderSeparator StatusBar", " "), expColorBlue)
+                                .AddRange(Split("BackstageTabControl BackstageHeaderSeparator StatusBar", " "), expColorRed)
                                 .AddRange(Split("Window Edit EditSelection", " "), expColorGreen)
                                 .AddRange(Split("Expander", " "), Colors.Black)
                                 .AddRange(Split("RibbonTabItem", " "), Colors.DarkGreen)
@@ -144,9 +144,9 @@ Namespace Wpf
                             ' Register our second catalog
                             excelCatalog = New TintedThemeCatalog("ExcelLight", ThemeName.MetroLight.ToString())
                             With excelCatalog.TintGroups
-                                .AddRange(TintGroupSets.ApplicationMenu, expColorBlue)
+                                .AddRange(TintGroupSets.ApplicationMenu, expColorRed)
                                 .AddRange(TintGroupSets.State, expColorGreen)
-                                .AddRange(Split("BackstageTabControl BackstageHeaderSeparator StatusBar", " "), expColorBlue)
+                                .AddRange(Split("BackstageTabControl BackstageHeaderSeparator StatusBar", " "), expColorRed)
                                 .AddRange(Split("Window WindowTitleBarButton Edit EditSelection", " "), expColorGreen)
                                 .AddRange(Split("Expander RibbonTabItem", " "), Colors.Black)
                                 .AddRange(Split("TabControl TabItem", " "), Colors.Black)
@@ -155,9 +155,9 @@ Namespace Wpf
                             excelCatalog = New TintedThemeCatalog("ExcelDark", ThemeName.MetroDark.ToString())
                             With excelCatalog.TintGroups
                                 .AddRange(TintGroupSets.[Default], Colors.White)
-                                .AddRange(TintGroupSets.ApplicationMenu, expColorBlue)
+                                .AddRange(TintGroupSets.ApplicationMenu, expColorRed)
                                 .AddRange(TintGroupSets.State, expColorGreen)
-                                .AddRange(Split("BackstageTabControl BackstageHeaderSeparator", " "), expColorBlue)
+                                .AddRange(Split("BackstageTabControl BackstageHeaderSeparator", " "), expColorRed)
                                 .AddRange(Split("WindowTitleBarButton Edit EditSelection",
                                                     " "), expColorGreen)
                                 .AddRange(Split("Window", " "), Colors.LightGray)

@@ -674,9 +674,9 @@ Partial Friend Class ProjectControl
             UI.Monitor.IsEnabled = False
             IsEnabled = False
             Dim p As Project = Nothing
-            Dim ntp As String = String.Empty
+            Dim msg As String = String.Empty
             Try
-                p = Dorveren.Project.Open(file, ntp)
+                p = Dorveren.Project.Open(file, msg)
             Catch ex As Exception
                 UI.Msg(ex.Message, UI.Owner.Excel, MessageBoxImage.Hand, MessageBoxButton.OK, MessageBoxResult.OK, "Dorveren 11")
             End Try
@@ -699,9 +699,9 @@ Partial Friend Class ProjectControl
             UI.Monitor.IsEnabled = p.Files.IsValid
             UI.Scroller.IsEnabled = UI.Scroller.IsAllowed
             GoToFirstPage()
-            ' A non-empty ntp from Project.Open is shown as a message. Pair activation and the
+            ' A non-empty msg from Project.Open is shown as a message. Pair activation and the
             ' recent-list update happen only when it is empty.
-            If String.IsNullOrEmpty(ntp) Then
+            If String.IsNullOrEmpty(msg) Then
                 Try
                     If p.Pairs.Count <> 0 Then p.Pairs.First.Activate()
                     ' Only a path longer than the bare project name goes into the recent list.
@@ -712,7 +712,7 @@ Partial Friend Class ProjectControl
 
                 End Try
             Else
-                UI.Msg(ntp, UI.Owner.Excel, MessageBoxImage.Hand, MessageBoxButton.OK, MessageBoxResult.OK, "Dorveren 11")
+                UI.Msg(msg, UI.Owner.Excel, MessageBoxImage.Hand, MessageBoxButton.OK, MessageBoxResult.OK, "Dorveren 11")
             End If
             e.Handled = True
         End If

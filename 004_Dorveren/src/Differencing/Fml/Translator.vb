@@ -9,14 +9,14 @@ Namespace Differencing.Fml
         Public Sub New(ByVal rng As Excel.Range)
 
             'relication of rng's formula to later find conversion table
-            Dim foorm(3) As String
+            Dim fmls(3) As String
             ' Only the first cell is read, so a multi-cell range is treated as its top-left cell.
             rng = rng.Cells(1)
             Try
-                foorm(0) = rng.Formula
-                foorm(1) = rng.FormulaR1C1
-                foorm(2) = rng.FormulaLocal
-                foorm(3) = rng.FormulaR1C1Local
+                fmls(0) = rng.Formula
+                fmls(1) = rng.FormulaR1C1
+                fmls(2) = rng.FormulaLocal
+                fmls(3) = rng.FormulaR1C1Local
             Catch ex As Exception
             End Try
 
@@ -25,15 +25,15 @@ Namespace Differencing.Fml
                 ' FlattenFeeds keeps the text length, so character offsets still line up between
                 ' notations. Braces go on all four notations so every formula gains the same
                 ' leading offset.
-                foorm(i) = FlattenFeeds(foorm(i))
+                fmls(i) = FlattenFeeds(fmls(i))
                 'wrapping array formulas in braces
-                If rng.HasArray Then foorm(i) = "{" & foorm(i) & "}"
+                If rng.HasArray Then fmls(i) = "{" & fmls(i) & "}"
             Next
 
-            Formula(0) = New Translation(foorm(0))
-            Formula(1) = New Translation(foorm(1))
-            Formula(2) = New Translation(foorm(2))
-            Formula(3) = New Translation(foorm(3))
+            Formula(0) = New Translation(fmls(0))
+            Formula(1) = New Translation(fmls(1))
+            Formula(2) = New Translation(fmls(2))
+            Formula(3) = New Translation(fmls(3))
 
             'tokenize formula
             Tokens = New Parser(Formula(0).fml).ToArray
