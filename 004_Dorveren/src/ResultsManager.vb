@@ -1,7 +1,6 @@
 Imports Excel = Microsoft.Office.Interop.Excel
 Imports System.ComponentModel
 Imports System.Windows.Threading
-Imports Dorveren.Syntax.Document
 Imports Dorveren.Linkers
 Imports System.Windows
 Imports System.IO.Compression

@@ -2,8 +2,6 @@ Option Explicit On
 Imports System.ComponentModel
 Imports System.Collections.Specialized
 Imports System.Windows.Controls
-Imports Dorveren.Lib
-Imports Dorveren.Lib.Extensions
 Imports System.Runtime.InteropServices
 Imports Exc = Microsoft.Office.Interop.Excel
 

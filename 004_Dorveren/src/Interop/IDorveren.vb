@@ -5,7 +5,6 @@ Imports System.IO
 Imports System.Linq
 Imports System.Runtime.InteropServices
 Imports System.Windows
-Imports Dorveren.Utilities
 
 Namespace Interop
 'V11.4.2312.1 Initial version for COM Interop

@@ -9,9 +9,6 @@ Imports Microsoft.Win32
 
 Imports System.Windows
 
-Imports Dorveren.Common
-Imports Dorveren.Excel
-
 Imports Dorveren.Differencing
 Imports Dorveren.Linkers.DB
 

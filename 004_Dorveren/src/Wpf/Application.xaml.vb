@@ -1,7 +1,6 @@
 #Region " Imports "
 
 Imports System.Runtime.InteropServices
-Imports Dorveren.Com.Cache
 Imports System.Windows.Threading
 Imports System.Windows.Controls
 Imports System.Windows

@@ -1,5 +1,4 @@
 Imports Dorveren.Licensing
-Imports Dorveren.Synchronization
 
 Imports Microsoft.Office.Core
 Imports System.ComponentModel

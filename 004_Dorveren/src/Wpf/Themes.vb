@@ -1,5 +1,4 @@
 Imports System.Windows.Media
-Imports Dorveren.Wpf.ExcelExtensions
 Imports System.Runtime.InteropServices
 Imports ActiproSoftware.Windows.Themes
 
