@@ -25,10 +25,8 @@ Partial Public NotInheritable Class ThisAddIn
     End Sub
 
     Private Sub ApplicationDispose()
-        Dim sw = Stopwatch.StartNew()
         Dorveren.Application.Instance.Dispose()
         TrackAndTrace.Close()
-        sw.Stop()
         ' Forcing a collection lets pending finalizers run before shutdown goes on.
         GC.Collect()
         GC.WaitForPendingFinalizers()
@@ -42,14 +40,11 @@ Partial Public NotInheritable Class ThisAddIn
     End Sub
 
     Private Sub Me_Shutdown(sender As Object, e As EventArgs) Handles Me.Shutdown
-        Dim sw = Stopwatch.StartNew()
         If System.Runtime.InteropServices.Marshal.IsComObject(Me.Application) Then
             System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.Application)
             System.Runtime.InteropServices.Marshal.FinalReleaseComObject(Me.Application)
         End If
         Me.Application = Nothing
-
-        sw.Stop()
     End Sub
 
 
@@ -108,11 +103,11 @@ Partial Public NotInheritable Class ThisAddIn
             ' location set in the registry. If the key is missing, ccache is Nothing, and the
             ' exception lands in the outer Catch, so nothing is deleted.
             If cache.FullName.Equals(ccache.FullName, StringComparison.InvariantCultureIgnoreCase) Then
-                Dim nm = Assembly.GetAssembly(GetType(Dorveren.Application))
-                Dim syn_version = nm.GetName().Version
+                Dim asm = Assembly.GetAssembly(GetType(Dorveren.Application))
+                Dim syn_version = asm.GetName().Version
                 ' First throws if no referenced assembly has this prefix, and that skips the whole
                 ' cleanup.
-                Dim act_version = nm.GetReferencedAssemblies().Where(Function(e) e.Name.StartsWith("Actipro", StringComparison.InvariantCultureIgnoreCase)).First.Version
+                Dim act_version = asm.GetReferencedAssemblies().Where(Function(e) e.Name.StartsWith("Actipro", StringComparison.InvariantCultureIgnoreCase)).First.Version
                 Dim synq As IEnumerable(Of FileInfo)
                 Dim synarr As FileInfo()
 
@@ -187,7 +182,7 @@ Partial Public NotInheritable Class ThisAddIn
     End Function
     Private Function GetCacheLocation() As DirectoryInfo
         Using key = Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Fusion") ' HKEY_CURRENT_USER 
-            Return If(key IsNot Nothing, New IO.DirectoryInfo(CStr(key?.GetValue("DownloadCacheLocation", ""))), Nothing)
+            Return If(key IsNot Nothing, New IO.DirectoryInfo(CStr(key.GetValue("DownloadCacheLocation", ""))), Nothing)
         End Using
     End Function
     Private Function RelativePath(root As DirectoryInfo, fldr As DirectoryInfo) As String
@@ -196,7 +191,7 @@ Partial Public NotInheritable Class ThisAddIn
         Return Path.GetFullPath(fldr.FullName).Substring(Path.GetFullPath(root.FullName).Length + 1)
     End Function
     Private Function GetFileVersion(f As FileInfo) As Version
-        Return New Version(FileVersionInfo.GetVersionInfo(f.FullName).ProductVersion.ToString())
+        Return New Version(FileVersionInfo.GetVersionInfo(f.FullName).ProductVersion)
     End Function
 
 End Class

@@ -247,14 +247,14 @@ Public Class Program
 
 
                 Dim XIT = cmd.Any(Function(e) "-x /x x exit".Split().Contains(e, StringComparer.InvariantCultureIgnoreCase))
-                Dim RCS = cmd.Any(Function(e) "-c /c c comp".Split().Contains(e, StringComparer.InvariantCultureIgnoreCase))
-                Dim CMP = cmd.Any(Function(e) "-cs /cs cs save".Split().Contains(e, StringComparer.InvariantCultureIgnoreCase))
+                Dim compare = cmd.Any(Function(e) "-c /c c comp".Split().Contains(e, StringComparer.InvariantCultureIgnoreCase))
+                Dim save = cmd.Any(Function(e) "-cs /cs cs save".Split().Contains(e, StringComparer.InvariantCultureIgnoreCase))
                 Dim RUN = cmd.Any(Function(e) "-rs /rs rs run".Split().Contains(e, StringComparer.InvariantCultureIgnoreCase))
 
                 ' Compare takes precedence over run, and cs alone means save. For run, the process
                 ' exits with 0 only when RunAndShow returns True.
-                If RCS OrElse CMP Then
-                    prc.Compare(CMP)
+                If compare OrElse save Then
+                    prc.Compare(save)
                     If XIT Then
                         Environment.Exit(Environment.ExitCode)
                     End If
@@ -342,7 +342,7 @@ Public Class Program
     ''' The first column is left-aligned and padded to 8 characters, then followed by a tab.
     ''' </summary>
     Private Const fmtBase As String = "   {0,-8}" & vbTab & "{1}"
-    Private Const fmtLine As String = "   {0,-8}" & vbTab & "{1}" & vbCrLf
+    Private Const fmtLine As String = fmtBase & vbCrLf
 
     Public Shared Sub ShowUsage()
 

@@ -20,7 +20,6 @@ Module ExcelFunctions
     Public Function UsedRangeData(wks As Worksheet) As Excel.Range
         Dim xlRng As Excel.Range
         Dim xlRngU As Excel.Range = wks.UsedRange
-        Const xlwhole As Integer = 1
 
         Try
             Dim xlApp As Excel.Application = wks.Application
@@ -152,10 +151,8 @@ Module ExcelFunctions
 
 
     Private Function RangeCombine(ByRef wks As Worksheet, ByRef rng0 As Excel.Range, ByRef rng1 As Excel.Range) As Excel.Range
-        Dim rngC0, rngC1 As Excel.Range
         ' Bounding rectangle of both ranges. For example, A1:B2 combined with D5 gives A1:D5.
-        rngC0 = wks.Range(wks.Cells(Math.Min(rng0.Row, rng1.Row), Math.Min(rng0.Column, rng1.Column)), wks.Cells(Math.Max(rng0.Row + rng0.Rows.Count - 1, rng1.Row + rng1.Rows.Count - 1), Math.Max(rng0.Column + rng0.Columns.Count - 1, rng1.Column + rng1.Columns.Count - 1)))
-        Return rngC0
+        Return wks.Range(wks.Cells(Math.Min(rng0.Row, rng1.Row), Math.Min(rng0.Column, rng1.Column)), wks.Cells(Math.Max(rng0.Row + rng0.Rows.Count - 1, rng1.Row + rng1.Rows.Count - 1), Math.Max(rng0.Column + rng0.Columns.Count - 1, rng1.Column + rng1.Columns.Count - 1)))
     End Function
 
     Private Function UsedRangeFindComments(ByRef wks As Worksheet) As Excel.Range
@@ -393,7 +390,6 @@ Module ExcelFunctions
                     Case DataProperty.Value : prop = DataProperty.Value2 : Continue While
                     Case DataProperty.Value2 : Exit While
                 End Select
-                Dim myErrorInt As Integer = comEx.ErrorCode ''(&H1EC0)
                 ' On a protected sheet with hidden formulas, formulas cannot be read, so plain
                 ' values are read instead.
                 If ExcelExtensions.IsProtected(rng.Worksheet) AndAlso NullOrBoolean(rng.FormulaHidden) Then
@@ -607,7 +603,7 @@ Module ExcelFunctions
                     value = Nothing
                     Exit Sub
                 End If
-                If s.Contains(ChrW(160)) Then s = s.Replace(ChrW(160), " "c)
+                If s.Contains(syNBSPACE) Then s = s.Replace(syNBSPACE, sySPACE)
                 ' CRLF must become LF before lone CRs are replaced, otherwise each CRLF would turn
                 ' into two LFs.
                 If s.Contains(ChrW(13) & ChrW(10)) Then s = s.Replace(ChrW(13) & ChrW(10), ChrW(10))

@@ -409,7 +409,7 @@ Public Class Files
                 OnPropertyChanged("Name")
             ElseIf _name <> wkb Then
                 If UI.IsOpen Then errMessage = "OneDriveSwap"
-                _name = wkb 'issue #55
+                _name = wkb
                 OnPropertyChanged("Name")
             End If
 
@@ -434,7 +434,7 @@ Public Class Files
 
             If files.Project.AllowClose Then Exit Sub
 
-            If bOverlayed Then UI.HideOverlay(SideID.both) 'issue #19
+            If bOverlayed Then UI.HideOverlay(SideID.both)
 
             Dim xlScreen As Boolean = xl.ScreenUpdating
             Dim xlEvents As Boolean = xl.EnableEvents
@@ -650,7 +650,7 @@ Public Class Files
             Dim wksSrc As Ex.Worksheet = If(TypeOf wnSrc.ActiveSheet Is Ex.Worksheet, wnSrc.ActiveSheet, Nothing)
 
             wnSrc.Activate()
-            For Each wks As Ex.Worksheet In CType(wnSrc.Workbook, Ex.Workbook).Worksheets
+            For Each wks As Ex.Worksheet In wnSrc.Workbook.Worksheets
                 wks.Activate()
                 ws.Add(wks, New Workspace(wnSrc))
             Next
@@ -707,7 +707,7 @@ Public Class Files
                 If Window Is Nothing OrElse xl.IsMDI Then
                     Exit Sub
                 Else
-                    UI.HideOverlay(side) 'issue #19: fix bug for multi-monitor setups
+                    UI.HideOverlay(side) ' for multi-monitor setups
                 End If
 
                 ' In the mono case both sides receive events from the same workbook, so the

@@ -354,7 +354,7 @@ Public Class ResultCounts : Inherits ObservableBase
         End If
     End Sub
     Public Sub Clear(Optional Silent As Boolean = False)
-        maxType = CType(0, ResultType)
+        maxType = ResultType.NotSet
         dic.Clear()
         If Not Silent Then Notify()
     End Sub
@@ -363,7 +363,7 @@ Public Class ResultCounts : Inherits ObservableBase
         maxType = typ
         ' Replaces the dictionary rather than adding to it. Counts are summed per (Type, ID), so
         ' one missing block of three rows adds 3, not 1.
-        dic = res(CType(0, ResultType)).GroupBy(Function(e As IResult) (e.Type, e.ID)) _
+        dic = res(ResultType.NotSet).GroupBy(Function(e As IResult) (e.Type, e.ID)) _
             .ToDictionary(Function(g) g.Key, Function(g) g.Sum(Function(e As IResult) e.Count))
         Notify()
     End Sub
@@ -388,8 +388,8 @@ Public Class ResultCounts : Inherits ObservableBase
         If t > maxType Then
             Return String.Empty
         ElseIf (t And ResultType.IsContents) = 0 Then
-            Dim i As Integer = CInt(GetCnt(t, SideID.src))
-            Dim i2 As Integer = CInt(GetCnt(t, SideID.tgt))
+            Dim i As Integer = GetCnt(t, SideID.src)
+            Dim i2 As Integer = GetCnt(t, SideID.tgt)
             ' Non-content types show source and target separately. For example, 3 source and 0
             ' target give "3|0", and 0 on both sides gives "-".
             Return If(i + i2 = 0, "-", $"{i}|{i2}")
@@ -402,12 +402,12 @@ Public Class ResultCounts : Inherits ObservableBase
                 Return $"{i2}|{i - i2}"
             Else
                 ' The format "0;0;\-" shows zero as "-" and positive counts as plain digits.
-                Return CStr(i.ToString("0;0;\-"))
+                Return i.ToString("0;0;\-")
             End If
         Else
             ' Other content types count only linked entries, since such a difference exists on
             ' both sides.
-            Return CStr(GetCnt(t, SideID.lnk).ToString("0;0;\-"))
+            Return GetCnt(t, SideID.lnk).ToString("0;0;\-")
         End If
     End Function
 
@@ -420,7 +420,7 @@ Public Class ResultCounts : Inherits ObservableBase
                 If dic.ContainsKey((t, id)) Then Return t
             Next
         Next
-        Return CType(0, ResultType)
+        Return ResultType.NotSet
     End Function
 
 End Class

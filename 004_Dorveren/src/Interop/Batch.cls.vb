@@ -21,7 +21,7 @@ Public Class Batch
     ''' example, "   src     \tin\*.xls*".
     ''' </summary>
     Private Const fmtBase As String = "   {0,-8}" & vbTab & "{1}"
-    Private Const fmtLine = fmtBase & "" & vbCrLf
+    Private Const fmtLine = fmtBase & vbCrLf
 
 
 #Region "declarations"
@@ -261,8 +261,7 @@ Public Class Batch
             If base Is Nothing Then
                 Return Nothing
             Else
-                Dim res = base.ToInterop
-                Return res
+                Return base.ToInterop
             End If
         End Get
     End Property
@@ -566,15 +565,15 @@ Public Class Batch
             ' In the single-file cases and the same-folder case, a SideID other than -1 returns an
             ' empty array.
             If lstSrc.Count = 1 AndAlso lstTgt.Count = 1 Then
-                If id = -1 Then result.Add(lstSrc(0) & vbTab & lstTgt(0))
+                If id = SideID.none Then result.Add(lstSrc(0) & vbTab & lstTgt(0))
             ElseIf lstSrc.Count = 1 AndAlso lstTgt.Count > 1 Then
                 Dim src = lstSrc(0)
-                If id = -1 Then result = (From f In lstTgt Select src & vbTab & f).ToList
+                If id = SideID.none Then result = (From f In lstTgt Select src & vbTab & f).ToList
             ElseIf lstTgt.Count = 1 AndAlso lstSrc.Count > 1 Then
                 Dim tgt = lstTgt(0)
-                If id = -1 Then result = (From f In lstSrc Select f & vbTab & tgt).ToList
+                If id = SideID.none Then result = (From f In lstSrc Select f & vbTab & tgt).ToList
             ElseIf String.Compare(dirs(0), dirs(1), True) = 0 Then
-                If id = -1 Then
+                If id = SideID.none Then
                     If String.Compare(files(0), files(1), True) = 0 Then
                         Throw New ArgumentException("Source and Target are the same")
                     End If
@@ -748,8 +747,8 @@ Public Class Batch
         result.AppendFormat(fmtLine, "log", Log)
         result.AppendLine("Tools")
         Dim sDef = If(String.IsNullOrWhiteSpace(Xml()), "", " (Defined in XML!)")
-        ' The pair count is shown only for match type 0.
-        If CInt(Match) = 0 Then
+        ' The pair count is shown only for MatchType.Manual (0).
+        If Match = MatchType.Manual Then
             result.AppendFormat(fmtLine, String.Format("M={0}", CInt(Match)), String.Format("Match    : {0} with {1} pairs.{2}", Match, base.Pairs.Count, sDef))
         Else
             result.AppendFormat(fmtLine, String.Format("M={0}", CInt(Match)), String.Format("Match    : {0}{1}", Match, sDef))

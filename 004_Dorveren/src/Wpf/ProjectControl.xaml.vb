@@ -674,9 +674,9 @@ Partial Friend Class ProjectControl
             UI.Monitor.IsEnabled = False
             IsEnabled = False
             Dim p As Project = Nothing
-            Dim ntp As String = String.Empty
+            Dim msg As String = String.Empty
             Try
-                p = Dorveren.Project.Open(file, ntp)
+                p = Dorveren.Project.Open(file, msg)
             Catch ex As Exception
                 UI.Msg(ex.Message, UI.Owner.Excel, MessageBoxImage.Hand, MessageBoxButton.OK, MessageBoxResult.OK, "Dorveren 11")
             End Try
@@ -699,9 +699,9 @@ Partial Friend Class ProjectControl
             UI.Monitor.IsEnabled = p.Files.IsValid
             UI.Scroller.IsEnabled = UI.Scroller.IsAllowed
             GoToFirstPage()
-            ' A non-empty ntp from Project.Open is shown as a message. Pair activation and the
+            ' A non-empty msg from Project.Open is shown as a message. Pair activation and the
             ' recent-list update happen only when it is empty.
-            If String.IsNullOrEmpty(ntp) Then
+            If String.IsNullOrEmpty(msg) Then
                 Try
                     If p.Pairs.Count <> 0 Then p.Pairs.First.Activate()
                     ' Only a path longer than the bare project name goes into the recent list.
@@ -712,7 +712,7 @@ Partial Friend Class ProjectControl
 
                 End Try
             Else
-                UI.Msg(ntp, UI.Owner.Excel, MessageBoxImage.Hand, MessageBoxButton.OK, MessageBoxResult.OK, "Dorveren 11")
+                UI.Msg(msg, UI.Owner.Excel, MessageBoxImage.Hand, MessageBoxButton.OK, MessageBoxResult.OK, "Dorveren 11")
             End If
             e.Handled = True
         End If
@@ -895,7 +895,7 @@ Partial Friend Class ProjectControl
                 If rc.Tag IsNot Nothing Then
                     Project.Settings.Filters = CType(Project.Settings.Filters Xor rc.Tag, FilterFlag)
                 ElseIf Project.IsValid AndAlso (rc Is Commands.FilterExecute) Then
-                    UI.HideOverlay(CType(-1, SideID))
+                    UI.HideOverlay(SideID.none)
                     With theResult
                         ' DataGridCellInfo is a structure, so FirstOrDefault on an empty selection
                         ' gives a default value whose Item is Nothing. That case falls through to
@@ -1095,7 +1095,7 @@ Partial Friend Class ProjectControl
         Dim rc As RibbonCommand = TryCast(e.Command, RibbonCommand)
         If rc.Tag IsNot Nothing Then Project.Settings.Highlight = CType(rc.Tag, HighlightType)
         If Project.IsValid AndAlso TypeOf e.Source Is RibbonControls.SplitButton Then
-            UI.HideOverlay(CType(-1, SideID))
+            UI.HideOverlay(SideID.none)
             ' 0.001 opens the progress view and 1 closes it again (see SetProgress).
             SetProgress(0.001)
             Project.OnExecProgress(Nothing, ExecuteStage.Highlight, 0)
@@ -1131,7 +1131,7 @@ Partial Friend Class ProjectControl
         Else
             ' Tagless outline commands other than OutlineExecute do nothing here.
             If Project.IsValid AndAlso (rc Is Commands.OutlineExecute) Then
-                UI.HideOverlay(CType(-1, SideID))
+                UI.HideOverlay(SideID.none)
                 SetProgress(0.001)
                 Project.OnExecProgress(Nothing, ExecuteStage.Outline, 0)
                 Try

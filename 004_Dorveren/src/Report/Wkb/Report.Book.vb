@@ -47,7 +47,7 @@ Namespace Report.Wkb
             Dim interactive As Boolean = Globals.xl.Interactive
 
 100:        project = prj
-101:        isHyper = Math.Abs(prj.Settings.Report) = 2
+101:        isHyper = Math.Abs(prj.Settings.Report) = ReportType.Hyperlinks
 102:        isDiffed = Globals.sy.Settings.ReportHighlightDiffs
 
 110:        Dim calc = Globals.xl.Calculation
@@ -146,7 +146,7 @@ L1:
             ' as in ndx, whose cell styles give each style's local name in the user's Excel
             ' language. ndx and nms must stay the same length and order; the underscores exist
             ' only because range names cannot contain spaces.
-            Dim wksXL = CType(Globals.xl.Workbooks("Dorveren.11.xlam").Worksheets(1), Excel.Worksheet)
+            Dim wksXL = CType(Globals.xl.Workbooks(My.Macros.File).Worksheets(1), Excel.Worksheet)
             Dim ndx = Split("Normal;Hyperlink;Warning_Text;Heading_1;Heading_2;Heading_3", ";")
             Dim nms = Split("Normal;Hyperlink;Warning Text;Heading 1;Heading 2;Heading 3", ";")
 
@@ -803,7 +803,7 @@ L0:
                     ' This runs the add-in's VBA macro with the whole table range, header
                     ' included, and one detail string per result row. The add-in must therefore be
                     ' loaded.
-                    My.Macros.Run("Dorveren.11.xlam!WriteDiffs", New Object() { .Cells, cmts.ToArray})
+                    My.Macros.Run(My.Macros.WriteDiffs, New Object() { .Cells, cmts.ToArray})
                 End If
 
                 With .Worksheet.ListObjects.AddEx(Excel.XlListObjectSourceType.xlSrcRange, .Cells,,
@@ -836,7 +836,7 @@ L0:
 
                 For Each pair In project.Pairs
                     idx += 1
-                    arr(idx, 1) = pair.Results(0).Sum(Function(s) s.Count)
+                    arr(idx, 1) = pair.Results(ResultType.NotSet).Sum(Function(s) s.Count)
                     arr(idx, 2) = pair.Source.Range.AddressLocal(0, 0)
                     arr(idx, 3) = pair.Target.Range.AddressLocal(0, 0)
                     arr(idx, 4) = pair.Source.DisplayName

@@ -34,7 +34,7 @@ Public Class Report
         Dim custom As Boolean     'Da li je korišćen custom template
         If Not String.IsNullOrEmpty(My.Settings.ReportTemplate) Then
             custom = True
-            templ = CStr(My.Settings.ReportTemplate)
+            templ = My.Settings.ReportTemplate
         End If
 
         If String.IsNullOrEmpty(My.Settings.ReportFolder) Then
@@ -58,7 +58,7 @@ Public Class Report
 
         prj.ReportXML = pathValid
         ' Abs makes the sign irrelevant; 3 and -3 both build a workbook.
-        If Math.Abs(CInt(prj.Settings.Report)) = 3 Then
+        If Math.Abs(CInt(prj.Settings.Report)) = ReportType.XmlWorkbook Then
 
             Dim msg As String
 
