@@ -80,6 +80,7 @@ Public Class SettingsTests
     <Fact>
     Public Sub TraceLevelFromTheRegistryFiltersTheTraceSource()
         Const k = "Software\Dorveren\Dorveren 11\11.0"
+        Dim existed = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(k) IsNot Nothing
         Using key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(k)
             key.SetValue("TraceTargets", "2")
             key.SetValue("TraceLevel", "3")
@@ -95,6 +96,8 @@ Public Class SettingsTests
                 TrackAndTrace.Start() ' Targets back to None
                 key.DeleteValue("TraceTargets") : key.DeleteValue("TraceLevel")
             End Using
+            ' A key left behind would turn tracing on for later starts (TraceTargets defaults to 2).
+            If Not existed Then Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree(k)
         End Try
     End Sub
 
