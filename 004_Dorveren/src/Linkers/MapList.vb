@@ -300,7 +300,7 @@ Friend Class MapList : Inherits Collections.Generic.List(Of MapItem)
                             ' It's a list column
                             Dim _col As Integer = GetListColIndex(_cols)
                             Dim _list As Microsoft.Office.Interop.Excel.ListObject = _cols.ListObject
-                            For idx As Integer = 1I To line.len(id) : _list.ListColumns(_col).Delete() : Next
+                            For idx As Integer = 1 To line.len(id) : _list.ListColumns(_col).Delete() : Next
                         ElseIf entireRange OrElse .AutoFilterMode OrElse .FilterMode OrElse My.Settings.UpdateEntireRange Then
                             ' It's a special column type...
                             _cols.EntireColumn.Delete()
@@ -449,7 +449,7 @@ Friend Class MapList : Inherits Collections.Generic.List(Of MapItem)
                             ' Table rows are deleted through ListRows by their 1-based index
                             ' within the data body.
                             Dim _list As Microsoft.Office.Interop.Excel.ListObject = _rows.ListObject
-                            For idx As Integer = 1I To line.len(id) : _list.ListRows(_row).Delete() : Next
+                            For idx As Integer = 1 To line.len(id) : _list.ListRows(_row).Delete() : Next
                         ElseIf entireRange OrElse .AutoFilterMode OrElse .FilterMode Then
                             ' It's a special row type...
                             _rows.EntireRow.Delete()
