@@ -122,6 +122,19 @@ Public Class ProjectTests
     End Sub
 
     <Fact>
+    Public Sub OnlyACompoundFileOutsideTheLegacyFormatIsAnEncryptedWorkbook()
+        ' Both files start with the compound-file signature; only the .xlsx can be an encrypted OOXML one.
+        Dim dir = Path.Combine(Path.GetTempPath(), "dorveren-protected-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Dim header As Byte() = {&HD0, &HCF, &H11, &HE0, &HA1, &HB1, &H1A, &HE1, 0, 0, 0, 0}
+        File.WriteAllBytes(Path.Combine(dir, "legacy.xls"), header)
+        File.WriteAllBytes(Path.Combine(dir, "locked.xlsx"), header)
+        Assert.False(WorkbookIsProtected(Path.Combine(dir, "legacy.xls")))
+        Assert.True(WorkbookIsProtected(Path.Combine(dir, "locked.xlsx")))
+        Directory.Delete(dir, True)
+    End Sub
+
+    <Fact>
     Public Sub SwapExchangesTheWorkbooksAndEachPairsSides()
         Dim files As String() = Nothing
         Dim prj = NewProject(files)

@@ -638,8 +638,11 @@ Module ExcelExtensions
 
         ' The first 8 bytes are read as a little-endian Int64 and compared to the constant. A
         ' missing file or one under 8 bytes leaves the buffer zero, which never equals the
-        ' nonzero constant, so it reports False.
-        Return (BitConverter.ToInt64(data, 0) = OOXMLStrongEncryptionMask)
+        ' nonzero constant, so it reports False. The constant is the compound-file signature,
+        ' which an encrypted OOXML workbook has; a legacy binary workbook (.xls, .xlt, .xla) has
+        ' it unencrypted too, so its extension rules it out.
+        Return (BitConverter.ToInt64(data, 0) = OOXMLStrongEncryptionMask) AndAlso
+            Not {".xls", ".xlt", ".xla"}.Contains(System.IO.Path.GetExtension(FullName).ToLowerInvariant)
     End Function
 
     Public Function LoadWorkbookTemplate(app As Excel.Application,
