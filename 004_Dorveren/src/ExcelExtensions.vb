@@ -949,9 +949,9 @@ Module ExcelExtensions
 
     <Extension()> Public Function AddressName(rng As Excel.Range) As String
 
-        ' A visible defined name wins, then a table name when the range is the whole table or
-        ' its data body, otherwise the local address. rng.Name throws when no name is defined,
-        ' hence the Try.
+        ' A visible defined name wins, then a table name when the range is the whole table
+        ' ("Table1[#All]") or its data body ("Table1", which Excel reads as the data body alone),
+        ' otherwise the local address. rng.Name throws when no name is defined, hence the Try.
         Dim nme As Excel.Name = Nothing, tbl As Excel.ListObject = Nothing
         Try
             nme = If(Not rng.Name Is Nothing, TryCast(rng.Name, Excel.Name), Nothing)
@@ -966,7 +966,9 @@ Module ExcelExtensions
             Return nme.NameLocal
 
         ElseIf Not tbl Is Nothing Then
-            If rng.Address = tbl.Range.Address OrElse rng.Address = tbl.DataBodyRange.Address Then
+            If rng.Address = tbl.Range.Address Then
+                Return tbl.Name & "[#All]"
+            ElseIf rng.Address = tbl.DataBodyRange.Address Then
                 Return tbl.Name
             End If
 
